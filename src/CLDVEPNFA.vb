@@ -4,15 +4,30 @@ Partial Public Class CLDVEPNFA
 
     ''' <summary>The counterpart code of a payment code on a cash register (REPCPAGA), 0 if none.</summary>
     Public Overridable Function GetContropFromRepcpaga(ByVal strDitta As String, ByVal strCodrepc As String, ByVal lCodpaga As Integer) As Integer
-        Throw New NotImplementedException("GetContropFromRepcpaga")
+        Dim dttRepc As DataTable = OpenRecordset("SELECT rp_controp FROM repcpaga WHERE codditt = @p0 AND rp_codrepc = @p1 AND rp_codpaga = @p2",
+                                                 strDitta, strCodrepc, lCodpaga)
+        If dttRepc.Rows.Count = 0 Then Return 0
+        Return NTSCInt(dttRepc.Rows(0)("rp_controp"))
     End Function
 
+    ''' <summary>Whether the company issues effects with the closing of the customer's item (ANADITAC).</summary>
     Public Overridable Function DittaConEmissioneEffettiChiusuraCliente(ByVal strDitta As String) As Boolean
-        Throw New NotImplementedException("x")
+        Dim dttAc As DataTable = OpenRecordset("SELECT ac_effchiucli FROM anaditac WHERE codditt = @p0", strDitta)
+        Return dttAc.Rows.Count > 0 AndAlso NTSCStr(dttAc.Rows(0)("ac_effchiucli")) = "S"
     End Function
 
+    ''' <summary>The company's additional parcel data (ANADITPA).</summary>
     Public Overridable Function GetAnaditpa(ByVal strDitta As String, ByRef dttOut As DataTable) As Boolean
-        Throw New NotImplementedException("x")
+        dttOut = OpenRecordset("SELECT * FROM anaditpa WHERE codditt = @p0", strDitta)
+        Return True
+    End Function
+
+    ''' <summary>Every row of the company in a table, in a DataTable named as the table.</summary>
+    Public Overridable Function GetTabella(ByVal strDitta As String, ByVal strTabella As String) As DataTable
+        If Not Text.RegularExpressions.Regex.IsMatch(strTabella, "^[A-Za-z][A-Za-z0-9_]*$") Then Throw New ArgumentException(strTabella)
+        Dim dttOut As DataTable = OpenRecordset("SELECT * FROM " & strTabella.ToLower & " WHERE codditt = @p0", strDitta)
+        dttOut.TableName = strTabella
+        Return dttOut
     End Function
 
     Public Overridable Function GetDocumentiDaContab(ByVal strDitta As String, ByVal strTipork As String, ByVal strTipoSel As String, ByVal nAnno As Integer, ByVal strDatdocDa As String, ByVal strDatdocA As String, ByVal strSerieDa As String, ByVal strSerieA As String, ByVal lNumdocDa As Integer, ByVal lNumdocA As Integer, ByVal bRielab As Boolean, ByVal nTipobf As Integer, ByRef dttDoc As DataTable, ByVal bBnrepnco As Boolean) As Boolean

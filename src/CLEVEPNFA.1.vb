@@ -79,19 +79,34 @@ Partial Public Class CLEVEPNFA
     Public Overrides Function Init(ByRef App As CLE__APP, ByRef oScriptEngine As Object, ByRef oCleLbmenu As Object,
                                    ByVal strTabella As String, ByVal bFiller1 As Boolean, Optional ByVal strFiller1 As String = "",
                                    Optional ByVal strFiller2 As String = "") As Boolean
-        If Not MyBase.Init(App, oScriptEngine, oCleLbmenu, "BDVEPNFA", bFiller1, strFiller1, strFiller2) Then Return False
-        oCldPnfa = CType(ocldBase, CLDVEPNFA)
-        LeggiFlagDitta()
-        Return True
+        Try
+            If Not MyBase.Init(App, oScriptEngine, oCleLbmenu, "BDVEPNFA", bFiller1, strFiller1, strFiller2) Then Return False
+            oCldPnfa = CType(ocldBase, CLDVEPNFA)
+            LeggiDatiDitta()
+            Return True
+        Catch ex As Exception
+            If GestErrorCallThrow() Then Throw New NTSException(GestError(ex, Me, "", oApp.InfoError, "", False))
+            ThrowRemoteEvent(New NTSEventArgs("", GestError(ex, Me, "", oApp.InfoError, "", False)))
+            Return False
+        End Try
     End Function
 
-    ''' <summary>The module flags, from the licence calls, and the company's own flags.</summary>
-    Public Overridable Sub LeggiFlagDitta()
+    ''' <summary>The module flags, from the licence calls, and the company's data that posting reads: its
+    ''' flags, the counterparts (TABCOVE) and the VAT codes (TABCIVA).</summary>
+    Public Overridable Sub LeggiDatiDitta()
         bModuliAcquistati = (ModuliDittaDitt(strDittaCorrente) And 1) <> 0 Or (ModuliExtDittaDitt(strDittaCorrente) And 1024) <> 0
         bCa = (ModuliDittaDitt(strDittaCorrente) And 128) <> 0 Or (ModuliSupDittaDitt(strDittaCorrente) And 128) <> 0
         bCa2 = (ModuliSupDittaDitt(strDittaCorrente) And 256) <> 0
         bAggProvvig = (ModuliDittaDitt(strDittaCorrente) And 8) <> 0
         bGenEffetti = bModuliAcquistati
+
+        Dim dttAnaz As DataTable = oCldPnfa.GetTabella(strDittaCorrente, "TABANAZ")
+        bProfes = dttAnaz.Rows.Count > 0 AndAlso NTSCStr(dttAnaz.Rows(0)("tb_azprofes")) = "S"
+
+        dsCove = New DataSet
+        dsCove.Tables.Add(oCldPnfa.GetTabella(strDittaCorrente, "TABCOVE"))
+        dsTabciva = New DataSet
+        dsTabciva.Tables.Add(oCldPnfa.GetTabella(strDittaCorrente, "TABCIVA"))
     End Sub
 
     Public Overridable Function Elabora() As Boolean

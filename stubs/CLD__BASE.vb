@@ -54,17 +54,18 @@ Public Class CLD__BASE
     End Function
 
     ''' <summary>The key column of a code table: TABxxxx is keyed by tb_codxxxx, ANAGRA by an_conto,
-    ''' ANADITAC by the company itself.</summary>
+    ''' ANAGCA by ac_conto, the company's own data (ANADITAC, TABANAZ) by the company itself.</summary>
     Private Shared Function KeyColumn(ByVal strTabella As String) As String
         Select Case strTabella
             Case "anagra" : Return "an_conto"
-            Case "anaditac" : Return "codditt"
+            Case "anagca" : Return "ac_conto"
+            Case "anaditac", "tabanaz" : Return "codditt"
             Case Else : Return "tb_cod" & strTabella.Substring(3)
         End Select
     End Function
 
     ''' <summary>Reads the row of code strCodice from table strTabella (strTipo N: numeric key, S: text
-    ''' key) into dttOut and its description into strDescr. Returns whether it exists.</summary>
+    ''' key) into dttOut, which it replaces, and its description into strDescr. Returns whether it exists.</summary>
     Public Overridable Function ValCodiceDb(ByVal strCodice As String, ByVal strDitta As String, ByVal strTabella As String,
                                             ByVal strTipo As String, Optional ByRef strDescr As String = "",
                                             Optional ByRef dttOut As DataTable = Nothing, Optional ByVal strFiller1 As String = "",
@@ -74,8 +75,7 @@ Public Class CLD__BASE
         Dim oKey As Object = If(strTipo = "N", CObj(CLN__STD.NTSCInt(strCodice)), CObj(strCodice))
         Dim dttRead As DataTable = OpenRecordset("SELECT * FROM " & strTabella & " WHERE codditt = @p0 AND " & KeyColumn(strTabella) & " = @p1",
                                                  strDitta, oKey)
-        If dttOut Is Nothing Then dttOut = New DataTable
-        dttOut.Merge(dttRead)
+        dttOut = dttRead
         strDescr = ""
         If dttRead.Rows.Count = 0 Then Return False
         For Each strCol As String In {"tb_des" & strTabella.Substring(3), "an_descr1"}

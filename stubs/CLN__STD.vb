@@ -79,8 +79,16 @@ Public Module CLN__STD
                                      Optional ByVal bFiller As Boolean = False) As String
         Dim strMsg As String = If(TypeOf oErr Is Exception, CType(oErr, Exception).Message, NTSCStr(oErr.Description))
         Dim strWhere As String = If(oSender Is Nothing, "", oSender.GetType.Name)
-        If TypeOf oErr Is Exception AndAlso CType(oErr, Exception).TargetSite IsNot Nothing Then
-            strWhere &= "." & CType(oErr, Exception).TargetSite.Name
+        If TypeOf oErr Is Exception Then
+            ' The method of the sender where the error arose, from the exception's stack.
+            For Each oFrame As StackFrame In New StackTrace(CType(oErr, Exception)).GetFrames
+                Dim oMethod As MethodBase = oFrame.GetMethod
+                If oMethod IsNot Nothing AndAlso oSender IsNot Nothing AndAlso oMethod.DeclaringType IsNot Nothing AndAlso
+                   oMethod.DeclaringType.IsAssignableFrom(oSender.GetType) Then
+                    strWhere = oSender.GetType.Name & "." & oMethod.Name
+                    Exit For
+                End If
+            Next
         End If
         Return strWhere & ": " & strMsg & If(strInfoError <> "", " " & strInfoError, "")
     End Function
