@@ -18,11 +18,12 @@ Public Module TestDb
         Return strDir
     End Function
 
-    ''' <summary>Recreates every table and loads tests/data/data.sql.</summary>
+    ''' <summary>Recreates every table and loads the files of tests/data in name order.</summary>
     Public Sub Reset()
-        Dim strSql As String = "DROP SCHEMA public CASCADE; CREATE SCHEMA public;" &
-                               File.ReadAllText(Path.Combine(Root, "db", "schema.sql")) &
-                               File.ReadAllText(Path.Combine(Root, "tests", "data", "data.sql"))
+        Dim strSql As String = "DROP SCHEMA public CASCADE; CREATE SCHEMA public;" & File.ReadAllText(Path.Combine(Root, "db", "schema.sql"))
+        For Each strFile As String In Directory.GetFiles(Path.Combine(Root, "tests", "data"), "*.sql").OrderBy(Function(f) f, StringComparer.Ordinal)
+            strSql &= File.ReadAllText(strFile)
+        Next
         Exec(strSql)
     End Sub
 

@@ -36,9 +36,6 @@ INSERT INTO tabpeac (codditt, tb_codpeac, tb_aconabpa, tb_aconabat, tb_acontrcas
 INSERT INTO tabpecg (codditt, tb_codpecg, tb_contreff, tb_conclrb)
   VALUES ('PROVA', 1, 20, 5201);
 
--- Payment codes: 1 cash (counterpart 10).
-INSERT INTO tabpaga (codditt, tb_codpaga, tb_tippaga, tb_concassp) VALUES ('PROVA', 1, 1, 10);
-
 -- Cash register NEGOZIO: payment 1 goes on counterpart 12.
 INSERT INTO repcpaga (codditt, rp_codrepc, rp_codpaga, rp_controp, rp_contocassa)
   VALUES ('PROVA', 'NEGOZIO', 1, 12, 12);
