@@ -9,6 +9,9 @@ CREATE TABLE tabnuma (
     tb_numserie varchar(20) NOT NULL,
     tb_numcodl integer NOT NULL,
     tb_numprog integer NOT NULL DEFAULT 0,
+    tb_numtregiva varchar(1) NOT NULL DEFAULT ' ',
+    tb_numnregiva integer NOT NULL DEFAULT 0,
+    tb_numalfpro varchar(20) NOT NULL DEFAULT ' ',
     PRIMARY KEY (codditt, tb_numtipo, tb_numserie, tb_numcodl)
 );
 
@@ -40,6 +43,7 @@ CREATE TABLE testmag (
     tm_tipobf integer NOT NULL DEFAULT 0,
     tm_causale integer NOT NULL DEFAULT 0,
     tm_conto integer NOT NULL DEFAULT 0,
+    tm_contfatt integer NOT NULL DEFAULT 0,
     tm_datdoc timestamp NOT NULL DEFAULT '1900-01-01',
     tm_datpar timestamp NULL,
     tm_datapag timestamp NULL,
@@ -290,6 +294,10 @@ CREATE TABLE movmag (
     mm_subcommeca varchar(20) NOT NULL DEFAULT ' ',
     mm_pmtaskid integer NOT NULL DEFAULT 0,
     mm_coddivi integer NOT NULL DEFAULT 0,
+    mm_ortipo varchar(1) NOT NULL DEFAULT ' ',
+    mm_oranno integer NOT NULL DEFAULT 0,
+    mm_orserie varchar(20) NOT NULL DEFAULT ' ',
+    mm_ornum integer NOT NULL DEFAULT 0,
     PRIMARY KEY (codditt, mm_tipork, mm_anno, mm_serie, mm_numdoc, mm_riga)
 );
 
@@ -666,6 +674,7 @@ CREATE TABLE anagra (
     an_sosppr varchar(1) NOT NULL DEFAULT ' ',
     an_accperi varchar(1) NOT NULL DEFAULT ' ',
     an_tipacq varchar(1) NOT NULL DEFAULT ' ',
+    an_noivaind varchar(1) NOT NULL DEFAULT ' ',
     an_codbanc integer NOT NULL DEFAULT 0,
     an_abi integer NOT NULL DEFAULT 0,
     an_cab integer NOT NULL DEFAULT 0,
@@ -710,6 +719,28 @@ CREATE TABLE anagca (
     ac_unmis varchar(3) NOT NULL DEFAULT ' ',
     ac_codmaca integer NOT NULL DEFAULT 0,
     PRIMARY KEY (codditt, ac_conto)
+);
+
+-- Analytic (CA) accounts linked to a ledger (CG) account, in the order of the account's links.
+CREATE TABLE analink (
+    codditt varchar(12) NOT NULL,
+    al_conto integer NOT NULL DEFAULT 0,
+    al_riga integer NOT NULL DEFAULT 0,
+    al_contoca integer NOT NULL DEFAULT 0,
+    PRIMARY KEY (codditt, al_conto, al_riga)
+);
+
+-- Analytic budgets of a year on a CA account: by centre (bu_tipo E), family/line (L) or job and sub-job (C).
+CREATE TABLE budget (
+    codditt varchar(12) NOT NULL,
+    bu_escomp integer NOT NULL DEFAULT 0,
+    bu_tipo varchar(1) NOT NULL DEFAULT ' ',
+    bu_conto integer NOT NULL DEFAULT 0,
+    bu_codcena integer NOT NULL DEFAULT 0,
+    bu_codcfam varchar(10) NOT NULL DEFAULT ' ',
+    bu_commeca integer NOT NULL DEFAULT 0,
+    bu_subcommeca varchar(20) NOT NULL DEFAULT ' ',
+    PRIMARY KEY (codditt, bu_escomp, bu_tipo, bu_conto, bu_codcena, bu_codcfam, bu_commeca, bu_subcommeca)
 );
 
 -- Company's additional accounting data, one row per company.
@@ -895,6 +926,8 @@ CREATE TABLE tabpecg (
     tb_contrctnt integer NOT NULL DEFAULT 0,
     tb_conclabpd integer NOT NULL DEFAULT 0,
     tb_conclrb integer NOT NULL DEFAULT 0,
+    tb_contrivasplit integer NOT NULL DEFAULT 0,
+    tb_conivasplit integer NOT NULL DEFAULT 0,
     PRIMARY KEY (codditt, tb_codpecg)
 );
 
@@ -939,6 +972,7 @@ CREATE TABLE tabcauc (
     tb_gestdtciva varchar(1) NOT NULL DEFAULT ' ',
     tb_tdociva varchar(1) NOT NULL DEFAULT ' ',
     tb_seriedocem varchar(20) NOT NULL DEFAULT ' ',
+    tb_splitpay varchar(1) NOT NULL DEFAULT ' ',
     PRIMARY KEY (codditt, tb_codcauc)
 );
 
@@ -954,7 +988,8 @@ CREATE TABLE tabciva (
     PRIMARY KEY (codditt, tb_codciva)
 );
 
--- Payment codes.
+-- Payment codes; their instalments: how many, days from the reference date to the first, days between
+-- them, due dates moved to the end of the month (S), VAT all on the first instalment (S).
 CREATE TABLE tabpaga (
     codditt varchar(12) NOT NULL,
     tb_codpaga integer NOT NULL DEFAULT 0,
@@ -964,6 +999,11 @@ CREATE TABLE tabpaga (
     tb_concassp integer NOT NULL DEFAULT 0,
     tb_tipincecr varchar(1) NOT NULL DEFAULT ' ',
     tb_codcovg integer NOT NULL DEFAULT 0,
+    tb_numrate integer NOT NULL DEFAULT 1,
+    tb_ggprima integer NOT NULL DEFAULT 0,
+    tb_ggrate integer NOT NULL DEFAULT 0,
+    tb_fimese varchar(1) NOT NULL DEFAULT 'N',
+    tb_ivaprima varchar(1) NOT NULL DEFAULT 'N',
     PRIMARY KEY (codditt, tb_codpaga)
 );
 
@@ -1054,5 +1094,55 @@ CREATE TABLE tabatti (
 CREATE TABLE tabanaz (
     codditt varchar(12) NOT NULL,
     tb_azprofes varchar(1) NOT NULL DEFAULT ' ',
+    tb_azceas varchar(1) NOT NULL DEFAULT ' ',
+    tb_azdtullg timestamp NOT NULL DEFAULT '1900-01-01',
+    tb_azdtulaca timestamp NOT NULL DEFAULT '1900-01-01',
+    tb_azdtulliqi timestamp NOT NULL DEFAULT '1900-01-01',
     PRIMARY KEY (codditt)
+);
+
+-- Accounting years: start and end of each (ElaboraTipo checks the registration date against them).
+CREATE TABLE tabesco (
+    codditt varchar(12) NOT NULL,
+    tb_codesco integer NOT NULL,
+    tb_dtineser timestamp NOT NULL DEFAULT '1900-01-01',
+    tb_dtfieser timestamp NOT NULL DEFAULT '1900-01-01',
+    PRIMARY KEY (codditt, tb_codesco)
+);
+
+-- Customers' destinations (the description of their due dates).
+CREATE TABLE destdiv (
+    codditt varchar(12) NOT NULL,
+    dd_conto integer NOT NULL,
+    dd_coddest integer NOT NULL,
+    dd_nomdest varchar NOT NULL DEFAULT ' ',
+    PRIMARY KEY (codditt, dd_conto, dd_coddest)
+);
+
+-- Invoices recorded on registers of figurative invoices instead of being posted.
+CREATE TABLE fattfig (
+    codditt varchar(12) NOT NULL,
+    ff_tipork varchar(1) NOT NULL,
+    ff_anno integer NOT NULL,
+    ff_serie varchar(20) NOT NULL,
+    ff_numdoc integer NOT NULL,
+    ff_datreg timestamp NOT NULL DEFAULT '1900-01-01',
+    ff_tregiva varchar(1) NOT NULL DEFAULT ' ',
+    ff_nregiva integer NOT NULL DEFAULT 0,
+    ff_conto integer NOT NULL DEFAULT 0,
+    ff_contoiva integer NOT NULL DEFAULT 0,
+    ff_causale integer NOT NULL DEFAULT 0,
+    ff_totdoc numeric(18,6) NOT NULL DEFAULT 0,
+    ff_imposta numeric(18,6) NOT NULL DEFAULT 0,
+    ff_stampdef varchar(1) NOT NULL DEFAULT 'N',
+    PRIMARY KEY (codditt, ff_tipork, ff_anno, ff_serie, ff_numdoc)
+);
+
+-- VAT settlements of each period, valid until a posting falls inside the period.
+CREATE TABLE liqiva (
+    codditt varchar(12) NOT NULL,
+    lq_dtini timestamp NOT NULL,
+    lq_dtfin timestamp NOT NULL,
+    lq_valida varchar(1) NOT NULL DEFAULT 'S',
+    PRIMARY KEY (codditt, lq_dtini)
 );

@@ -10,7 +10,57 @@ Module Program
         Console.WriteLine("  doctype CODE")
         Console.WriteLine("  account ACCOUNT PAYCODE C|F|P FIXEDACCOUNT PCNAME")
         Console.WriteLine("  discount-account ACCOUNT I|P")
+        Console.WriteLine("  post TYPES YEAR FROM-DATE TO-DATE [--serie FROM TO] [--numero FROM TO] [--tipobf N]")
+        Console.WriteLine("       [--incassi] [--datreg DATE] [--deroga-iva DATE] [--escomp YEAR]")
+        Console.WriteLine("  post-one TYPE YEAR SERIES NUMBER DATE ACCOUNTING-YEAR")
     End Sub
+
+    ''' <summary>Removes an option and its nValues values from the arguments; Nothing when it is absent.</summary>
+    Private Function TakeOption(ByVal lArgs As List(Of String), ByVal strName As String, ByVal nValues As Integer) As String()
+        Dim nPos As Integer = lArgs.IndexOf(strName)
+        If nPos < 0 Then Return Nothing
+        Dim aValues() As String = lArgs.GetRange(nPos + 1, nValues).ToArray
+        lArgs.RemoveRange(nPos, nValues + 1)
+        Return aValues
+    End Function
+
+    ''' <summary>Sets the parameters of a run as the posting screen does, then runs it.</summary>
+    Private Function Post(ByVal oCle As CLEVEPNFA, ByVal lArgs As List(Of String)) As Boolean
+        Dim aSerie() As String = TakeOption(lArgs, "--serie", 2)
+        Dim aNumero() As String = TakeOption(lArgs, "--numero", 2)
+        Dim aTipobf() As String = TakeOption(lArgs, "--tipobf", 1)
+        Dim aDatreg() As String = TakeOption(lArgs, "--datreg", 1)
+        Dim aDeroga() As String = TakeOption(lArgs, "--deroga-iva", 1)
+        Dim aEscomp() As String = TakeOption(lArgs, "--escomp", 1)
+        Dim bIncassi As Boolean = TakeOption(lArgs, "--incassi", 0) IsNot Nothing
+        With oCle
+            .strTiporks = lArgs(1)
+            .nAnnoDoc = CInt(lArgs(2))
+            .strDatdocDa = lArgs(3)
+            .strDatdocA = lArgs(4)
+            .nEscomp = If(aEscomp Is Nothing, .nAnnoDoc, CInt(aEscomp(0)))
+            .strSeriedocDa = If(aSerie Is Nothing, " ", aSerie(0))
+            .strSeriedocA = If(aSerie Is Nothing, "zzzzzzzzzz", aSerie(1))
+            .lNumdocDa = If(aNumero Is Nothing, 0, CInt(aNumero(0)))
+            .lNumdocA = If(aNumero Is Nothing, 999999999, CInt(aNumero(1)))
+            .nTipobf = If(aTipobf Is Nothing, 0, CInt(aTipobf(0)))
+            .bIncassi = bIncassi
+            .bRielab = False
+            .strDatregForm = If(aDatreg Is Nothing, "", aDatreg(0))
+            .bDerogaIva = aDeroga IsNot Nothing
+            .strDtcomivaForm = If(aDeroga Is Nothing, "", aDeroga(0))
+            .bContIncDDT = False
+            .bContCompensDDT = True
+            .bContCompensNoteAcc = True
+            .bDelEffettiNoPres = True
+            .bContabAncheConScadSald = False
+            .bAutorizzato = False
+            .bCheckProtocolli = False
+            .bBnrepnco = False
+            .strPrgParent = "BNVEPNFA"
+            Return .Elabora()
+        End With
+    End Function
 
     Private Sub OnRemoteEvent(ByVal sender As Object, ByRef e As NTSEventArgs)
         Console.WriteLine("event " & e.strEvent & ": " & e.strMessage)
@@ -53,6 +103,8 @@ Module Program
             Case "doctype" : oResult = oCle.TipoDocumento(lArgs(1))
             Case "account" : oResult = oCle.DeterminaConto(CInt(lArgs(1)), CInt(lArgs(2)), lArgs(3), CInt(lArgs(4)), lArgs(5))
             Case "discount-account" : oResult = oCle.TrovaContoAbbuono(CInt(lArgs(1)), lArgs(2))
+            Case "post" : oResult = Post(oCle, lArgs)
+            Case "post-one" : oResult = oCle.ElaboraSingoloDoc("BNVEPNFA", lArgs(1), CInt(lArgs(2)), lArgs(3), CInt(lArgs(4)), lArgs(5), CInt(lArgs(6)), False)
             Case Else
                 Usage()
                 Return 2

@@ -30,124 +30,207 @@ Partial Public Class CLDVEPNFA
         Return dttOut
     End Function
 
+    ''' <summary>An empty table with the columns of a table of the database, named as the table.</summary>
+    Public Overridable Function GetStrutturaTabella(ByVal strTabella As String) As DataTable
+        If Not Text.RegularExpressions.Regex.IsMatch(strTabella, "^[A-Za-z][A-Za-z0-9_]*$") Then Throw New ArgumentException(strTabella)
+        Dim dttOut As DataTable = OpenRecordset("SELECT * FROM " & strTabella.ToLower & " WHERE false")
+        dttOut.TableName = strTabella
+        Return dttOut
+    End Function
+
+    ''' <summary>
+    ''' The documents of type strTipork to post: in the ranges of year, date, series and number, of
+    ''' document type nTipobf (0: any), not yet posted unless bRielab, with what posting reads of their
+    ''' document type, its cause, their payment codes, warehouse cause, shop and cash session. With
+    ''' strTipoSel other than 0 a document goes on its invoicing account (tm_contfatt) when it has one.
+    ''' </summary>
     Public Overridable Function GetDocumentiDaContab(ByVal strDitta As String, ByVal strTipork As String, ByVal strTipoSel As String, ByVal nAnno As Integer, ByVal strDatdocDa As String, ByVal strDatdocA As String, ByVal strSerieDa As String, ByVal strSerieA As String, ByVal lNumdocDa As Integer, ByVal lNumdocA As Integer, ByVal bRielab As Boolean, ByVal nTipobf As Integer, ByRef dttDoc As DataTable, ByVal bBnrepnco As Boolean) As Boolean
-        Throw New NotImplementedException("GetDocumentiDaContab: issue 3, Post documents")
+        dttDoc = OpenRecordset("SELECT t.*, COALESCE(tp.tb_codcauc, 0) AS tb_codcauc, COALESCE(tp.tb_prestserv, ' ') AS tb_prestserv, " &
+                               "COALESCE(tp.tb_flacconto, ' ') AS tb_flacconto, COALESCE(ca.tb_numregi, 0) AS tb_numregi, " &
+                               "COALESCE(p1.tb_concassp, 0) AS tb_concassp, COALESCE(p2.tb_concassp, 0) AS tb_concassp2, " &
+                               "COALESCE(p1.tb_codcovg, 0) AS tb_codcovg, COALESCE(cm.tb_codcacadd, 0) AS tb_codcacadd, " &
+                               "COALESCE(st.tb_codstab, 0) AS tb_codstab, COALESCE(st.tb_contocorrinc, 0) AS tb_contocorrinc, " &
+                               "COALESCE(cc.mc_datapertura, '1900-01-01') AS mc_datapertura, CAST(' ' AS varchar) AS xx_raggr, 0 AS xx_dtttm " &
+                               "FROM testmag t " &
+                               "LEFT JOIN tabtpbf tp ON tp.codditt = t.codditt AND tp.tb_codtpbf = t.tm_tipobf " &
+                               "LEFT JOIN tabcauc ca ON ca.codditt = t.codditt AND ca.tb_codcauc = tp.tb_codcauc " &
+                               "LEFT JOIN tabpaga p1 ON p1.codditt = t.codditt AND p1.tb_codpaga = t.tm_codpaga " &
+                               "LEFT JOIN tabpaga p2 ON p2.codditt = t.codditt AND p2.tb_codpaga = t.tm_codpaga2 " &
+                               "LEFT JOIN tabcaum cm ON cm.codditt = t.codditt AND cm.tb_codcaum = t.tm_causale " &
+                               "LEFT JOIN tabstab st ON st.codditt = t.codditt AND st.tb_codstab = t.tm_codstab " &
+                               "LEFT JOIN chiucassa cc ON cc.codditt = t.codditt AND cc.mc_codrepc = t.tm_codrepc " &
+                               "AND t.tm_datdoc BETWEEN cc.mc_datapertura AND cc.mc_datchiusura " &
+                               "WHERE t.codditt = @p0 AND t.tm_tipork = @p1 AND t.tm_anno = @p2 AND t.tm_datdoc BETWEEN @p3 AND @p4 " &
+                               "AND t.tm_serie COLLATE ""C"" BETWEEN @p5 AND @p6 AND t.tm_numdoc BETWEEN @p7 AND @p8 " &
+                               "AND (@p9 OR t.tm_flcont <> 'S') AND (@p10 = 0 OR t.tm_tipobf = @p10) " &
+                               "ORDER BY t.tm_anno, t.tm_serie, t.tm_numdoc",
+                               strDitta, strTipork, nAnno, NTSCDate(strDatdocDa), NTSCDate(strDatdocA), strSerieDa, strSerieA,
+                               lNumdocDa, lNumdocA, bRielab, nTipobf)
+        If strTipoSel <> "0" Then
+            For Each dtrDoc As DataRow In dttDoc.Rows
+                If NTSCInt(dtrDoc("tm_contfatt")) <> 0 Then dtrDoc("tm_conto") = dtrDoc("tm_contfatt")
+            Next
+            dttDoc.AcceptChanges()
+        End If
+        Return True
+    End Function
+
+    ''' <summary>Whether an item (account, year, series, number) is new: it has no due dates yet.</summary>
+    Public Overridable Function TestNewDoc(ByVal strDitta As String, ByVal lConto As Integer, ByVal bInt As Boolean, ByVal nAnnpar As Integer, ByVal strAlfpar As String, ByVal lNumpar As Integer) As Boolean
+        Dim dttSc As DataTable = OpenRecordset("SELECT count(*) AS n FROM scaden WHERE codditt = @p0 AND sc_conto = @p1 AND sc_annpar = @p2 " &
+                                               "AND sc_alfpar = @p3 AND sc_numpar = @p4 AND sc_integr = @p5",
+                                               strDitta, lConto, nAnnpar, strAlfpar, lNumpar, If(bInt, "S", "N"))
+        Return NTSCInt(dttSc.Rows(0)("n")) = 0
+    End Function
+
+    ''' <summary>The VAT register (type and number) of a document numbering of TABNUMA; False when the
+    ''' numbering does not exist.</summary>
+    Public Overridable Function GetNumregivaFromTabnuma(ByVal strDitta As String, ByVal strTiponuma As String, ByVal strSerie As String, ByVal nAnno As Integer, ByRef nNumregiva As Integer, ByRef strTregiva As String) As Boolean
+        Dim dttNuma As DataTable = OpenRecordset("SELECT tb_numtregiva, tb_numnregiva FROM tabnuma WHERE codditt = @p0 AND tb_numtipo = @p1 " &
+                                                 "AND tb_numserie = @p2 AND tb_numcodl = @p3", strDitta, strTiponuma, strSerie, nAnno)
+        If dttNuma.Rows.Count = 0 Then Return False
+        nNumregiva = NTSCInt(dttNuma.Rows(0)("tb_numnregiva"))
+        strTregiva = NTSCStr(dttNuma.Rows(0)("tb_numtregiva"))
+        Return True
+    End Function
+
+    ''' <summary>The data of a VAT register for a year (TABDURI) with its VAT activity (TABATTI).</summary>
+    Public Overridable Function GetTabduriTabatti(ByVal strDitta As String, ByVal strTregiva As String, ByVal nNumregiva As Integer, ByVal nAnno As Integer, ByRef dttOut As DataTable) As Boolean
+        dttOut = OpenRecordset("SELECT d.*, COALESCE(a.tb_subforn, ' ') AS tb_subforn FROM tabduri d " &
+                               "LEFT JOIN tabatti a ON a.codditt = d.codditt AND a.tb_codatti = d.tb_codatti " &
+                               "WHERE d.codditt = @p0 AND d.tb_tregiva = @p1 AND d.tb_nregiva = @p2 AND d.tb_anno = @p3",
+                               strDitta, strTregiva, nNumregiva, nAnno)
+        Return True
+    End Function
+
+    ''' <summary>The series of the invoice numbering (A) that posts on a VAT register in a year.</summary>
+    Public Overridable Function GetSerieFromTabnuma(ByVal strDitta As String, ByVal strTregiva As String, ByVal nNumregiva As Integer, ByVal nAnno As Integer, ByRef strSerie As String) As Boolean
+        Dim dttNuma As DataTable = OpenRecordset("SELECT tb_numserie FROM tabnuma WHERE codditt = @p0 AND tb_numtipo = 'A' AND tb_numtregiva = @p1 " &
+                                                 "AND tb_numnregiva = @p2 AND tb_numcodl = @p3 ORDER BY tb_numserie", strDitta, strTregiva, nNumregiva, nAnno)
+        If dttNuma.Rows.Count = 0 Then Return False
+        strSerie = NTSCStr(dttNuma.Rows(0)("tb_numserie"))
+        Return True
+    End Function
+
+    ''' <summary>The protocol series set on a document numbering, "" when it sets none.</summary>
+    Public Overridable Function GetAlfproFromTabnuma(ByVal strDitta As String, ByVal strTiponuma As String, ByVal strSerie As String, ByVal nAnno As Integer) As String
+        Dim dttNuma As DataTable = OpenRecordset("SELECT tb_numalfpro FROM tabnuma WHERE codditt = @p0 AND tb_numtipo = @p1 AND tb_numserie = @p2 " &
+                                                 "AND tb_numcodl = @p3", strDitta, strTiponuma, strSerie, nAnno)
+        If dttNuma.Rows.Count = 0 Then Return ""
+        Return NTSCStr(dttNuma.Rows(0)("tb_numalfpro")).Trim
+    End Function
+
+    ''' <summary>Whether the cause of a document type is one of split payment.</summary>
+    Public Overridable Function CheckCausaleSplitPaymentFromTpbf(ByVal strDitta As String, ByVal nTipobf As Integer) As Boolean
+        Dim dttCau As DataTable = OpenRecordset("SELECT ca.tb_splitpay FROM tabtpbf tp JOIN tabcauc ca ON ca.codditt = tp.codditt " &
+                                                "AND ca.tb_codcauc = tp.tb_codcauc WHERE tp.codditt = @p0 AND tp.tb_codtpbf = @p1", strDitta, nTipobf)
+        Return dttCau.Rows.Count > 0 AndAlso NTSCStr(dttCau.Rows(0)("tb_splitpay")) = "S"
+    End Function
+
+    ''' <summary>The SEPA sequence type of a direct debit: P (first) when the account has no due date
+    ''' yet on that mandate and bank, else R (recurring).</summary>
+    Public Overridable Function ImpostaTiposeqrid(ByVal strDitta As String, ByVal lConto As Integer, ByVal nAbi As Integer, ByVal strIdMandato As String) As String
+        Dim dttSc As DataTable = OpenRecordset("SELECT count(*) AS n FROM scaden WHERE codditt = @p0 AND sc_conto = @p1 AND sc_abi = @p2 " &
+                                               "AND sc_idmandrid = @p3", strDitta, lConto, nAbi, strIdMandato)
+        Return If(NTSCInt(dttSc.Rows(0)("n")) = 0, "P", "R")
+    End Function
+
+    ''' <summary>The description of the due dates of a document: the name of its destination.</summary>
+    Public Overridable Function DescrizioneScadenza(ByVal strDitta As String, ByVal nCoddest As Integer, ByVal lConto As Integer) As String
+        Dim dttDest As DataTable = OpenRecordset("SELECT dd_nomdest FROM destdiv WHERE codditt = @p0 AND dd_conto = @p1 AND dd_coddest = @p2",
+                                                 strDitta, lConto, nCoddest)
+        If dttDest.Rows.Count = 0 Then Return ""
+        Return NTSCStr(dttDest.Rows(0)("dd_nomdest"))
+    End Function
+
+    ''' <summary>The customer's bank of that ABI and CAB among its other banks (CLIBANC).</summary>
+    Public Overridable Function GetRifribaFromClibanc(ByVal strDitta As String, ByVal lConto As Integer, ByVal nAbi As Integer, ByVal nCab As Integer, ByRef dttOut As DataTable) As Boolean
+        dttOut = OpenRecordset("SELECT * FROM clibanc WHERE codditt = @p0 AND cba_conto = @p1 AND cba_abi = @p2 AND cba_cab = @p3",
+                               strDitta, lConto, nAbi, nCab)
+        Return True
+    End Function
+
+    ''' <summary>
+    ''' The due dates of an item: only the unsettled ones when bNonSaldate, of currency nValuta (-1:
+    ''' any), of the registration strDatreg/lNumreg when given, of instalment nNumrata when not 0.
+    ''' </summary>
+    Public Overridable Function GetScadenFattura(ByVal strDitta As String, ByVal lConto As Integer, ByVal nAnnpar As Integer, ByVal strAlfpar As String, ByVal lNumpar As Integer, ByVal bNonSaldate As Boolean, ByVal strInteg As String, ByVal nValuta As Integer, ByRef dttOut As DataTable, Optional ByVal strDatreg As String = "", Optional ByVal lNumreg As Integer = 0, Optional ByVal nNumrata As Integer = 0) As Boolean
+        dttOut = OpenRecordset("SELECT * FROM scaden WHERE codditt = @p0 AND sc_conto = @p1 AND sc_annpar = @p2 AND sc_alfpar = @p3 " &
+                               "AND sc_numpar = @p4 AND sc_integr = @p5 AND (NOT @p6 OR sc_flsaldato <> 'S') AND (@p7 = -1 OR sc_codvalu = @p7) " &
+                               "AND (@p8 = 0 OR (sc_datreg = @p9 AND sc_numreg = @p8)) AND (@p10 = 0 OR sc_numrata = @p10) ORDER BY sc_numrata",
+                               strDitta, lConto, nAnnpar, strAlfpar, lNumpar, strInteg, bNonSaldate, nValuta, lNumreg, NTSCDate(strDatreg), nNumrata)
+        Return True
+    End Function
+
+    ''' <summary>
+    ''' The advances collected on the DDTs that a deferred invoice bills (its rows' origin): the due
+    ''' dates of the DDTs' collection registrations still open, or settled by the invoice's earlier
+    ''' offset strDatreg/lNumreg, with the DDT's discount (tm_abbuono).
+    ''' </summary>
+    Public Overridable Function GetScadenFromDDTsFattDiffEm(ByVal strDitta As String, ByVal strTipork As String, ByVal nAnno As Integer, ByVal strSerie As String, ByVal lNumdoc As Integer, ByRef dttOut As DataTable, ByVal strDatreg As String, ByVal lNumreg As Integer, ByVal strInteg As String, ByVal nValuta As Integer, ByVal strUsaContoFattDoc As String, ByVal bUsaContoFatt As Boolean) As Boolean
+        dttOut = OpenRecordset("SELECT s.*, d.tm_abbuono FROM testmag d " &
+                               "JOIN scaden s ON s.codditt = d.codditt AND s.sc_datreg = d.tm_datregin AND s.sc_numreg = d.tm_numrgin " &
+                               "AND s.sc_conto = CASE WHEN (@p8 <> '0' OR @p9) AND d.tm_contfatt <> 0 THEN d.tm_contfatt ELSE d.tm_conto END " &
+                               "WHERE d.codditt = @p0 AND d.tm_numrgin <> 0 AND s.sc_integr = @p5 AND s.sc_codvalu = @p6 " &
+                               "AND (s.sc_flsaldato <> 'S' OR (s.sc_dtsaldato = @p7 AND s.sc_rgsaldato = @p10)) " &
+                               "AND (d.tm_tipork, d.tm_anno, d.tm_serie, d.tm_numdoc) IN (SELECT mm_ortipo, mm_oranno, mm_orserie, mm_ornum FROM movmag " &
+                               "WHERE codditt = @p0 AND mm_tipork = @p1 AND mm_anno = @p2 AND mm_serie = @p3 AND mm_numdoc = @p4 AND mm_ortipo = 'B') " &
+                               "ORDER BY s.sc_conto, s.sc_annpar, s.sc_alfpar, s.sc_numpar, s.sc_numrata",
+                               strDitta, strTipork, nAnno, strSerie, lNumdoc, strInteg, nValuta, NTSCDate(strDatreg), strUsaContoFattDoc, bUsaContoFatt, lNumreg)
+        Return True
+    End Function
+
+    ''' <summary>The DDTs that an invoice bills (its rows' origin) and that were posted with an accrual.</summary>
+    Public Overridable Function GetDdtPerStornoAcconti(ByVal strDitta As String, ByVal strTipork As String, ByVal nAnno As Integer, ByVal strSerie As String, ByVal lNumdoc As Integer, ByRef dttOut As DataTable) As Boolean
+        dttOut = OpenRecordset("SELECT d.* FROM testmag d WHERE d.codditt = @p0 AND d.tm_flcont = 'S' AND d.tm_numregef <> 0 " &
+                               "AND (d.tm_tipork, d.tm_anno, d.tm_serie, d.tm_numdoc) IN (SELECT mm_ortipo, mm_oranno, mm_orserie, mm_ornum FROM movmag " &
+                               "WHERE codditt = @p0 AND mm_tipork = @p1 AND mm_anno = @p2 AND mm_serie = @p3 AND mm_numdoc = @p4) " &
+                               "ORDER BY d.tm_anno, d.tm_serie, d.tm_numdoc", strDitta, strTipork, nAnno, strSerie, lNumdoc)
+        Return True
+    End Function
+
+    ''' <summary>The cash counterpart of a cash register (REPCPAGA), 0 if none.</summary>
+    Public Overridable Function GetContoCassaRepcpaga(ByVal strDitta As String, ByVal strCodrepc As String) As Integer
+        Dim dttRepc As DataTable = OpenRecordset("SELECT COALESCE(MAX(rp_contocassa), 0) AS rp_contocassa FROM repcpaga WHERE codditt = @p0 AND rp_codrepc = @p1",
+                                                 strDitta, strCodrepc)
+        Return NTSCInt(dttRepc.Rows(0)("rp_contocassa"))
+    End Function
+
+    ''' <summary>
+    ''' Records an invoice on a register of figurative invoices (FATTFIG) instead of posting it, and
+    ''' marks it posted. False, with bOk False, when its figurative invoice is already printed in
+    ''' definitive.
+    ''' </summary>
+    Public Overridable Function CreaFatturaFigurativa(ByVal strDitta As String, ByVal strDatreg As String, ByVal strTregiva As String, ByVal nNumregiva As Integer, ByVal lContoiva As Integer, ByVal nCausale As Integer, ByVal lContoCf As Integer, ByRef dtrTm As DataRow, ByRef bOk As Boolean) As Boolean
+        Dim aKey() As Object = {strDitta, dtrTm("tm_tipork"), dtrTm("tm_anno"), dtrTm("tm_serie"), dtrTm("tm_numdoc")}
+        Dim dttFig As DataTable = OpenRecordset("SELECT ff_stampdef FROM fattfig WHERE codditt = @p0 AND ff_tipork = @p1 AND ff_anno = @p2 " &
+                                                "AND ff_serie = @p3 AND ff_numdoc = @p4", aKey)
+        bOk = Not (dttFig.Rows.Count > 0 AndAlso NTSCStr(dttFig.Rows(0)("ff_stampdef")) = "S")
+        If Not bOk Then Return False
+        Dim dImposta As Decimal = 0
+        For i As Integer = 1 To 8
+            dImposta += NTSCDec(dtrTm("tm_imposta_" & i.ToString))
+        Next
+        Using oConn = OpenConnection(), oTrans = oConn.BeginTransaction
+            Execute(oConn, oTrans, "DELETE FROM fattfig WHERE codditt = @p0 AND ff_tipork = @p1 AND ff_anno = @p2 AND ff_serie = @p3 AND ff_numdoc = @p4", aKey)
+            Execute(oConn, oTrans, "INSERT INTO fattfig (codditt, ff_tipork, ff_anno, ff_serie, ff_numdoc, ff_datreg, ff_tregiva, ff_nregiva, ff_conto, " &
+                    "ff_contoiva, ff_causale, ff_totdoc, ff_imposta) VALUES (@p0, @p1, @p2, @p3, @p4, @p5, @p6, @p7, @p8, @p9, @p10, @p11, @p12)",
+                    aKey.Concat({CObj(NTSCDate(strDatreg)), strTregiva, nNumregiva, lContoCf, lContoiva, nCausale, NTSCDec(dtrTm("tm_totdoc")), dImposta}).ToArray)
+            Execute(oConn, oTrans, "UPDATE testmag SET tm_flcont = 'S', tm_datregef = @p5 WHERE codditt = @p0 AND tm_tipork = @p1 AND tm_anno = @p2 " &
+                    "AND tm_serie = @p3 AND tm_numdoc = @p4", aKey.Concat({CObj(NTSCDate(strDatreg))}).ToArray)
+            oTrans.Commit()
+        End Using
+        Return True
+    End Function
+
+    ''' <summary>Marks not valid the VAT settlement of the period that holds strData (LIQIVA).</summary>
+    Public Overridable Function InvalidaLiqIVA(ByVal strDitta As String, ByVal strData As String, ByVal oTrans As Object) As Boolean
+        Execute("UPDATE liqiva SET lq_valida = 'N' WHERE codditt = @p0 AND @p1 BETWEEN lq_dtini AND lq_dtfin", strDitta, NTSCDate(strData))
+        Return True
     End Function
 
     Public Overridable Function GetDocumentiDaContabParcelle(ByVal strDitta As String, ByVal strTipork As String, ByVal strUsaContoFattDoc As String, ByVal nAnno As Integer, ByVal strDatdocDa As String, ByVal strDatdocA As String, ByVal strSerieDa As String, ByVal strSerieA As String, ByVal lNumdocDa As Integer, ByVal lNumdocA As Integer, ByVal bRielab As Boolean, ByVal nTipobf As Integer, ByRef dttDoc As DataTable) As Boolean
         Throw New NotImplementedException("GetDocumentiDaContabParcelle: issue 4, Re-posting, grouped receipts and parcels")
-    End Function
-
-    Public Overridable Function TestNewDoc(ByVal strDitta As String, ByVal lConto As Integer, ByVal bInt As Boolean, ByVal nAnnpar As Integer, ByVal strAlfpar As String, ByVal lNumpar As Integer) As Boolean
-        Throw New NotImplementedException("TestNewDoc: issue 3, Post documents")
-    End Function
-
-    Public Overridable Function GetNumregivaFromTabnuma(ByVal strDitta As String, ByVal strTiponuma As String, ByVal strSerie As String, ByVal nAnno As Integer, ByRef nNumregiva As Integer, ByRef strTregiva As String) As Boolean
-        Throw New NotImplementedException("GetNumregivaFromTabnuma: issue 3, Post documents")
-    End Function
-
-    Public Overridable Function GetTabduriTabatti(ByVal strDitta As String, ByVal strTregiva As String, ByVal nNumregiva As Integer, ByVal nAnno As Integer, ByRef dttOut As DataTable) As Boolean
-        Throw New NotImplementedException("GetTabduriTabatti: issue 3, Post documents")
-    End Function
-
-    Public Overridable Function GetSerieFromTabnuma(ByVal strDitta As String, ByVal strTregiva As String, ByVal nNumregiva As Integer, ByVal nAnno As Integer, ByRef strSerie As String) As Boolean
-        Throw New NotImplementedException("GetSerieFromTabnuma: issue 3, Post documents")
-    End Function
-
-    Public Overridable Function GetAlfproFromTabnuma(ByVal strDitta As String, ByVal strTiponuma As String, ByVal strSerie As String, ByVal nAnno As Integer) As String
-        Throw New NotImplementedException("GetAlfproFromTabnuma: issue 3, Post documents")
-    End Function
-
-    Public Overridable Function CheckCausaleSplitPaymentFromTpbf(ByVal strDitta As String, ByVal nTipobf As Integer) As Boolean
-        Throw New NotImplementedException("CheckCausaleSplitPaymentFromTpbf: issue 3, Post documents")
-    End Function
-
-    Public Overridable Function ImpostaTiposeqrid(ByVal strDitta As String, ByVal lConto As Integer, ByVal nAbi As Integer, ByVal strIdMandato As String) As String
-        Throw New NotImplementedException("ImpostaTiposeqrid: issue 3, Post documents")
-    End Function
-
-    Public Overridable Function DescrizioneScadenza(ByVal strDitta As String, ByVal nCoddest As Integer, ByVal lConto As Integer) As String
-        Throw New NotImplementedException("DescrizioneScadenza: issue 3, Post documents")
-    End Function
-
-    Public Overridable Function GetRifribaFromClibanc(ByVal strDitta As String, ByVal lConto As Integer, ByVal nAbi As Integer, ByVal nCab As Integer, ByRef dttOut As DataTable) As Boolean
-        Throw New NotImplementedException("GetRifribaFromClibanc: issue 3, Post documents")
-    End Function
-
-    Public Overridable Function GetScadenFattura(ByVal strDitta As String, ByVal lConto As Integer, ByVal nAnnpar As Integer, ByVal strAlfpar As String, ByVal lNumpar As Integer, ByVal bSoloAperte As Boolean, ByVal strInteg As String, ByVal nValuta As Integer, ByRef dttOut As DataTable, Optional ByVal strDatreg As String = "", Optional ByVal lNumreg As Integer = 0, Optional ByVal nNumrata As Integer = 0) As Boolean
-        Throw New NotImplementedException("GetScadenFattura: issue 3, Post documents")
-    End Function
-
-    Public Overridable Function GetScadenFromDDTsFattDiffEm(ByVal strDitta As String, ByVal strTipork As String, ByVal nAnno As Integer, ByVal strSerie As String, ByVal lNumdoc As Integer, ByRef dttOut As DataTable, ByVal strDatreg As String, ByVal lNumreg As Integer, ByVal strInteg As String, ByVal nValuta As Integer, ByVal strUsaContoFattDoc As String, ByVal bUsaContoFatt As Boolean) As Boolean
-        Throw New NotImplementedException("GetScadenFromDDTsFattDiffEm: issue 3, Post documents")
-    End Function
-
-    Public Overridable Function GetDdtPerStornoAcconti(ByVal strDitta As String, ByVal strTipork As String, ByVal nAnno As Integer, ByVal strSerie As String, ByVal lNumdoc As Integer, ByRef dttOut As DataTable) As Boolean
-        Throw New NotImplementedException("GetDdtPerStornoAcconti: issue 3, Post documents")
-    End Function
-
-    Public Overridable Function GetDettaglioControp(ByVal strDitta As String, ByVal strTipork As String, ByVal nAnno As Integer, ByVal strSerie As String, ByVal lNumdoc As Integer, ByRef dttOut As DataTable, ByVal bGestDatecomp As Boolean) As Boolean
-        Throw New NotImplementedException("GetDettaglioControp: issue 3, Post documents")
-    End Function
-
-    Public Overridable Function GetDettaglioContropRagg(ByVal strDitta As String, ByVal nDtttm As Integer, ByRef dttTmOrig As DataTable, ByRef dttOut As DataTable) As Boolean
-        Throw New NotImplementedException("GetDettaglioContropRagg: issue 3, Post documents")
-    End Function
-
-    Public Overridable Function AggSottocontiIvaInded(ByVal strDitta As String, ByRef dttControp As DataTable) As Boolean
-        Throw New NotImplementedException("AggSottocontiIvaInded: issue 3, Post documents")
-    End Function
-
-    Public Overridable Function GetContoCassaRepcpaga(ByVal strDitta As String, ByVal strCodrepc As String) As Integer
-        Throw New NotImplementedException("GetContoCassaRepcpaga: issue 3, Post documents")
-    End Function
-
-    Public Overridable Function CreaFatturaFigurativa(ByVal strDitta As String, ByVal strDatreg As String, ByVal strTregiva As String, ByVal nNumregiva As Integer, ByVal lContoiva As Integer, ByVal nCausale As Integer, ByVal lContoCf As Integer, ByRef dtrTm As DataRow, ByRef bOk As Boolean) As Boolean
-        Throw New NotImplementedException("CreaFatturaFigurativa: issue 3, Post documents")
-    End Function
-
-    Public Overridable Function InvalidaLiqIVA(ByVal strDitta As String, ByVal strData As String, ByVal oTrans As Object) As Boolean
-        Throw New NotImplementedException("InvalidaLiqIVA: issue 3, Post documents")
-    End Function
-
-    Public Overridable Function GetContoPerWripn(ByVal strDitta As String, ByVal lConto As Integer, ByRef dttOut As DataTable) As Boolean
-        Throw New NotImplementedException("GetContoPerWripn: issue 3, Post documents")
-    End Function
-
-    Public Overridable Function EsisteBudget(ByVal strDitta As String, ByVal strTipo As String, ByVal lConto As Integer, ByVal nCena As Integer, ByVal strFami As String, ByVal nComm As Integer, ByVal strSubc As String, ByVal nEscomp As Integer, ByRef bTestBudget As Boolean) As Boolean
-        Throw New NotImplementedException("EsisteBudget: issue 3, Post documents")
-    End Function
-
-    Public Overridable Function GetScadenNumMaxRata(ByVal strDitta As String, ByVal lConto As Integer, ByVal nAnnpar As Integer, ByVal strAlfpar As String, ByVal lNumpar As Integer, ByVal strInteg As String) As Integer
-        Throw New NotImplementedException("GetScadenNumMaxRata: issue 3, Post documents")
-    End Function
-
-    Public Overridable Function GetMaxCodivaMovmag(ByVal strDitta As String, ByVal strTipork As String, ByVal nAnno As Integer, ByVal strSerie As String, ByVal lNumdoc As Integer) As Integer
-        Throw New NotImplementedException("GetMaxCodivaMovmag: issue 3, Post documents")
-    End Function
-
-    Public Overridable Function GetAccontiPerDifferenzeDiCambio(ByVal strDitta As String, ByVal strTipork As String, ByVal nAnno As Integer, ByVal strSerie As String, ByVal lNumdoc As Integer, ByRef dttOut As DataTable) As Boolean
-        Throw New NotImplementedException("GetAccontiPerDifferenzeDiCambio: issue 3, Post documents")
-    End Function
-
-    Public Overridable Function GetPrinotFromPartita(ByVal strDitta As String, ByVal lConto As Integer, ByVal nAnnpar As Integer, ByVal strAlfpar As String, ByVal lNumpar As Integer, ByRef dsOut As DataSet) As Boolean
-        Throw New NotImplementedException("GetPrinotFromPartita: issue 3, Post documents")
-    End Function
-
-    Public Overridable Function RitornaAcFlciDitt(ByVal strDitta As String, ByVal lConto As Integer) As String
-        Throw New NotImplementedException("RitornaAcFlciDitt: issue 3, Post documents")
-    End Function
-
-    Public Overridable Function GetFirstAnalinkFromContoCG(ByVal strDitta As String, ByVal lConto As Integer) As Integer
-        Throw New NotImplementedException("GetFirstAnalinkFromContoCG: issue 3, Post documents")
-    End Function
-
-    Public Overridable Function GetContoCaDaContoCGFromTabcove(ByVal strDitta As String, ByVal lConto As Integer) As Integer
-        Throw New NotImplementedException("GetContoCaDaContoCGFromTabcove: issue 3, Post documents")
-    End Function
-
-    Public Overridable Function GetMovmagCA2(ByVal strDitta As String, ByVal strTipork As String, ByVal nAnno As Integer, ByVal strSerie As String, ByVal lNumdoc As Integer, ByVal nCodcove As Integer, ByVal strDtIniz As String, ByVal strDtFin As String, ByRef dttOut As DataTable, ByVal strRaggr As String, ByVal nDtttm As Integer, ByRef dttTmOrig As DataTable, ByVal bRaggruppaCorr As Boolean) As Boolean
-        Throw New NotImplementedException("GetMovmagCA2: issue 3, Post documents")
     End Function
 
     Public Overridable Function TestrielabAndRielab(ByVal strDitta As String, ByRef dtrTm As DataRow, ByVal lConto As Integer, ByVal strScaden As String, ByVal nAnnpar As Integer, ByVal strAlfpar As String, ByVal lNumpar As Integer, ByVal bInt As Boolean, ByVal bGestStanziamenti As Boolean, ByRef lContoOld As Integer, ByRef nAnnparOld As Integer, ByRef strAlfparOld As String, ByRef lNumparOld As Integer, ByRef strErr As String, ByVal bContIncDDT As Boolean, ByVal bGiroEffettiNoChisCli As Boolean, ByVal bProfes As Boolean) As Integer
@@ -179,7 +262,8 @@ Partial Public Class CLDVEPNFA
     End Function
 
     ''' <summary>Saves in one transaction what a document produced: journal, VAT, due-date and analytic rows,
-    ''' the document's posting marks and the protocol numbering it took.</summary>
+    ''' the reversal of the accruals of the DDTs it bills, the document's posting marks and the
+    ''' numbering it took. On an error nothing is saved and the error is in strErr.</summary>
     Public Overridable Function CreaRegistrazione(ByVal strDitta As String, ByRef dttPN As DataTable, ByRef dttMO As DataTable, ByRef dttSC As DataTable,
                                                   ByRef dttCA As DataTable, ByVal strDatreg As String, ByRef dtrTm As DataRow, ByVal strInteg As String,
                                                   ByVal strDatregEf As String, ByVal lNumregEf As Integer, ByVal strDatregIn As String, ByVal lNumregIn As Integer,
@@ -194,7 +278,110 @@ Partial Public Class CLDVEPNFA
                                                   ByVal bGiroEffettiNoChisCli As Boolean, ByVal lConEff As Integer, ByVal bModuloCollegaMgDi As Boolean,
                                                   ByVal bCollega_MG_DI As Boolean, ByRef dsCove As DataSet, ByVal nAggControp As Integer,
                                                   ByVal bRevChargeNumdocDaPartita As Boolean) As Boolean
-        Throw New NotImplementedException("CreaRegistrazione: issue 3, Post documents")
+        Dim strTipork As String = NTSCStr(dtrTm("tm_tipork"))
+        strErr = ""
+        Using oConn = OpenConnection(), oTrans = oConn.BeginTransaction
+            Try
+                InserisciRighe(oConn, oTrans, "prinot", dttPN, strDitta)
+                InserisciRighe(oConn, oTrans, "moviva", dttMO, strDitta)
+                InserisciRighe(oConn, oTrans, "priana", dttCA, strDitta)
+                If bCa2 Then InserisciRighe(oConn, oTrans, "priana2", dttCA2, strDitta)
+                SalvaScadenze(oConn, oTrans, dttSC, strDitta)
+
+                ' The reversal of the accruals that the billed DDTs posted: their journal rows again,
+                ' debit and credit swapped, in the registration lNumregStanziamenti.
+                If bGestStanziamenti And bStornoStanz Then
+                    Dim dttDdt As New DataTable
+                    GetDdtPerStornoAcconti(strDitta, strTipork, NTSCInt(dtrTm("tm_anno")), NTSCStr(dtrTm("tm_serie")), NTSCInt(dtrTm("tm_numdoc")), dttDdt)
+                    Dim dttStorno As DataTable = OpenRecordset(oConn, oTrans, "SELECT * FROM prinot WHERE false")
+                    For Each dtrDdt As DataRow In dttDdt.Rows
+                        For Each dtrPn As DataRow In OpenRecordset(oConn, oTrans, "SELECT * FROM prinot WHERE codditt = @p0 AND pn_datreg = @p1 " &
+                                                                   "AND pn_numreg = @p2 ORDER BY pn_riga", strDitta, dtrDdt("tm_datregef"), dtrDdt("tm_numregef")).Rows
+                            dttStorno.ImportRow(dtrPn)
+                            With dttStorno.Rows(dttStorno.Rows.Count - 1)
+                                .Item("pn_datreg") = NTSCDate(strDatreg)
+                                .Item("pn_numreg") = lNumregStanziamenti
+                                .Item("pn_riga") = dttStorno.Rows.Count
+                                .Item("pn_causale") = nCauststanz
+                                .Item("pn_descauc") = strStornoStanz
+                                .Item("pn_darave") = If(NTSCStr(dtrPn("pn_darave")) = "D", "A", "D")
+                                .Item("pn_dare") = dtrPn("pn_avere")
+                                .Item("pn_avere") = dtrPn("pn_dare")
+                                .Item("pn_dareval") = dtrPn("pn_avereval")
+                                .Item("pn_avereval") = dtrPn("pn_dareval")
+                            End With
+                        Next
+                    Next
+                    InserisciRighe(oConn, oTrans, "prinot", dttStorno, strDitta)
+                End If
+
+                ' The document's posting marks.
+                Execute(oConn, oTrans, "UPDATE testmag SET tm_flcont = @p5, tm_datregef = @p6, tm_numregef = @p7, tm_datregin = @p8, tm_numrgin = @p9, " &
+                        "tm_datregom = @p10, tm_numregom = @p11, tm_numprot = @p12, tm_alfpro = @p13, tm_nregiva = @p14, tm_numdoc2 = @p15, " &
+                        "tm_numpro2 = @p16, tm_ultagg = @p17 WHERE codditt = @p0 AND tm_tipork = @p1 AND tm_anno = @p2 AND tm_serie = @p3 AND tm_numdoc = @p4",
+                        strDitta, strTipork, dtrTm("tm_anno"), dtrTm("tm_serie"), dtrTm("tm_numdoc"), dtrTm("tm_flcont"), dtrTm("tm_datregef"),
+                        dtrTm("tm_numregef"), dtrTm("tm_datregin"), dtrTm("tm_numrgin"), dtrTm("tm_datregom"), dtrTm("tm_numregom"), dtrTm("tm_numprot"),
+                        dtrTm("tm_alfpro"), dtrTm("tm_nregiva"), dtrTm("tm_numdoc2"), dtrTm("tm_numpro2"), dtrTm("tm_ultagg"))
+
+                ' The protocols taken on the VAT registers and, for a self-invoice, its number.
+                If bAggProt Then AggNuma(strDitta, "P", strKeyProt, NTSCDate(strDatreg).Year, lNumprotNuma, True, True, strErr, oTrans)
+                If strErr = "" And bAggProt2 Then AggNuma(strDitta, "P", strKeyProt2, nAnnoDoc, lNumprotNuma2, True, True, strErr, oTrans)
+                If strErr = "" And (strTipork = "K" Or strTipork = "L" Or strTipork = "J" Or strTipork = "(") And
+                   (NTSCInt(dtrTm("tm_codntra")) <> 0 Or strFattRevCharge <> "N") And lNumdoc <> 0 Then
+                    AggNuma(strDitta, strTipoNumdoc, strAlfdoc, nAnnoDoc, lNumdoc, True, True, strErr, oTrans)
+                End If
+                If strErr <> "" Then Throw New Exception(strErr)
+                oTrans.Commit()
+                Return True
+            Catch ex As Exception
+                oTrans.Rollback()
+                strErr = "Registrazione del |" & strDatreg & "| del documento |" & strTipork & " " & NTSCStr(dtrTm("tm_anno")) & "/" &
+                         NTSCStr(dtrTm("tm_serie")) & "/" & NTSCStr(dtrTm("tm_numdoc")) & "| non salvata: " & ex.Message
+                Return False
+            End Try
+        End Using
     End Function
+
+    ''' <summary>Inserts the rows of a table, each with the values it holds (the others take their default).</summary>
+    Private Sub InserisciRighe(ByVal oConn As Npgsql.NpgsqlConnection, ByVal oTrans As Npgsql.NpgsqlTransaction, ByVal strTabella As String,
+                               ByVal dttRighe As DataTable, ByVal strDitta As String)
+        For Each dtrRiga As DataRow In dttRighe.Rows
+            If dtrRiga.RowState = DataRowState.Deleted Then Continue For
+            Dim lCols As New List(Of String) From {"codditt"}
+            Dim lValues As New List(Of Object) From {strDitta}
+            For Each dtcCol As DataColumn In dttRighe.Columns
+                If dtcCol.ColumnName.ToLower <> "codditt" AndAlso Not IsDBNull(dtrRiga(dtcCol)) Then
+                    lCols.Add(dtcCol.ColumnName.ToLower)
+                    lValues.Add(dtrRiga(dtcCol))
+                End If
+            Next
+            Execute(oConn, oTrans, "INSERT INTO " & strTabella & " (" & String.Join(", ", lCols) & ") VALUES (" &
+                    String.Join(", ", lCols.Select(Function(s, i) "@p" & i.ToString)) & ")", lValues.ToArray)
+        Next
+    End Sub
+
+    ''' <summary>Saves the due dates: new rows inserted, changed rows updated, removed rows deleted, by key.</summary>
+    Private Sub SalvaScadenze(ByVal oConn As Npgsql.NpgsqlConnection, ByVal oTrans As Npgsql.NpgsqlTransaction, ByVal dttSC As DataTable,
+                              ByVal strDitta As String)
+        Dim aKey() As String = {"sc_conto", "sc_annpar", "sc_alfpar", "sc_numpar", "sc_integr", "sc_numrata"}
+        Dim strWhere As String = " WHERE codditt = @p0" & String.Join("", aKey.Select(Function(s, i) " AND " & s & " = @p" & (i + 1).ToString))
+        For Each dtrSc As DataRow In dttSC.Rows
+            Select Case dtrSc.RowState
+                Case DataRowState.Added
+                    Dim dttNew As DataTable = dttSC.Clone
+                    dttNew.ImportRow(dtrSc)
+                    InserisciRighe(oConn, oTrans, "scaden", dttNew, strDitta)
+                Case DataRowState.Modified, DataRowState.Deleted
+                    Dim lValues As New List(Of Object) From {strDitta}
+                    lValues.AddRange(aKey.Select(Function(s) dtrSc(s, DataRowVersion.Original)))
+                    Execute(oConn, oTrans, "DELETE FROM scaden" & strWhere, lValues.ToArray)
+                    If dtrSc.RowState = DataRowState.Modified Then
+                        Dim dttNew As DataTable = dttSC.Clone
+                        dttNew.ImportRow(dtrSc)
+                        InserisciRighe(oConn, oTrans, "scaden", dttNew, strDitta)
+                    End If
+            End Select
+        Next
+    End Sub
 
 End Class

@@ -100,21 +100,108 @@ Partial Public Class CLEVEPNFA
         bAggProvvig = (ModuliDittaDitt(strDittaCorrente) And 8) <> 0
         bGenEffetti = bModuliAcquistati
 
+        ' The company's registry: professional firm, CEAS, dates of the last journal print, analytic
+        ' update and VAT settlement.
         Dim dttAnaz As DataTable = oCldPnfa.GetTabella(strDittaCorrente, "TABANAZ")
-        bProfes = dttAnaz.Rows.Count > 0 AndAlso NTSCStr(dttAnaz.Rows(0)("tb_azprofes")) = "S"
+        If dttAnaz.Rows.Count > 0 Then
+            With dttAnaz.Rows(0)
+                bProfes = NTSCStr(.Item("tb_azprofes")) = "S"
+                bCeas = NTSCStr(.Item("tb_azceas")) = "S"
+                strDtullg = NTSCDate(.Item("tb_azdtullg")).ToShortDateString
+                strDtulaca = NTSCDate(.Item("tb_azdtulaca")).ToShortDateString
+                strDtulliqi = NTSCDate(.Item("tb_azdtulliqi")).ToShortDateString
+            End With
+        End If
+        bGiroEffettiNoChisCli = Not oCldPnfa.DittaConEmissioneEffettiChiusuraCliente(strDittaCorrente)
+
+        ' The options of the posting program.
+        bAlfproRicFromTabnuma = OpzioneSiNo("AlfproRicFromTabnuma")
+        bCaDcRaggruppaCorr = OpzioneSiNo("CaDcRaggruppaCorr")
+        bCollega_MG_DI = OpzioneSiNo("Collega_MG_DI")
+        bDocIntraNumreg2DaTabnuma = OpzioneSiNo("DocIntraNumreg2DaTabnuma")
+        bGestDatecomp = OpzioneSiNo("GestDatecomp")
+        bGestPVR = OpzioneSiNo("GestPVR")
+        bGestStanziamenti = OpzioneSiNo("GestStanziamenti")
+        bGirocontoIvaIndedRipartito = OpzioneSiNo("GirocontoIvaIndedRipartito")
+        bRegIvaContropRiga1 = OpzioneSiNo("RegIvaContropRiga1")
+        bRevChargeNumdocDaPartita = OpzioneSiNo("RevChargeNumdocDaPartita")
+        bRidCodClieDebTurnoDest = OpzioneSiNo("RidCodClieDebTurnoDest")
+        bRiferimFattureinCG = OpzioneSiNo("RiferimFattureinCG")
+        bTestBudget = OpzioneSiNo("TestBudget")
+        bUsaAggContropAnagra = OpzioneSiNo("UsaAggContropAnagra")
+        bUsaContoFatt = OpzioneSiNo("UsaContoFatt")
+        bUsaNumdocPerNumpar = OpzioneSiNo("UsaNumdocPerNumpar")
+        strUsaContoFattDoc = oCldPnfa.GetSettingBus("BSVEPNFA", "OPZIONI", ".", "UsaContoFattDoc", "0", " ", "0")
+        strDataPlafondProposta = oCldPnfa.GetSettingBus("BSVEPNFA", "OPZIONI", ".", "DataPlafondProposta", "R", " ", "R")
+        strNaturaOperazDaCodiva = oCldPnfa.GetSettingBus("BSVEPNFA", "OPZIONI", ".", "NaturaOperazDaCodiva", "", " ", "")
+        strOldgesived = oCldPnfa.GetSettingBus("BSVEPNFA", "OPZIONI", ".", "Oldgesived", "N", " ", "N")
+        strOpz19 = oCldPnfa.GetSettingBus("BSVEPNFA", "OPZIONI", ".", "Opz19", "N", " ", "N")
+        strRiferimInDescr = oCldPnfa.GetSettingBus("BSVEPNFA", "OPZIONI", ".", "RiferimInDescr", ",", " ", ",")
 
         dsCove = New DataSet
         dsCove.Tables.Add(oCldPnfa.GetTabella(strDittaCorrente, "TABCOVE"))
         dsTabciva = New DataSet
         dsTabciva.Tables.Add(oCldPnfa.GetTabella(strDittaCorrente, "TABCIVA"))
+        ' The settings and analytic accounts of the dual analytic accounting.
+        oCldPnfa.ValCodiceDb("1", strDittaCorrente, "TABPECX", "N", "", dttPecx)
+        dttAnagcaPecx = oCldPnfa.GetTabella(strDittaCorrente, "ANAGCA")
     End Sub
 
+    ''' <summary>A yes/no option of the posting program (BSVEPNFA), off by default.</summary>
+    Private Function OpzioneSiNo(ByVal strOpzione As String) As Boolean
+        Return CBool(oCldPnfa.GetSettingBus("BSVEPNFA", "OPZIONI", ".", strOpzione, "0", " ", "0"))
+    End Function
+
+    ''' <summary>
+    ''' Posts the documents of every type in strTiporks with the parameters set by the caller (the
+    ''' posting screen, grouped receipts, parcels, or ElaboraSingoloDoc). Returns True when every
+    ''' type went through.
+    ''' </summary>
     Public Overridable Function Elabora() As Boolean
-        Throw New NotImplementedException("Elabora: issue 3, Post documents")
+        Dim bOk As Boolean = True
+        Try
+            ' What the run reads once: the company's data, the settings of the accounting year and
+            ' the posting settings, then the working tables with the columns of their tables.
+            LeggiDatiDitta()
+            Dim dttEsco As New DataTable
+            If Not oCldPnfa.ValCodiceDb(nEscomp.ToString, strDittaCorrente, "TABESCO", "N", "", dttEsco) Then
+                LogWrite(oApp.Tr(Me, 0, "Esercizio contabile |" & nEscomp & "| inesistente." & vbCrLf & "Elaborazione non possibile."), True)
+                Return False
+            End If
+            strDtineser = NTSCDate(dttEsco.Rows(0)("tb_dtineser")).ToShortDateString
+            strDtfieser = NTSCDate(dttEsco.Rows(0)("tb_dtfieser")).ToShortDateString
+            If Not LeggiTabpevePeacPecgConto(0, "") Then Return False
+            lContoIVASplitPayment = oCldPnfa.TrovaContoDaContrEConto(strDittaCorrente, NTSCInt(dttPecg.Rows(0)("tb_contrivasplit")),
+                                                                     NTSCInt(dttPecg.Rows(0)("tb_conivasplit")))
+
+            dttPN = oCldPnfa.GetStrutturaTabella("PRINOT")
+            dttMO = oCldPnfa.GetStrutturaTabella("MOVIVA")
+            dttSC = oCldPnfa.GetStrutturaTabella("SCADEN")
+            dttCA = oCldPnfa.GetStrutturaTabella("PRIANA")
+            dttCA2 = oCldPnfa.GetStrutturaTabella("PRIANA2")
+            dttControp = New DataTable
+            For Each strCol As String In {"lControp", "dImporto", "dImpVal", "dIvaInded", "dIvaIndedVal"}
+                dttControp.Columns.Add(strCol, If(strCol = "lControp", GetType(Integer), GetType(Decimal)))
+            Next
+            For Each strCol As String In {"strDtIniz", "strDtFin", "strDtInizOrig", "strDtFinOrig"}
+                dttControp.Columns.Add(strCol, GetType(String))
+            Next
+            dttControp.Columns.Add("lContoIvaInded", GetType(Integer))
+            dttControp.Columns.Add("strIvaInded", GetType(String))
+
+            For Each chTipork As Char In strTiporks
+                If Not ElaboraTipo(chTipork.ToString) Then bOk = False
+            Next
+            Return bOk
+        Catch ex As Exception
+            If GestErrorCallThrow() Then Throw New NTSException(GestError(ex, Me, "", oApp.InfoError, "", False))
+            ThrowRemoteEvent(New NTSEventArgs("", GestError(ex, Me, "", oApp.InfoError, "", False)))
+            Return False
+        End Try
     End Function
 
     Public Overridable Function TestPrecontrolliNotule() As Boolean
-        Throw New NotImplementedException("TestPrecontrolliNotule: issue 3, Post documents")
+        Throw New NotImplementedException("TestPrecontrolliNotule: issue 4, Re-posting, grouped receipts and parcels")
     End Function
 
     Public Overridable Function WriPriana(ByRef dtrTm As DataRow, ByVal lConto As Integer, ByVal strDarave As String, ByVal dImporto As Decimal,

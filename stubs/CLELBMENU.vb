@@ -16,13 +16,71 @@ Public Class CLELBMENU
         Public dImpscaval() As Decimal = New Decimal(60) {}
     End Class
 
+    ''' <summary>
+    ''' The instalments of payment code nCodpaga (TABPAGA of company strDitta) counted from strDatrif, from
+    ''' index 1: due dates in strDatsca() (tb_ggprima days, then tb_ggrate days apart, moved to the end of the
+    ''' month when tb_fimese is "S"), the payment type tb_tippaga in nTippaga(), and the split of dTotfat
+    ''' (dImpsca) and of dTotfatval (dImpscaval, rounded to the decimals of nValuta). The expenses, and the VAT
+    ''' when tb_ivaprima is "S", go on the first instalment, the rest is split evenly and the rounding
+    ''' remainder goes on the last. Returns the number of instalments, or 0 with strErr for an unknown code.
+    ''' </summary>
     Public Overridable Function CalcolaScad(ByVal strDitta As String, ByVal nCodpaga As Integer, ByVal strDatrif As String,
                                             ByVal dTotfat As Decimal, ByVal dTotfatval As Decimal, ByVal dIva As Decimal,
                                             ByVal dIvaval As Decimal, ByVal dSpese As Decimal, ByVal dSpeseval As Decimal,
                                             ByRef strDatsca() As String, ByRef dImpsca() As Decimal, ByRef dImpscaval() As Decimal,
                                             ByRef nTippaga() As Integer, ByRef strErr As String, ByVal nValuta As Integer,
                                             ByVal lConto As Integer) As Integer
-        Throw New NotImplementedException("CalcolaScad: issue 3, Post documents")
+        Dim oCld As New CLD__BASE With {.strDittaCorrente = strDitta}
+        Dim dttPaga As DataTable = New DataTable
+        Dim nRate As Integer
+        Dim nDec As Integer
+        Dim nDecval As Integer
+        Dim dtDatsca As Date
+        Dim dPrima As Decimal
+        Dim dPrimaval As Decimal
+        Dim dSomma As Decimal = 0
+        Dim dSommaval As Decimal = 0
+        Dim nI As Integer
+
+        strErr = ""
+        If Not oCld.ValCodiceDb(nCodpaga.ToString, strDitta, "TABPAGA", "N", "", dttPaga) Then
+            strErr = "Codice pagamento |" & nCodpaga.ToString & "| inesistente"
+            Return 0
+        End If
+        nRate = NTSCInt(dttPaga.Rows(0).Item("tb_numrate"))
+        nDec = oCld.TrovaNdec(0)
+        nDecval = oCld.TrovaNdec(nValuta)
+
+        'Spese, e iva se va sulla prima rata, solo sulla prima rata
+        dPrima = dSpese
+        dPrimaval = dSpeseval
+        If NTSCStr(dttPaga.Rows(0).Item("tb_ivaprima")) = "S" Then
+            dPrima += dIva
+            dPrimaval += dIvaval
+        End If
+
+        For nI = 1 To nRate
+            dtDatsca = NTSCDate(strDatrif).AddDays(NTSCInt(dttPaga.Rows(0).Item("tb_ggprima")) + (nI - 1) * NTSCInt(dttPaga.Rows(0).Item("tb_ggrate")))
+            If NTSCStr(dttPaga.Rows(0).Item("tb_fimese")) = "S" Then
+                dtDatsca = New Date(dtDatsca.Year, dtDatsca.Month, Date.DaysInMonth(dtDatsca.Year, dtDatsca.Month))
+            End If
+            strDatsca(nI) = dtDatsca.ToShortDateString
+            nTippaga(nI) = NTSCInt(dttPaga.Rows(0).Item("tb_tippaga"))
+            dImpsca(nI) = ArrDbl((dTotfat - dPrima) / nRate, nDec)
+            dImpscaval(nI) = ArrDbl((dTotfatval - dPrimaval) / nRate, nDecval)
+            If nI = 1 Then
+                dImpsca(nI) += dPrima
+                dImpscaval(nI) += dPrimaval
+            End If
+            'Il resto degli arrotondamenti va sull'ultima rata
+            If nI = nRate Then
+                dImpsca(nI) = dTotfat - dSomma
+                dImpscaval(nI) = dTotfatval - dSommaval
+            End If
+            dSomma += dImpsca(nI)
+            dSommaval += dImpscaval(nI)
+        Next
+        Return nRate
     End Function
 
 End Class

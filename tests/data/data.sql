@@ -39,3 +39,27 @@ INSERT INTO tabpecg (codditt, tb_codpecg, tb_contreff, tb_conclrb)
 -- Cash register NEGOZIO: payment 1 goes on counterpart 12.
 INSERT INTO repcpaga (codditt, rp_codrepc, rp_codpaga, rp_controp, rp_contocassa)
   VALUES ('PROVA', 'NEGOZIO', 1, 12, 12);
+
+-- Accounting year 2026, causes, document types, VAT codes, numbering and VAT register.
+INSERT INTO tabesco (codditt, tb_codesco, tb_dtineser, tb_dtfieser) VALUES ('PROVA', 2026, '2026-01-01', '2026-12-31');
+INSERT INTO tabcauc (codditt, tb_codcauc, tb_descauc, tb_tipreg, tb_numregi) VALUES
+  ('PROVA', 10, 'Emissione fattura', 'V', 1),
+  ('PROVA', 11, 'Incasso fattura', ' ', 0),
+  ('PROVA', 12, 'Nota di accredito emessa', 'V', 1),
+  ('PROVA', 13, 'Storno omaggi', ' ', 0);
+UPDATE tabpeve SET tb_cauemft = 10, tb_cauinc = 11, tb_caunoac = 12, tb_caustom = 13 WHERE codditt = 'PROVA';
+UPDATE tabpeac SET tb_caurcft = 10, tb_caupag = 11 WHERE codditt = 'PROVA';
+INSERT INTO tabtpbf (codditt, tb_codtpbf, tb_prestserv) VALUES ('PROVA', 1, 'N');
+INSERT INTO tabciva (codditt, tb_codciva, tb_aliq) VALUES ('PROVA', 22, 22);
+INSERT INTO tabnuma (codditt, tb_numtipo, tb_numserie, tb_numcodl, tb_numprog, tb_numtregiva, tb_numnregiva) VALUES
+  ('PROVA', 'A', ' ', 2026, 10, 'V', 1);
+INSERT INTO tabduri (codditt, tb_tregiva, tb_nregiva, tb_anno, tb_tipoprot) VALUES ('PROVA', 'V', 1, 2026, '1');
+
+-- Documents of 2026 to post: invoice A 1 (1002, three instalments), invoice A 2 (1001, cash,
+-- collected), deferred invoice D 3 (1002, bank transfer, 100 collected), purchase invoice L 1.
+INSERT INTO testmag (codditt, tm_tipork, tm_anno, tm_serie, tm_numdoc, tm_tipobf, tm_conto, tm_datdoc, tm_codpaga,
+  tm_totdoc, tm_pagato, tm_codiva_1, tm_imponib_1, tm_imposta_1, tm_ccontr_1, tm_impcont_1, tm_dtcomiva, tm_flcont) VALUES
+  ('PROVA', 'A', 2026, ' ', 1, 1, 1002, '2026-01-15', 2, 1220, 0, 22, 1000, 220, 1, 1000, '2026-01-15', 'N'),
+  ('PROVA', 'A', 2026, ' ', 2, 1, 1001, '2026-01-20', 1, 122, 122, 22, 100, 22, 1, 100, '2026-01-20', 'N'),
+  ('PROVA', 'D', 2026, ' ', 3, 1, 1002, '2026-01-31', 3, 610, 100, 22, 500, 110, 1, 500, '2026-01-31', 'N'),
+  ('PROVA', 'L', 2026, ' ', 1, 1, 2001, '2026-01-31', 3, 244, 0, 22, 200, 44, 1, 200, '2026-01-31', 'N');
