@@ -1146,3 +1146,16 @@ CREATE TABLE liqiva (
     lq_valida varchar(1) NOT NULL DEFAULT 'S',
     PRIMARY KEY (codditt, lq_dtini)
 );
+
+-- Cash movements of a register, with the registration each was posted with (none: 0).
+CREATE TABLE movcassa (
+    codditt varchar(12) NOT NULL,
+    mv_codrepc varchar(20) NOT NULL,
+    mv_datmov timestamp NOT NULL,
+    mv_progr integer NOT NULL,
+    mv_importo numeric(18,6) NOT NULL DEFAULT 0,
+    mv_descr varchar NOT NULL DEFAULT ' ',
+    mv_datreg timestamp NULL,
+    mv_numreg integer NOT NULL DEFAULT 0,
+    PRIMARY KEY (codditt, mv_codrepc, mv_datmov, mv_progr)
+);

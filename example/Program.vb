@@ -13,6 +13,7 @@ Module Program
         Console.WriteLine("  post TYPES YEAR FROM-DATE TO-DATE [--serie FROM TO] [--numero FROM TO] [--tipobf N]")
         Console.WriteLine("       [--incassi] [--datreg DATE] [--deroga-iva DATE] [--escomp YEAR]")
         Console.WriteLine("  post-one TYPE YEAR SERIES NUMBER DATE ACCOUNTING-YEAR")
+        Console.WriteLine("  delete-cash FROM-DATE TO-DATE")
     End Sub
 
     ''' <summary>Removes an option and its nValues values from the arguments; Nothing when it is absent.</summary>
@@ -104,6 +105,10 @@ Module Program
             Case "account" : oResult = oCle.DeterminaConto(CInt(lArgs(1)), CInt(lArgs(2)), lArgs(3), CInt(lArgs(4)), lArgs(5))
             Case "discount-account" : oResult = oCle.TrovaContoAbbuono(CInt(lArgs(1)), lArgs(2))
             Case "post" : oResult = Post(oCle, lArgs)
+            Case "delete-cash"
+                oCle.strDatdocDa = lArgs(1)
+                oCle.strDatdocA = lArgs(2)
+                oResult = oCle.EliminaRegistrazioniMovimentiCassa()
             Case "post-one" : oResult = oCle.ElaboraSingoloDoc("BNVEPNFA", lArgs(1), CInt(lArgs(2)), lArgs(3), CInt(lArgs(4)), lArgs(5), CInt(lArgs(6)), False)
             Case Else
                 Usage()

@@ -245,16 +245,36 @@ Partial Public Class CLDVEPNFA
         Throw New NotImplementedException("GetRegPrinot: issue 4, Re-posting, grouped receipts and parcels")
     End Function
 
+    ''' <summary>The cash closings (CHIUCASSA) whose closing date falls in the range.</summary>
     Public Overridable Function TrovaChiusureDiCassa(ByVal strDitta As String, ByVal strDatDa As String, ByVal strDatA As String) As DataTable
-        Throw New NotImplementedException("TrovaChiusureDiCassa: issue 5, Delete the postings of cash movements")
+        Return OpenRecordset("SELECT * FROM chiucassa WHERE codditt = @p0 AND mc_datchiusura BETWEEN @p1 AND @p2 ORDER BY mc_datchiusura, mc_codrepc",
+                             strDitta, NTSCDate(strDatDa), NTSCDate(strDatA))
     End Function
 
-    Public Overridable Function TrovaMovimentiDiCassa(ByVal dtrChiusura As DataRow, ByVal bFiller As Boolean) As DataTable
-        Throw New NotImplementedException("TrovaMovimentiDiCassa: issue 5, Delete the postings of cash movements")
+    ''' <summary>The cash movements (MOVCASSA) of the register of a closing in its period; only those
+    ''' posted when bSoloRegistrati.</summary>
+    Public Overridable Function TrovaMovimentiDiCassa(ByVal dtrChiusura As DataRow, ByVal bSoloRegistrati As Boolean) As DataTable
+        Return OpenRecordset("SELECT * FROM movcassa WHERE codditt = @p0 AND mv_codrepc = @p1 AND mv_datmov BETWEEN @p2 AND @p3 " &
+                             "AND (NOT @p4 OR mv_numreg <> 0) ORDER BY mv_datmov, mv_progr",
+                             dtrChiusura("codditt"), dtrChiusura("mc_codrepc"), dtrChiusura("mc_datapertura"), dtrChiusura("mc_datchiusura"),
+                             bSoloRegistrati)
     End Function
 
+    ''' <summary>Deletes, in one transaction, the journal, VAT and due-date rows of the registrations the
+    ''' cash movements were posted with, and clears the movements' link to them.</summary>
     Public Overridable Function EliminaRegistrazioniMovimentiCassa(ByVal strDitta As String, ByVal dttMovimenti As DataTable) As Boolean
-        Throw New NotImplementedException("EliminaRegistrazioniMovimentiCassa: issue 5, Delete the postings of cash movements")
+        Using oConn = OpenConnection(), oTrans = oConn.BeginTransaction
+            For Each dtrMov As DataRow In dttMovimenti.Rows
+                If NTSCInt(dtrMov("mv_numreg")) = 0 Then Continue For
+                Dim aReg() As Object = {strDitta, dtrMov("mv_datreg"), dtrMov("mv_numreg")}
+                Execute(oConn, oTrans, "DELETE FROM prinot WHERE codditt = @p0 AND pn_datreg = @p1 AND pn_numreg = @p2", aReg)
+                Execute(oConn, oTrans, "DELETE FROM moviva WHERE codditt = @p0 AND mi_datreg = @p1 AND mi_numreg = @p2", aReg)
+                Execute(oConn, oTrans, "DELETE FROM scaden WHERE codditt = @p0 AND sc_datreg = @p1 AND sc_numreg = @p2", aReg)
+                Execute(oConn, oTrans, "UPDATE movcassa SET mv_datreg = NULL, mv_numreg = 0 WHERE codditt = @p0 AND mv_datreg = @p1 AND mv_numreg = @p2", aReg)
+            Next
+            oTrans.Commit()
+        End Using
+        Return True
     End Function
 
     Public Overridable Function GetProvvigDoc(ByVal strDitta As String, ByVal strTipork As String, ByVal nAnno As Integer, ByVal strSerie As String, ByVal lNumdoc As Integer, ByRef dttOut As DataTable) As Boolean
@@ -383,5 +403,222 @@ Partial Public Class CLDVEPNFA
             End Select
         Next
     End Sub
+
+    ' The movement rows of a set of documents, whose keys are the arrays @p1 (tipork), @p2 (anno),
+    ' @p3 (serie), @p4 (numdoc), with the account of each row's counterpart (an) and the row's period
+    ' of competence: its own, or the document date when it has none.
+    Private Const strFromRighe As String =
+        "FROM unnest(@p1::varchar[], @p2::integer[], @p3::varchar[], @p4::integer[]) AS d(tipork, anno, serie, numdoc) " &
+        "JOIN testmag t ON t.codditt = @p0 AND t.tm_tipork = d.tipork AND t.tm_anno = d.anno AND t.tm_serie = d.serie AND t.tm_numdoc = d.numdoc " &
+        "JOIN movmag m ON m.codditt = t.codditt AND m.mm_tipork = t.tm_tipork AND m.mm_anno = t.tm_anno AND m.mm_serie = t.tm_serie AND m.mm_numdoc = t.tm_numdoc " &
+        "LEFT JOIN tabcove cv ON cv.codditt = m.codditt AND cv.tb_codcove = m.mm_controp " &
+        "LEFT JOIN anagra an ON an.codditt = cv.codditt AND an.an_conto = cv.tb_concove "
+    Private Const strDatini As String = "CASE WHEN m.mm_datini > '1900-01-01' THEN m.mm_datini ELSE t.tm_datdoc END"
+    Private Const strDatfin As String = "CASE WHEN m.mm_datfin > '1900-01-01' THEN m.mm_datfin ELSE t.tm_datdoc END"
+    ' Rows of counterpart @p5; for an accrual account (an_accperi S or D) only those of the period @p6-@p7.
+    Private Const strWhereControp As String =
+        "AND m.mm_controp = @p5 AND (COALESCE(an.an_accperi, ' ') NOT IN ('S', 'D') OR (" & strDatini & " = @p6 AND " & strDatfin & " = @p7)) "
+
+    ''' <summary>The keys of one document, or of the original documents of the summary row nDtttm of dttTmOrig
+    ''' when bGruppo, as the four arrays of strFromRighe.</summary>
+    Private Function ChiaviDocumenti(ByVal strTipork As String, ByVal nAnno As Integer, ByVal strSerie As String, ByVal lNumdoc As Integer,
+                                     ByVal bGruppo As Boolean, ByVal nDtttm As Integer, ByVal dttTmOrig As DataTable) As Object()
+        If Not bGruppo Then Return New Object() {New String() {strTipork}, New Integer() {nAnno}, New String() {strSerie}, New Integer() {lNumdoc}}
+        Dim dtrsOrig() As DataRow = dttTmOrig.Select("xx_dtttm = " & nDtttm.ToString)
+        Return New Object() {dtrsOrig.Select(Function(r) NTSCStr(r("tm_tipork"))).ToArray, dtrsOrig.Select(Function(r) NTSCInt(r("tm_anno"))).ToArray,
+                             dtrsOrig.Select(Function(r) NTSCStr(r("tm_serie"))).ToArray, dtrsOrig.Select(Function(r) NTSCInt(r("tm_numdoc"))).ToArray}
+    End Function
+
+    ''' <summary>The anagra row of an account (none when it does not exist).</summary>
+    Public Overridable Function GetContoPerWripn(ByVal strDitta As String, ByVal lConto As Integer, ByRef dttOut As DataTable) As Boolean
+        dttOut = OpenRecordset("SELECT * FROM anagra WHERE codditt = @p0 AND an_conto = @p1", strDitta, lConto)
+        Return True
+    End Function
+
+    ''' <summary>Whether the year nEscomp has a budget on the CA account lConto: by centre (strTipo E), by
+    ''' family/line (L) or by job and sub-job (C). Always True when the budget is not checked.</summary>
+    Public Overridable Function EsisteBudget(ByVal strDitta As String, ByVal strTipo As String, ByVal lConto As Integer, ByVal nCena As Integer, ByVal strFami As String, ByVal nComm As Integer, ByVal strSubc As String, ByVal nEscomp As Integer, ByRef bTestBudget As Boolean) As Boolean
+        If Not bTestBudget Then Return True
+        Dim strDove As String
+        Select Case strTipo
+            Case "E" : strDove = "bu_codcena = @p4"
+            Case "L" : strDove = "bu_codcfam = @p5"
+            Case Else : strDove = "bu_commeca = @p6 AND bu_subcommeca = @p7"
+        End Select
+        Dim dttBudget As DataTable = OpenRecordset("SELECT 1 FROM budget WHERE codditt = @p0 AND bu_escomp = @p1 AND bu_tipo = @p2 AND bu_conto = @p3 AND " & strDove & " LIMIT 1",
+                                                   strDitta, nEscomp, strTipo, lConto, nCena, strFami, nComm, strSubc)
+        Return dttBudget.Rows.Count > 0
+    End Function
+
+    ''' <summary>The highest instalment number of an item, 0 when it has none.</summary>
+    Public Overridable Function GetScadenNumMaxRata(ByVal strDitta As String, ByVal lConto As Integer, ByVal nAnnpar As Integer, ByVal strAlfpar As String, ByVal lNumpar As Integer, ByVal strInteg As String) As Integer
+        Dim dttScad As DataTable = OpenRecordset("SELECT COALESCE(MAX(sc_numrata), 0) AS sc_numrata FROM scaden WHERE codditt = @p0 AND sc_conto = @p1 " &
+                                                 "AND sc_annpar = @p2 AND sc_alfpar = @p3 AND sc_numpar = @p4 AND sc_integr = @p5",
+                                                 strDitta, lConto, nAnnpar, strAlfpar, lNumpar, strInteg)
+        Return NTSCInt(dttScad.Rows(0)("sc_numrata"))
+    End Function
+
+    ''' <summary>The VAT code of a document's rows with the largest total value, 0 when no row has one.</summary>
+    Public Overridable Function GetMaxCodivaMovmag(ByVal strDitta As String, ByVal strTipork As String, ByVal nAnno As Integer, ByVal strSerie As String, ByVal lNumdoc As Integer) As Integer
+        Dim dttIva As DataTable = OpenRecordset("SELECT mm_codiva FROM movmag WHERE codditt = @p0 AND mm_tipork = @p1 AND mm_anno = @p2 AND mm_serie = @p3 " &
+                                                "AND mm_numdoc = @p4 AND mm_codiva <> 0 GROUP BY mm_codiva ORDER BY SUM(mm_valore) DESC, mm_codiva LIMIT 1",
+                                                strDitta, strTipork, nAnno, strSerie, lNumdoc)
+        If dttIva.Rows.Count = 0 Then Return 0
+        Return NTSCInt(dttIva.Rows(0)("mm_codiva"))
+    End Function
+
+    ''' <summary>
+    ''' The advances that a document's rows deduct (row origin mm_ortipo.. on a document whose type has
+    ''' tb_flacconto S), grouped by their first counterpart: the advance's tm_ccontr_1, the row's value in
+    ''' currency, the advance's exchange rate (CAMBIOOLD) and the document's (CAMBIOnew).
+    ''' </summary>
+    Public Overridable Function GetAccontiPerDifferenzeDiCambio(ByVal strDitta As String, ByVal strTipork As String, ByVal nAnno As Integer, ByVal strSerie As String, ByVal lNumdoc As Integer, ByRef dttOut As DataTable) As Boolean
+        dttOut = OpenRecordset("SELECT a.tm_ccontr_1, m.mm_valorev, a.tm_cambio AS ""CAMBIOOLD"", t.tm_cambio AS ""CAMBIOnew"" " &
+                               "FROM movmag m JOIN testmag t ON t.codditt = m.codditt AND t.tm_tipork = m.mm_tipork AND t.tm_anno = m.mm_anno " &
+                               "AND t.tm_serie = m.mm_serie AND t.tm_numdoc = m.mm_numdoc " &
+                               "JOIN testmag a ON a.codditt = m.codditt AND a.tm_tipork = m.mm_ortipo AND a.tm_anno = m.mm_oranno " &
+                               "AND a.tm_serie = m.mm_orserie AND a.tm_numdoc = m.mm_ornum " &
+                               "JOIN tabtpbf tp ON tp.codditt = a.codditt AND tp.tb_codtpbf = a.tm_tipobf AND tp.tb_flacconto = 'S' " &
+                               "WHERE m.codditt = @p0 AND m.mm_tipork = @p1 AND m.mm_anno = @p2 AND m.mm_serie = @p3 AND m.mm_numdoc = @p4 " &
+                               "ORDER BY a.tm_ccontr_1, m.mm_riga", strDitta, strTipork, nAnno, strSerie, lNumdoc)
+        Return True
+    End Function
+
+    ''' <summary>
+    ''' The registration of an item that carries the deferred-VAT reference: table PRINOT its journal rows on
+    ''' the account (oldest first), MOVIVA the VAT rows of those registrations, SALDO the item's balance
+    ''' (xx_saldo, debit minus credit of every journal row of the item).
+    ''' </summary>
+    Public Overridable Function GetPrinotFromPartita(ByVal strDitta As String, ByVal lConto As Integer, ByVal nAnnpar As Integer, ByVal strAlfpar As String, ByVal lNumpar As Integer, ByRef dsOut As DataSet) As Boolean
+        Const strPartita As String = "codditt = @p0 AND pn_conto = @p1 AND pn_annpar = @p2 AND pn_alfpar = @p3 AND pn_numpar = @p4"
+        dsOut = New DataSet
+        Dim dttPrinot As DataTable = OpenRecordset("SELECT * FROM prinot WHERE " & strPartita & " AND pn_ieddatregr IS NOT NULL ORDER BY pn_datreg, pn_numreg, pn_riga",
+                                                   strDitta, lConto, nAnnpar, strAlfpar, lNumpar)
+        dttPrinot.TableName = "PRINOT"
+        Dim dttMoviva As DataTable = OpenRecordset("SELECT * FROM moviva WHERE codditt = @p0 AND (mi_datreg, mi_numreg) IN " &
+                                                   "(SELECT pn_datreg, pn_numreg FROM prinot WHERE " & strPartita & " AND pn_ieddatregr IS NOT NULL) " &
+                                                   "ORDER BY mi_datreg, mi_numreg, mi_riga", strDitta, lConto, nAnnpar, strAlfpar, lNumpar)
+        dttMoviva.TableName = "MOVIVA"
+        Dim dttSaldo As DataTable = OpenRecordset("SELECT COALESCE(SUM(pn_dare - pn_avere), 0) AS xx_saldo FROM prinot WHERE " & strPartita,
+                                                  strDitta, lConto, nAnnpar, strAlfpar, lNumpar)
+        dttSaldo.TableName = "SALDO"
+        dsOut.Tables.AddRange(New DataTable() {dttPrinot, dttMoviva, dttSaldo})
+        Return True
+    End Function
+
+    ''' <summary>The allocation code (ac_flci: 1 centre, 2 centre and job, 3 centre and family, 4 all) of a
+    ''' CA account, " " when the account does not exist.</summary>
+    Public Overridable Function RitornaAcFlciDitt(ByVal strDitta As String, ByVal lConto As Integer) As String
+        Dim dttCa As DataTable = OpenRecordset("SELECT ac_flci FROM anagca WHERE codditt = @p0 AND ac_conto = @p1", strDitta, lConto)
+        If dttCa.Rows.Count = 0 Then Return " "
+        Return NTSCStr(dttCa.Rows(0)("ac_flci"))
+    End Function
+
+    ''' <summary>The first CA account linked to a ledger account (ANALINK), 0 when none is.</summary>
+    Public Overridable Function GetFirstAnalinkFromContoCG(ByVal strDitta As String, ByVal lConto As Integer) As Integer
+        Dim dttLink As DataTable = OpenRecordset("SELECT al_contoca FROM analink WHERE codditt = @p0 AND al_conto = @p1 AND al_contoca <> 0 ORDER BY al_riga LIMIT 1",
+                                                 strDitta, lConto)
+        If dttLink.Rows.Count = 0 Then Return 0
+        Return NTSCInt(dttLink.Rows(0)("al_contoca"))
+    End Function
+
+    ''' <summary>The CA account (tb_concova) of the first counterpart code whose ledger account is lConto, 0
+    ''' when none has one.</summary>
+    Public Overridable Function GetContoCaDaContoCGFromTabcove(ByVal strDitta As String, ByVal lConto As Integer) As Integer
+        Dim dttCove As DataTable = OpenRecordset("SELECT tb_concova FROM tabcove WHERE codditt = @p0 AND tb_concove = @p1 AND tb_concova <> 0 ORDER BY tb_codcove LIMIT 1",
+                                                 strDitta, lConto)
+        If dttCove.Rows.Count = 0 Then Return 0
+        Return NTSCInt(dttCove.Rows(0)("tb_concova"))
+    End Function
+
+    ''' <summary>
+    ''' The rows of counterpart nCodcove with a CA account, for the dual analytic accounting: of the document,
+    ''' or, for a summary row of grouped receipts (strRaggr S) when bRaggruppaCorr, of its original documents
+    ''' in dttTmOrig. An accrual counterpart gives only the rows of the period strDtIniz-strDtFin. A transfer
+    ''' gives one row per warehouse moved (km_carscar +1 and -1).
+    ''' </summary>
+    Public Overridable Function GetMovmagCA2(ByVal strDitta As String, ByVal strTipork As String, ByVal nAnno As Integer, ByVal strSerie As String, ByVal lNumdoc As Integer, ByVal nCodcove As Integer, ByVal strDtIniz As String, ByVal strDtFin As String, ByRef dttOut As DataTable, ByVal strRaggr As String, ByVal nDtttm As Integer, ByRef dttTmOrig As DataTable, ByVal bRaggruppaCorr As Boolean) As Boolean
+        Dim aoChiavi() As Object = ChiaviDocumenti(strTipork, nAnno, strSerie, lNumdoc, strRaggr = "S" AndAlso bRaggruppaCorr AndAlso dttTmOrig IsNot Nothing, nDtttm, dttTmOrig)
+        dttOut = OpenRecordset("SELECT m.mm_contocontr, m.mm_codcena, m.mm_codcfam, m.mm_commeca, m.mm_subcommeca, m.mm_pmtaskid, m.mm_coddivi, " &
+                               "m.mm_codart, m.mm_fase, m.mm_ump, m.mm_quant, m.mm_valore, m.mm_valorev, m.mm_tipork, m.mm_anno, m.mm_serie, " &
+                               "m.mm_numdoc, m.mm_riga, m.mm_magaz2, ac.ac_accperi, ac.ac_richcena, ac.ac_richcfam, ac.ac_richcomm, ac.ac_richdivi, " &
+                               "ac.ac_richstab, ac.ac_richarti, ac.ac_richcli, COALESCE(cm.tb_codcacadd, 0) AS tb_codcacadd, " &
+                               "COALESCE(st.tb_codstab, 0) AS tb_codstab, t.tm_codcli, COALESCE(km.km_carscar, 0) AS km_carscar, " &
+                               "COALESCE(lc.lce_rigaa, 0) AS lce_rigaa " & strFromRighe &
+                               "JOIN anagca ac ON ac.codditt = m.codditt AND ac.ac_conto = m.mm_contocontr " &
+                               "LEFT JOIN tabcaum cm ON cm.codditt = m.codditt AND cm.tb_codcaum = m.mm_causale " &
+                               "LEFT JOIN tabstab st ON st.codditt = t.codditt AND st.tb_codstab = t.tm_codstab " &
+                               "LEFT JOIN keymag km ON km.codditt = m.codditt AND km.km_tipork = m.mm_tipork AND km.km_anno = m.mm_anno " &
+                               "AND km.km_serie = m.mm_serie AND km.km_numdoc = m.mm_numdoc AND km.km_riga = m.mm_riga " &
+                               "LEFT JOIN lcelink lc ON lc.codditt = m.codditt AND lc.lce_tipork = m.mm_tipork AND lc.lce_anno = m.mm_anno " &
+                               "AND lc.lce_serie = m.mm_serie AND lc.lce_numdoc = m.mm_numdoc AND lc.lce_riga = m.mm_riga " &
+                               "WHERE m.mm_contocontr <> 0 " & strWhereControp &
+                               "ORDER BY m.mm_tipork, m.mm_anno, m.mm_serie, m.mm_numdoc, m.mm_riga, km.km_carscar",
+                               strDitta, aoChiavi(0), aoChiavi(1), aoChiavi(2), aoChiavi(3), nCodcove, NTSCDate(strDtIniz), NTSCDate(strDtFin))
+        Return True
+    End Function
+
+    ''' <summary>
+    ''' The rows of counterpart nCodcove that go to the analytic accounting at posting, as TrattaSnaCa reads
+    ''' them: the CA account and its unit and master (ac_unmis, ac_codmaca), the sign of the row's warehouse
+    ''' cause (tb_testci: E debit, B credit at posting; D, A recorded by the warehouse), centre, family,
+    ''' job and sub-job, quantity and values. Only rows with a CA account and a cause that sets a sign;
+    ''' of the document, or of the original documents of a summary row (strRaggr S) in dttTmOrig; an
+    ''' accrual counterpart gives only the rows of the period strDtIniz-strDtFin.
+    ''' </summary>
+    Public Overridable Function GetMovmagCA(ByVal strDitta As String, ByVal strTipork As String, ByVal nAnno As Integer, ByVal strSerie As String, ByVal lNumdoc As Integer, ByVal nCodcove As Integer, ByVal strDtIniz As String, ByVal strDtFin As String, ByRef dttOut As DataTable, ByVal strRaggr As String, ByVal nDtttm As Integer, ByRef dttTmOrig As DataTable) As Boolean
+        Dim aoChiavi() As Object = ChiaviDocumenti(strTipork, nAnno, strSerie, lNumdoc, strRaggr = "S" AndAlso dttTmOrig IsNot Nothing, nDtttm, dttTmOrig)
+        dttOut = OpenRecordset("SELECT m.mm_contocontr, cm.tb_testci, m.mm_codcena, m.mm_codcfam AS codcfam, m.mm_commeca, m.mm_subcommeca AS subcommeca, " &
+                               "ac.ac_unmis, ac.ac_codmaca, m.mm_quant AS quant, m.mm_valore AS valore, m.mm_valorev AS valorev " & strFromRighe &
+                               "JOIN anagca ac ON ac.codditt = m.codditt AND ac.ac_conto = m.mm_contocontr " &
+                               "JOIN tabcaum cm ON cm.codditt = m.codditt AND cm.tb_codcaum = m.mm_causale AND cm.tb_testci <> ' ' " &
+                               "WHERE m.mm_contocontr <> 0 " & strWhereControp &
+                               "ORDER BY m.mm_tipork, m.mm_anno, m.mm_serie, m.mm_numdoc, m.mm_riga",
+                               strDitta, aoChiavi(0), aoChiavi(1), aoChiavi(2), aoChiavi(3), nCodcove, NTSCDate(strDtIniz), NTSCDate(strDtFin))
+        Return True
+    End Function
+
+    ''' <summary>The values of a document's rows per counterpart and period (see LeggiDettaglioControp); without
+    ''' bGestDatecomp every period is the document date.</summary>
+    Public Overridable Function GetDettaglioControp(ByVal strDitta As String, ByVal strTipork As String, ByVal nAnno As Integer, ByVal strSerie As String, ByVal lNumdoc As Integer, ByRef dttOut As DataTable, ByVal bGestDatecomp As Boolean) As Boolean
+        dttOut = LeggiDettaglioControp(strDitta, ChiaviDocumenti(strTipork, nAnno, strSerie, lNumdoc, False, 0, Nothing), bGestDatecomp)
+        Return True
+    End Function
+
+    ''' <summary>The values per counterpart and period of the rows of the original documents (dttTmOrig) of
+    ''' the summary row nDtttm of grouped receipts.</summary>
+    Public Overridable Function GetDettaglioContropRagg(ByVal strDitta As String, ByVal nDtttm As Integer, ByRef dttTmOrig As DataTable, ByRef dttOut As DataTable) As Boolean
+        dttOut = LeggiDettaglioControp(strDitta, ChiaviDocumenti("", 0, "", 0, True, nDtttm, dttTmOrig), True)
+        Return True
+    End Function
+
+    ''' <summary>Rows mm_controp, mm_datini, mm_datfin (the period of competence), an_accperi of the
+    ''' counterpart's account and the summed values valore, valorev, ordered by counterpart and period.</summary>
+    Private Function LeggiDettaglioControp(ByVal strDitta As String, ByVal aoChiavi() As Object, ByVal bGestDatecomp As Boolean) As DataTable
+        Return OpenRecordset("SELECT m.mm_controp, CASE WHEN @p5 THEN " & strDatini & " ELSE t.tm_datdoc END AS mm_datini, " &
+                             "CASE WHEN @p5 THEN " & strDatfin & " ELSE t.tm_datdoc END AS mm_datfin, COALESCE(an.an_accperi, ' ') AS an_accperi, " &
+                             "SUM(m.mm_valore) AS valore, SUM(m.mm_valorev) AS valorev " & strFromRighe &
+                             "GROUP BY 1, 2, 3, 4 ORDER BY 1, 2, 3",
+                             strDitta, aoChiavi(0), aoChiavi(1), aoChiavi(2), aoChiavi(3), bGestDatecomp)
+    End Function
+
+    ''' <summary>
+    ''' Fills on every counterpart row of dttControp (split non-deductible VAT) the account that takes its
+    ''' share of that VAT (lContoIvaInded, the counterpart's own account) and whether it takes one
+    ''' (strIvaInded N when the account is flagged an_noivaind S).
+    ''' </summary>
+    Public Overridable Function AggSottocontiIvaInded(ByVal strDitta As String, ByRef dttControp As DataTable) As Boolean
+        Dim dttConti As DataTable = OpenRecordset("SELECT cv.tb_codcove, cv.tb_concove, COALESCE(an.an_noivaind, ' ') AS an_noivaind FROM tabcove cv " &
+                                                  "LEFT JOIN anagra an ON an.codditt = cv.codditt AND an.an_conto = cv.tb_concove WHERE cv.codditt = @p0",
+                                                  strDitta)
+        For Each dtrControp As DataRow In dttControp.Rows
+            If NTSCInt(dtrControp("lControp")) = 0 Then Continue For
+            Dim dtrsConto() As DataRow = dttConti.Select("tb_codcove = " & NTSCInt(dtrControp("lControp")).ToString)
+            If dtrsConto.Length = 0 Then Continue For
+            dtrControp("lContoIvaInded") = NTSCInt(dtrsConto(0)("tb_concove"))
+            dtrControp("strIvaInded") = If(NTSCStr(dtrsConto(0)("an_noivaind")) = "S", "N", "S")
+        Next
+        Return True
+    End Function
 
 End Class

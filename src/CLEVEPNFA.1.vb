@@ -208,7 +208,70 @@ Partial Public Class CLEVEPNFA
                                           ByVal lControp As Integer, ByVal dImpVal As Decimal, ByVal dIvaInded As Decimal, ByVal dIvaIndedVal As Decimal,
                                           ByVal strDtIniz As String, ByVal strDtFin As String, ByVal bIva As Boolean, ByRef dtrPN As DataRow,
                                           ByRef dttTmOrig As DataTable) As Boolean
-        Throw New NotImplementedException("WriPriana: issue 3, Post documents")
+        ' The analytic rows (dttCA) of the journal row dtrPN of counterpart lControp on the ledger account
+        ' lConto. The counterpart's movement rows whose warehouse cause posts the analytic here (tb_testci
+        ' E debit, B credit) go through TrattaSnaCa, each on its own CA account; what they leave uncovered
+        ' (all of it when there is none) goes through WriPrianaAcc to the first CA account linked to
+        ' lConto, with the document's centre. With bIva the rows carry only the non-deductible VAT.
+        ' Rows whose analytic the warehouse records (tb_testci D, A) set bit 1 of nCADoc and rows posted
+        ' here bit 2: the caller drops the analytic rows of a document at 1 and refuses it at 3.
+        Dim dttConto As New DataTable
+        Dim dttMMca As New DataTable
+        Dim dttMMcaCg As DataTable
+        Dim dTotCa As Decimal = 0
+        Dim dTotCav As Decimal = 0
+        Dim dValori As Decimal = 0
+        Dim dValoriv As Decimal = 0
+        Dim dResto As Decimal = 0
+        Dim dRestoVal As Decimal = 0
+
+        Try
+            ' An account that the analytic accounting does not follow gets no analytic rows.
+            oCldPnfa.GetContoPerWripn(strDittaCorrente, lConto, dttConto)
+            If dttConto.Rows.Count = 0 OrElse NTSCStr(dttConto.Rows(0)("an_flci")).Trim = "" Then Return True
+
+            If Not oCldPnfa.GetMovmagCA(strDittaCorrente, NTSCStr(dtrTm("tm_tipork")), NTSCInt(dtrTm("tm_anno")), NTSCStr(dtrTm("tm_serie")),
+                                        NTSCInt(dtrTm("tm_numdoc")), lControp, strDtIniz, strDtFin, dttMMca, NTSCStr(dtrTm("xx_raggr")),
+                                        NTSCInt(dtrTm("xx_dtttm")), dttTmOrig) Then Return False
+
+            If dttMMca.Select("tb_testci IN ('D', 'A')").Length > 0 Then nCADoc = nCADoc Or 1
+            dttMMcaCg = dttMMca.Clone
+            For Each dtrMM As DataRow In dttMMca.Select("tb_testci IN ('E', 'B')")
+                dttMMcaCg.ImportRow(dtrMM)
+                dValori += NTSCDec(dtrMM("valore"))
+                dValoriv += NTSCDec(dtrMM("valorev"))
+            Next
+            If dttMMcaCg.Rows.Count > 0 Then nCADoc = nCADoc Or 2
+            ' The caller will drop or refuse this document's analytic rows: nothing to write.
+            If nCADoc = 1 Or nCADoc = 3 Then Return True
+
+            If dttMMcaCg.Rows.Count > 0 Then
+                If Not TrattaSnaCa(dtrTm, strDarave, " ", 0, lConto, dImporto, dImpVal, dIvaInded, dIvaIndedVal, strDtIniz, strDtFin, bIva,
+                                   dttMMcaCg, dTotCa, dTotCav, dtrPN) Then Return False
+            End If
+
+            ' TrattaSnaCa totals each row's value plus its VAT share, whatever bIva says.
+            If bIva Then
+                dResto = ArrDbl(dIvaInded - (dTotCa - dValori), oCldPnfa.TrovaNdec(0))
+                dRestoVal = ArrDbl(dIvaIndedVal - (dTotCav - dValoriv), oCldPnfa.TrovaNdec(NTSCInt(dtrTm("tm_valuta"))))
+            Else
+                dResto = ArrDbl(dImporto + dIvaInded - dTotCa, oCldPnfa.TrovaNdec(0))
+                dRestoVal = ArrDbl(dImpVal + dIvaIndedVal - dTotCav, oCldPnfa.TrovaNdec(NTSCInt(dtrTm("tm_valuta"))))
+            End If
+            If dResto <> 0 Or dRestoVal <> 0 Then
+                If Not WriPrianaAcc(lConto, strDarave, dResto, dRestoVal, dtrPN, dtrTm) Then Return False
+            End If
+
+            Return True
+
+        Catch ex As Exception
+            If GestErrorCallThrow() Then Throw New NTSException(GestError(ex, Me, "", oApp.InfoError, "", False))
+            ThrowRemoteEvent(New NTSEventArgs("", GestError(ex, Me, "", oApp.InfoError, "", False)))
+            Return False
+        Finally
+            dttConto.Clear()
+            dttMMca.Clear()
+        End Try
     End Function
 
 End Class
