@@ -659,6 +659,27 @@ CREATE TABLE provvig (
     pv_impvmat numeric(18,6) NOT NULL DEFAULT 0
 );
 
+-- Effects issued for customers' due dates (stubs/CLECGGNEF.vb), numbered per year and payment type as
+-- the numbering EA of TABNUMA: issue date, cause, effects account, amount, due date and its key.
+CREATE TABLE effetti (
+    codditt varchar(12) NOT NULL,
+    ef_anno integer NOT NULL DEFAULT 0,
+    ef_tippaga integer NOT NULL DEFAULT 0,
+    ef_numeff integer NOT NULL DEFAULT 0,
+    ef_datemis timestamp NOT NULL DEFAULT '1900-01-01',
+    ef_causale integer NOT NULL DEFAULT 0,
+    ef_conto integer NOT NULL DEFAULT 0,
+    ef_importo numeric(18,6) NOT NULL DEFAULT 0,
+    ef_datsca timestamp NOT NULL DEFAULT '1900-01-01',
+    ef_contocli integer NOT NULL DEFAULT 0,
+    ef_annpar integer NOT NULL DEFAULT 0,
+    ef_alfpar varchar(20) NOT NULL DEFAULT ' ',
+    ef_numpar integer NOT NULL DEFAULT 0,
+    ef_integr varchar(1) NOT NULL DEFAULT ' ',
+    ef_numrata integer NOT NULL DEFAULT 0,
+    PRIMARY KEY (codditt, ef_anno, ef_tippaga, ef_numeff)
+);
+
 -- Accounts, customers, suppliers.
 CREATE TABLE anagra (
     codditt varchar(12) NOT NULL,
@@ -920,6 +941,7 @@ CREATE TABLE tabpecg (
     tb_condcpa integer NOT NULL DEFAULT 0,
     tb_contreff integer NOT NULL DEFAULT 0,
     tb_coneff integer NOT NULL DEFAULT 0,
+    tb_caueff integer NOT NULL DEFAULT 0,
     tb_contrricsosp integer NOT NULL DEFAULT 0,
     tb_conricsosp integer NOT NULL DEFAULT 0,
     tb_contrcln integer NOT NULL DEFAULT 0,

@@ -11,7 +11,7 @@ Module Program
         Console.WriteLine("  account ACCOUNT PAYCODE C|F|P FIXEDACCOUNT PCNAME")
         Console.WriteLine("  discount-account ACCOUNT I|P")
         Console.WriteLine("  post TYPES YEAR FROM-DATE TO-DATE [--serie FROM TO] [--numero FROM TO] [--tipobf N]")
-        Console.WriteLine("       [--incassi] [--datreg DATE] [--deroga-iva DATE] [--escomp YEAR]")
+        Console.WriteLine("       [--incassi] [--datreg DATE] [--deroga-iva DATE] [--escomp YEAR] [--rielab] [--parent BNREPNCO|BNPAPNPA]")
         Console.WriteLine("  post-one TYPE YEAR SERIES NUMBER DATE ACCOUNTING-YEAR")
         Console.WriteLine("  delete-cash FROM-DATE TO-DATE")
     End Sub
@@ -34,6 +34,8 @@ Module Program
         Dim aDeroga() As String = TakeOption(lArgs, "--deroga-iva", 1)
         Dim aEscomp() As String = TakeOption(lArgs, "--escomp", 1)
         Dim bIncassi As Boolean = TakeOption(lArgs, "--incassi", 0) IsNot Nothing
+        Dim bRielab As Boolean = TakeOption(lArgs, "--rielab", 0) IsNot Nothing
+        Dim aParent() As String = TakeOption(lArgs, "--parent", 1)
         With oCle
             .strTiporks = lArgs(1)
             .nAnnoDoc = CInt(lArgs(2))
@@ -46,7 +48,7 @@ Module Program
             .lNumdocA = If(aNumero Is Nothing, 999999999, CInt(aNumero(1)))
             .nTipobf = If(aTipobf Is Nothing, 0, CInt(aTipobf(0)))
             .bIncassi = bIncassi
-            .bRielab = False
+            .bRielab = bRielab
             .strDatregForm = If(aDatreg Is Nothing, "", aDatreg(0))
             .bDerogaIva = aDeroga IsNot Nothing
             .strDtcomivaForm = If(aDeroga Is Nothing, "", aDeroga(0))
@@ -57,8 +59,8 @@ Module Program
             .bContabAncheConScadSald = False
             .bAutorizzato = False
             .bCheckProtocolli = False
-            .bBnrepnco = False
-            .strPrgParent = "BNVEPNFA"
+            .strPrgParent = If(aParent Is Nothing, "BNVEPNFA", aParent(0))
+            .bBnrepnco = .strPrgParent = "BNREPNCO"
             Return .Elabora()
         End With
     End Function

@@ -59,7 +59,7 @@ Partial Public Class CLDVEPNFA
                                "LEFT JOIN tabcaum cm ON cm.codditt = t.codditt AND cm.tb_codcaum = t.tm_causale " &
                                "LEFT JOIN tabstab st ON st.codditt = t.codditt AND st.tb_codstab = t.tm_codstab " &
                                "LEFT JOIN chiucassa cc ON cc.codditt = t.codditt AND cc.mc_codrepc = t.tm_codrepc " &
-                               "AND t.tm_datdoc BETWEEN cc.mc_datapertura AND cc.mc_datchiusura " &
+                               "AND CAST(t.tm_datdoc AS date) BETWEEN CAST(cc.mc_datapertura AS date) AND CAST(cc.mc_datchiusura AS date) " &
                                "WHERE t.codditt = @p0 AND t.tm_tipork = @p1 AND t.tm_anno = @p2 AND t.tm_datdoc BETWEEN @p3 AND @p4 " &
                                "AND t.tm_serie COLLATE ""C"" BETWEEN @p5 AND @p6 AND t.tm_numdoc BETWEEN @p7 AND @p8 " &
                                "AND (@p9 OR t.tm_flcont <> 'S') AND (@p10 = 0 OR t.tm_tipobf = @p10) " &
@@ -229,20 +229,104 @@ Partial Public Class CLDVEPNFA
         Return True
     End Function
 
+    ''' <summary>The parcels and notule (types 1 to 5) to post, read as the other documents are.</summary>
     Public Overridable Function GetDocumentiDaContabParcelle(ByVal strDitta As String, ByVal strTipork As String, ByVal strUsaContoFattDoc As String, ByVal nAnno As Integer, ByVal strDatdocDa As String, ByVal strDatdocA As String, ByVal strSerieDa As String, ByVal strSerieA As String, ByVal lNumdocDa As Integer, ByVal lNumdocA As Integer, ByVal bRielab As Boolean, ByVal nTipobf As Integer, ByRef dttDoc As DataTable) As Boolean
-        Throw New NotImplementedException("GetDocumentiDaContabParcelle: issue 4, Re-posting, grouped receipts and parcels")
+        Return GetDocumentiDaContab(strDitta, strTipork, strUsaContoFattDoc, nAnno, strDatdocDa, strDatdocA, strSerieDa, strSerieA, lNumdocDa, lNumdocA,
+                                    bRielab, nTipobf, dttDoc, False)
     End Function
 
-    Public Overridable Function TestrielabAndRielab(ByVal strDitta As String, ByRef dtrTm As DataRow, ByVal lConto As Integer, ByVal strScaden As String, ByVal nAnnpar As Integer, ByVal strAlfpar As String, ByVal lNumpar As Integer, ByVal bInt As Boolean, ByVal bGestStanziamenti As Boolean, ByRef lContoOld As Integer, ByRef nAnnparOld As Integer, ByRef strAlfparOld As String, ByRef lNumparOld As Integer, ByRef strErr As String, ByVal bContIncDDT As Boolean, ByVal bGiroEffettiNoChisCli As Boolean, ByVal bProfes As Boolean) As Integer
-        Throw New NotImplementedException("TestrielabAndRielab: issue 4, Re-posting, grouped receipts and parcels")
+    ''' <summary>
+    ''' Re-posting of a posted document: checks that its earlier posting can be undone and undoes it
+    ''' (journal, VAT and analytic rows of its invoice, collection and gift registrations, the due
+    ''' dates of its item) in one transaction, leaving the document not posted. Otherwise False with
+    ''' strErr the reason: 1 registration printed on the VAT register, 2 printed on the journal, 3
+    ''' authorised bank receipts with no bill list (effects issued), 4 to 7 for professionals
+    ''' (invoice collected, printed on the chronological, collections or payments register), 8
+    ''' settled due dates or a changed account. The earlier item goes into lContoOld ... lNumparOld.
+    ''' </summary>
+    Public Overridable Function TestrielabAndRielab(ByVal strDitta As String, ByRef dtrTm As DataRow, ByVal lConto As Integer, ByVal strScaden As String, ByVal nAnnpar As Integer, ByVal strAlfpar As String, ByVal lNumpar As Integer, ByVal bInt As Boolean, ByVal bGestStanziamenti As Boolean, ByRef lContoOld As Integer, ByRef nAnnparOld As Integer, ByRef strAlfparOld As String, ByRef lNumparOld As Integer, ByRef strErr As String, ByVal bContIncDDT As Boolean, ByVal bGiroEffettiNoChisCli As Boolean, ByVal bProfes As Boolean) As Boolean
+        Dim strInteg As String = If(bInt, "S", "N")
+        ' The earlier registrations of the document: invoice, collection, gifts.
+        Dim aRegs As New List(Of Object())
+        For Each aCols As String() In {New String() {"tm_datregef", "tm_numregef"}, New String() {"tm_datregin", "tm_numrgin"}, New String() {"tm_datregom", "tm_numregom"}}
+            If NTSCInt(dtrTm(aCols(1))) <> 0 Then aRegs.Add({strDitta, dtrTm(aCols(0)), dtrTm(aCols(1))})
+        Next
+        Dim strReg As String = " WHERE codditt = @p0 AND pn_datreg = @p1 AND pn_numreg = @p2"
+        Dim dttPnOld As New DataTable
+        For Each aReg As Object() In aRegs
+            dttPnOld.Merge(OpenRecordset("SELECT pn_numreg, pn_flri, pn_fllg, pn_movcron, pn_movincp FROM prinot" & strReg, aReg))
+        Next
+
+        ' The earlier item: the due dates of the invoice registration.
+        lContoOld = 0 : nAnnparOld = 0 : strAlfparOld = "" : lNumparOld = 0
+        Dim dttScOld As New DataTable
+        If aRegs.Count > 0 Then
+            Dim dttPar As DataTable = OpenRecordset("SELECT sc_conto, sc_annpar, sc_alfpar, sc_numpar FROM scaden WHERE codditt = @p0 AND sc_datreg = @p1 " &
+                                                    "AND sc_numreg = @p2 AND sc_integr = @p3 ORDER BY sc_numrata LIMIT 1", aRegs(0)(0), aRegs(0)(1), aRegs(0)(2), strInteg)
+            If dttPar.Rows.Count > 0 Then
+                lContoOld = NTSCInt(dttPar.Rows(0)("sc_conto"))
+                nAnnparOld = NTSCInt(dttPar.Rows(0)("sc_annpar"))
+                strAlfparOld = NTSCStr(dttPar.Rows(0)("sc_alfpar"))
+                lNumparOld = NTSCInt(dttPar.Rows(0)("sc_numpar"))
+                GetScadenFattura(strDitta, lContoOld, nAnnparOld, strAlfparOld, lNumparOld, False, strInteg, -1, dttScOld)
+            End If
+        End If
+        ' A due date settled by the document's own collection or gift registration is not a settlement
+        ' by others.
+        Dim dtrSaldate() As DataRow = dttScOld.Select("sc_flsaldato = 'S'").Where(
+            Function(r) Not aRegs.Skip(1).Any(Function(a) NTSCDate(r("sc_dtsaldato")) = NTSCDate(a(1)) And NTSCInt(r("sc_rgsaldato")) = NTSCInt(a(2)))).ToArray
+
+        strErr = ""
+        If dttPnOld.Select("pn_flri = 'S'").Length > 0 Then
+            strErr = "1"
+        ElseIf dttPnOld.Select("pn_fllg = 'S'").Length > 0 Then
+            strErr = "2"
+        ElseIf dttScOld.Select("sc_fldis = 'S' AND sc_numdist = 0 AND sc_flsaldato <> 'S' AND sc_darave = 'D' AND (sc_tippaga = 1 OR sc_tippaga = 2)").Length > 0 Then
+            strErr = "3"
+        ElseIf bProfes And dtrSaldate.Length > 0 Then
+            strErr = "4"
+        ElseIf bProfes And dttPnOld.Select("pn_movcron <> 0").Length > 0 Then
+            strErr = "5"
+        ElseIf bProfes And dttPnOld.Select("pn_movincp <> 0").Length > 0 Then
+            strErr = If("KLJ(".Contains(NTSCStr(dtrTm("tm_tipork"))), "7", "6")
+        ElseIf dtrSaldate.Length > 0 Or (lContoOld <> 0 And lContoOld <> lConto) Then
+            strErr = "8"
+        End If
+        If strErr <> "" Then Return False
+
+        Using oConn = OpenConnection(), oTrans = oConn.BeginTransaction
+            For Each aReg As Object() In aRegs
+                Execute(oConn, oTrans, "DELETE FROM prinot" & strReg, aReg)
+                Execute(oConn, oTrans, "DELETE FROM moviva WHERE codditt = @p0 AND mi_datreg = @p1 AND mi_numreg = @p2", aReg)
+                Execute(oConn, oTrans, "DELETE FROM priana WHERE codditt = @p0 AND pa_datreg = @p1 AND pa_numreg = @p2", aReg)
+                Execute(oConn, oTrans, "DELETE FROM priana2 WHERE codditt = @p0 AND pa2_datreg = @p1 AND pa2_numreg = @p2", aReg)
+                Execute(oConn, oTrans, "DELETE FROM scaden WHERE codditt = @p0 AND sc_datreg = @p1 AND sc_numreg = @p2", aReg)
+            Next
+            If lContoOld <> 0 Then
+                Execute(oConn, oTrans, "DELETE FROM scaden WHERE codditt = @p0 AND sc_conto = @p1 AND sc_annpar = @p2 AND sc_alfpar = @p3 " &
+                        "AND sc_numpar = @p4 AND sc_integr = @p5", strDitta, lContoOld, nAnnparOld, strAlfparOld, lNumparOld, strInteg)
+            End If
+            Execute(oConn, oTrans, "UPDATE testmag SET tm_flcont = 'N' WHERE codditt = @p0 AND tm_tipork = @p1 AND tm_anno = @p2 AND tm_serie = @p3 " &
+                    "AND tm_numdoc = @p4", strDitta, dtrTm("tm_tipork"), dtrTm("tm_anno"), dtrTm("tm_serie"), dtrTm("tm_numdoc"))
+            oTrans.Commit()
+        End Using
+        Return True
     End Function
 
+    ''' <summary>The protocol and document number that the earlier invoice registration gave the
+    ''' second VAT register (its row on that register).</summary>
     Public Overridable Function RielabGetNumpro2FromPrinot(ByVal strDitta As String, ByVal strDatreg As String, ByVal lNumreg As Integer, ByVal strTregiva As String, ByVal nNumregiva As Integer, ByRef dttOut As DataTable) As Boolean
-        Throw New NotImplementedException("RielabGetNumpro2FromPrinot: issue 4, Re-posting, grouped receipts and parcels")
+        dttOut = OpenRecordset("SELECT pn_numdoc, pn_numpro FROM prinot WHERE codditt = @p0 AND pn_datreg = @p1 AND pn_numreg = @p2 " &
+                               "AND pn_tregiva = @p3 AND pn_nregiva = @p4 AND pn_numpro <> 0 ORDER BY pn_riga LIMIT 1",
+                               strDitta, NTSCDate(strDatreg), lNumreg, strTregiva, nNumregiva)
+        Return True
     End Function
 
+    ''' <summary>The journal rows of a registration, in row order.</summary>
     Public Overridable Function GetRegPrinot(ByVal strDitta As String, ByVal strDatreg As String, ByVal lNumreg As Integer, ByVal strInteg As String, ByRef dttOut As DataTable) As Boolean
-        Throw New NotImplementedException("GetRegPrinot: issue 4, Re-posting, grouped receipts and parcels")
+        dttOut = OpenRecordset("SELECT * FROM prinot WHERE codditt = @p0 AND pn_datreg = @p1 AND pn_numreg = @p2 AND pn_integr = @p3 ORDER BY pn_riga",
+                               strDitta, NTSCDate(strDatreg), lNumreg, strInteg)
+        Return True
     End Function
 
     ''' <summary>The cash closings (CHIUCASSA) whose closing date falls in the range.</summary>
@@ -254,7 +338,7 @@ Partial Public Class CLDVEPNFA
     ''' <summary>The cash movements (MOVCASSA) of the register of a closing in its period; only those
     ''' posted when bSoloRegistrati.</summary>
     Public Overridable Function TrovaMovimentiDiCassa(ByVal dtrChiusura As DataRow, ByVal bSoloRegistrati As Boolean) As DataTable
-        Return OpenRecordset("SELECT * FROM movcassa WHERE codditt = @p0 AND mv_codrepc = @p1 AND mv_datmov BETWEEN @p2 AND @p3 " &
+        Return OpenRecordset("SELECT * FROM movcassa WHERE codditt = @p0 AND mv_codrepc = @p1 AND CAST(mv_datmov AS date) BETWEEN CAST(@p2 AS date) AND CAST(@p3 AS date) " &
                              "AND (NOT @p4 OR mv_numreg <> 0) ORDER BY mv_datmov, mv_progr",
                              dtrChiusura("codditt"), dtrChiusura("mc_codrepc"), dtrChiusura("mc_datapertura"), dtrChiusura("mc_datchiusura"),
                              bSoloRegistrati)
@@ -275,10 +359,6 @@ Partial Public Class CLDVEPNFA
             oTrans.Commit()
         End Using
         Return True
-    End Function
-
-    Public Overridable Function GetProvvigDoc(ByVal strDitta As String, ByVal strTipork As String, ByVal nAnno As Integer, ByVal strSerie As String, ByVal lNumdoc As Integer, ByRef dttOut As DataTable) As Boolean
-        Throw New NotImplementedException("GetProvvigDoc: issue 6, Effects and commissions after posting")
     End Function
 
     ''' <summary>Saves in one transaction what a document produced: journal, VAT, due-date and analytic rows,
@@ -302,6 +382,26 @@ Partial Public Class CLDVEPNFA
         strErr = ""
         Using oConn = OpenConnection(), oTrans = oConn.BeginTransaction
             Try
+                ' Re-posting that went on over the earlier due dates (CheckForzaContabConScadenUpd): the
+                ' earlier registrations go, and the earlier due dates of the item but the kept ones.
+                If lNumregEf <> 0 Then
+                    For Each aReg As Object() In {New Object() {strDatregEf, lNumregEf}, New Object() {strDatregIn, lNumregIn}, New Object() {strDatregOm, lNumregOm}}
+                        If NTSCInt(aReg(1)) = 0 Then Continue For
+                        For Each strDel As String In {"prinot WHERE codditt = @p0 AND pn_datreg = @p1 AND pn_numreg = @p2",
+                                                      "moviva WHERE codditt = @p0 AND mi_datreg = @p1 AND mi_numreg = @p2",
+                                                      "priana WHERE codditt = @p0 AND pa_datreg = @p1 AND pa_numreg = @p2",
+                                                      "priana2 WHERE codditt = @p0 AND pa2_datreg = @p1 AND pa2_numreg = @p2"}
+                            Execute(oConn, oTrans, "DELETE FROM " & strDel, strDitta, NTSCDate(aReg(0)), aReg(1))
+                        Next
+                    Next
+                    For Each dtrOld As DataRow In dttScadSald.Rows
+                        If dttScadSald.Columns.Contains("xx_mantieni") AndAlso (NTSCStr(dtrOld("xx_mantieni")) = "S" Or NTSCStr(dtrOld("xx_operaz")) = "SALD") Then Continue For
+                        Execute(oConn, oTrans, "DELETE FROM scaden WHERE codditt = @p0 AND sc_conto = @p1 AND sc_annpar = @p2 AND sc_alfpar = @p3 " &
+                                "AND sc_numpar = @p4 AND sc_integr = @p5 AND sc_numrata = @p6", strDitta, dtrOld("sc_conto"), dtrOld("sc_annpar"),
+                                dtrOld("sc_alfpar"), dtrOld("sc_numpar"), dtrOld("sc_integr"), dtrOld("sc_numrata"))
+                    Next
+                End If
+
                 InserisciRighe(oConn, oTrans, "prinot", dttPN, strDitta)
                 InserisciRighe(oConn, oTrans, "moviva", dttMO, strDitta)
                 InserisciRighe(oConn, oTrans, "priana", dttCA, strDitta)
@@ -335,13 +435,21 @@ Partial Public Class CLDVEPNFA
                     InserisciRighe(oConn, oTrans, "prinot", dttStorno, strDitta)
                 End If
 
-                ' The document's posting marks.
-                Execute(oConn, oTrans, "UPDATE testmag SET tm_flcont = @p5, tm_datregef = @p6, tm_numregef = @p7, tm_datregin = @p8, tm_numrgin = @p9, " &
-                        "tm_datregom = @p10, tm_numregom = @p11, tm_numprot = @p12, tm_alfpro = @p13, tm_nregiva = @p14, tm_numdoc2 = @p15, " &
-                        "tm_numpro2 = @p16, tm_ultagg = @p17 WHERE codditt = @p0 AND tm_tipork = @p1 AND tm_anno = @p2 AND tm_serie = @p3 AND tm_numdoc = @p4",
-                        strDitta, strTipork, dtrTm("tm_anno"), dtrTm("tm_serie"), dtrTm("tm_numdoc"), dtrTm("tm_flcont"), dtrTm("tm_datregef"),
-                        dtrTm("tm_numregef"), dtrTm("tm_datregin"), dtrTm("tm_numrgin"), dtrTm("tm_datregom"), dtrTm("tm_numregom"), dtrTm("tm_numprot"),
-                        dtrTm("tm_alfpro"), dtrTm("tm_nregiva"), dtrTm("tm_numdoc2"), dtrTm("tm_numpro2"), dtrTm("tm_ultagg"))
+                ' The document's posting marks; a grouped receipt's go on the documents it groups.
+                Dim lDocs As New List(Of DataRow)
+                If NTSCStr(dtrTm("xx_raggr")) = "S" And dttCorr IsNot Nothing Then
+                    lDocs.AddRange(dttCorr.Select("xx_dtttm = " & NTSCInt(dtrTm("xx_dtttm")).ToString))
+                Else
+                    lDocs.Add(dtrTm)
+                End If
+                For Each dtrDoc As DataRow In lDocs
+                    Execute(oConn, oTrans, "UPDATE testmag SET tm_flcont = @p5, tm_datregef = @p6, tm_numregef = @p7, tm_datregin = @p8, tm_numrgin = @p9, " &
+                            "tm_datregom = @p10, tm_numregom = @p11, tm_numprot = @p12, tm_alfpro = @p13, tm_nregiva = @p14, tm_numdoc2 = @p15, " &
+                            "tm_numpro2 = @p16, tm_ultagg = @p17 WHERE codditt = @p0 AND tm_tipork = @p1 AND tm_anno = @p2 AND tm_serie = @p3 AND tm_numdoc = @p4",
+                            strDitta, dtrDoc("tm_tipork"), dtrDoc("tm_anno"), dtrDoc("tm_serie"), dtrDoc("tm_numdoc"), dtrTm("tm_flcont"), dtrTm("tm_datregef"),
+                            dtrTm("tm_numregef"), dtrTm("tm_datregin"), dtrTm("tm_numrgin"), dtrTm("tm_datregom"), dtrTm("tm_numregom"), dtrTm("tm_numprot"),
+                            dtrTm("tm_alfpro"), dtrTm("tm_nregiva"), dtrTm("tm_numdoc2"), dtrTm("tm_numpro2"), dtrTm("tm_ultagg"))
+                Next
 
                 ' The protocols taken on the VAT registers and, for a self-invoice, its number.
                 If bAggProt Then AggNuma(strDitta, "P", strKeyProt, NTSCDate(strDatreg).Year, lNumprotNuma, True, True, strErr, oTrans)

@@ -200,8 +200,35 @@ Partial Public Class CLEVEPNFA
         End Try
     End Function
 
+    ''' <summary>
+    ''' The checks before posting notule: the customers' and transit accounts for notule set in
+    ''' 'Personalizzazione contabilità', and the notule cause of 'Personalizzazione parcellazione'
+    ''' existing and not a VAT cause.
+    ''' </summary>
     Public Overridable Function TestPrecontrolliNotule() As Boolean
-        Throw New NotImplementedException("TestPrecontrolliNotule: issue 4, Re-posting, grouped receipts and parcels")
+        Dim dttCau As New DataTable
+        Try
+            If lConClinot = 0 Or lConTranot = 0 Then
+                LogWrite(oApp.Tr(Me, 0, "In 'Personalizzazione contabilità' non sono state impostate le contropartite 'Clienti c/notule' e/o 'Transitorio notule'." & vbCrLf &
+                                 "Contabilizzazione notule non possibile."), True)
+                Return False
+            End If
+            If Not oCldPnfa.ValCodiceDb(nCausNotul.ToString, strDittaCorrente, "TABCAUC", "N", "", dttCau) Then
+                LogWrite(oApp.Tr(Me, 0, "Causale contabile notule |" & nCausNotul & "| inesistente o non impostata in 'Personalizzazione parcellazione'." & vbCrLf &
+                                 "Contabilizzazione notule non possibile."), True)
+                Return False
+            End If
+            If NTSCStr(dttCau.Rows(0)("tb_tipreg")) <> " " Then
+                LogWrite(oApp.Tr(Me, 0, "La causale contabile notule |" & nCausNotul & "| non puo' essere una causale di tipo Iva." & vbCrLf &
+                                 "Contabilizzazione notule non possibile."), True)
+                Return False
+            End If
+            Return True
+        Catch ex As Exception
+            If GestErrorCallThrow() Then Throw New NTSException(GestError(ex, Me, "", oApp.InfoError, "", False))
+            ThrowRemoteEvent(New NTSEventArgs("", GestError(ex, Me, "", oApp.InfoError, "", False)))
+            Return False
+        End Try
     End Function
 
     Public Overridable Function WriPriana(ByRef dtrTm As DataRow, ByVal lConto As Integer, ByVal strDarave As String, ByVal dImporto As Decimal,

@@ -1,9 +1,9 @@
 -- Cash register NEGOZIO: closings of 5 and 20 February and 10 March 2026, one cash movement each,
 -- posted with registrations 100, 101 and 102.
 INSERT INTO chiucassa (codditt, mc_codrepc, mc_datapertura, mc_datchiusura) VALUES
-  ('PROVA', 'NEGOZIO', '2026-02-05 08:00', '2026-02-05 20:00'),
-  ('PROVA', 'NEGOZIO', '2026-02-20 08:00', '2026-02-20 20:00'),
-  ('PROVA', 'NEGOZIO', '2026-03-10 08:00', '2026-03-10 20:00');
+  ('PROVA', 'NEGOZIO', '2026-02-05', '2026-02-05'),
+  ('PROVA', 'NEGOZIO', '2026-02-20', '2026-02-20'),
+  ('PROVA', 'NEGOZIO', '2026-03-10', '2026-03-10');
 INSERT INTO movcassa (codditt, mv_codrepc, mv_datmov, mv_progr, mv_importo, mv_datreg, mv_numreg) VALUES
   ('PROVA', 'NEGOZIO', '2026-02-05 10:00', 1, 122, '2026-02-05', 100),
   ('PROVA', 'NEGOZIO', '2026-02-20 11:00', 1, 61, '2026-02-20', 101),

@@ -1,0 +1,68 @@
+' Effects and commissions after posting (GeneraEffetti, GeneraProvvigioni), called from behind the
+' licence check.
+Public Class EffettiProvvigioniTests
+
+    Private ReadOnly aEvents As New List(Of String)
+    Private ReadOnly oCle As CLEVEPNFA
+
+    Public Sub New()
+        TestDb.Reset()
+        oCle = TestDb.NewEntity(aEvents)
+        oCle.nEscomp = 2026
+    End Sub
+
+    ''' <summary>The invoice E of that number, as posting reads it.</summary>
+    Private Function Documento(ByVal lNumdoc As Integer) As DataRow
+        Dim dttDoc As New DataTable
+        oCle.oCldPnfa.GetDocumentiDaContab("PROVA", "A", "0", 2026, "01/01/2026", "31/12/2026", "E", "E", lNumdoc, lNumdoc, True, 0, dttDoc, False)
+        Return dttDoc.Rows(0)
+    End Function
+
+    <Fact>
+    Public Sub GeneraEffetti_OpenBankReceiptIssued_SettledOneNot()
+        Dim dttPN As DataTable = oCle.oCldPnfa.GetStrutturaTabella("PRINOT")
+        For Each aRiga As Object() In {New Object() {1, 1601, "D", 1220D}, New Object() {2, 4001, "A", 1000D}, New Object() {3, 6001, "A", 220D}}
+            Dim dtrPn As DataRow = dttPN.NewRow
+            dtrPn("pn_datreg") = New Date(2026, 2, 10) : dtrPn("pn_riga") = aRiga(0) : dtrPn("pn_conto") = aRiga(1)
+            dtrPn("pn_darave") = aRiga(2) : dtrPn("pn_importo") = aRiga(3)
+            dttPN.Rows.Add(dtrPn)
+        Next
+        Dim dttSC As New DataTable
+        oCle.oCldPnfa.GetScadenFattura("PROVA", 1601, 2026, "E", 1, False, "N", -1, dttSC)
+
+        Assert.True(oCle.GeneraEffetti(Documento(1), dttPN, dttSC, "E 1"))
+        Assert.Empty(aEvents)
+        Dim dttEff As DataTable = TestDb.Query("SELECT ef_anno, ef_numeff, ef_datemis, ef_causale, ef_conto, ef_importo, ef_numrata FROM effetti")
+        Assert.Equal(1, dttEff.Rows.Count)
+        Assert.Equal(New Object() {2026, 1, New Date(2026, 2, 10), 60, 5101, 700D, 1}, dttEff.Rows(0).ItemArray)
+        Dim dttEmessi As DataTable = TestDb.Query("SELECT sc_fldis, sc_anneff, sc_numeff FROM scaden WHERE sc_conto = 1601 ORDER BY sc_numrata")
+        Assert.Equal(New Object() {"S", 2026, 1}, dttEmessi.Rows(0).ItemArray)
+        Assert.Equal(New Object() {" ", 0, 0}, dttEmessi.Rows(1).ItemArray)
+    End Sub
+
+    <Fact>
+    Public Sub GeneraProvvigioni_KeptWhenMatching_RewrittenWhenNot_RefusedWhenPaid()
+        TestDb.Exec("UPDATE anaditac SET ac_provvig2 = 'S' WHERE codditt = 'PROVA'")
+        Dim strProvv As String = "SELECT pv_codage, pv_impopv, pv_provv, pv_impvpag, pv_impvmat FROM provvig WHERE pv_serie = 'E' AND pv_numdoc = @p0 ORDER BY pv_codage"
+        Dim dttSC As DataTable = oCle.oCldPnfa.GetStrutturaTabella("SCADEN")
+        Dim dttPN As DataTable = oCle.oCldPnfa.GetStrutturaTabella("PRINOT")
+
+        ' Stored as the document says: kept, matured amount included.
+        Assert.True(oCle.GeneraProvvigioni(Documento(2), dttPN, dttSC, "E 2"))
+        Assert.Equal(New Object() {61, 1000D, 50D, 0D, 50D}, TestDb.Query(strProvv, 2).Rows(0).ItemArray)
+
+        ' Another commission for agent 61: both agents' rows written again from the document.
+        Assert.True(oCle.GeneraProvvigioni(Documento(3), dttPN, dttSC, "E 3"))
+        Dim dttPv As DataTable = TestDb.Query(strProvv, 3)
+        Assert.Equal(2, dttPv.Rows.Count)
+        Assert.Equal(New Object() {61, 1000D, 50D, 0D, 0D}, dttPv.Rows(0).ItemArray)
+        Assert.Equal(New Object() {62, 1000D, 20D, 0D, 0D}, dttPv.Rows(1).ItemArray)
+
+        ' Different and paid: refused, left as it is.
+        Assert.False(oCle.GeneraProvvigioni(Documento(4), dttPN, dttSC, "E 4"))
+        Assert.Contains(oCle.aLog, Function(s) s.Contains("per il documento |E 4| alcune provvigioni risultano PAGATE per l'agente/i |61|"))
+        Assert.Equal(New Object() {61, 1000D, 40D, 40D, 0D}, TestDb.Query(strProvv, 4).Rows(0).ItemArray)
+        Assert.Empty(aEvents)
+    End Sub
+
+End Class
