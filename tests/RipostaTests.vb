@@ -60,7 +60,7 @@ Public Class RipostaTests
     Public Sub Bnpapnpa_ParcelPosted_NotuleRefusedByPrecheck()
         Assert.True(Posta("1", "01/02/2026", "28/02/2026", strParent:="BNPAPNPA"))
         Assert.Equal("S", CStr(TestDb.Query("SELECT tm_flcont FROM testmag WHERE tm_tipork = '1'").Rows(0)(0)))
-        Assert.Equal({610D}, Importi("sc_alfpar = ' ' AND sc_numpar = 1 AND sc_controp = 1002"))
+        Assert.Equal({610D}, Importi("sc_alfpar = ' ' AND sc_numpar = 11 AND sc_controp = 1002"))
 
         Assert.False(Posta("3", "01/02/2026", "28/02/2026", strParent:="BNPAPNPA"))
         Assert.Contains(oCle.aLog, Function(s) s.Contains("'Clienti c/notule'"))

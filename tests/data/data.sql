@@ -75,14 +75,14 @@ INSERT INTO testmag (codditt, tm_tipork, tm_anno, tm_serie, tm_numdoc, tm_tipobf
   ('PROVA', 'C', 2026, ' ', 1, 2, 1003, '2026-02-05', 1, 'NEGOZIO', 1, 122, 122, 22, 100, 22, 1, 100, '2026-02-05', 'N'),
   ('PROVA', 'C', 2026, ' ', 2, 2, 1003, '2026-02-05', 1, 'NEGOZIO', 1, 61, 61, 22, 50, 11, 1, 50, '2026-02-05', 'N');
 
--- Parcels (BNPAPNPA): settings of a firm that is not a professional (TABPEPA row 2), parcel 1 of
--- type 1 for customer 1002 with its row, and notula 1 of type 3.
+-- Parcels (BNPAPNPA): settings of a firm that is not a professional (TABPEPA row 2), parcel 11 of
+-- type 1 for customer 1002 with its row, and notula 12 of type 3.
 INSERT INTO tabpepa (codditt, tb_codpepa, tb_cauemft, tb_cauemnt, tb_contrribo) VALUES ('PROVA', 2, 10, 13, 1);
 INSERT INTO anaditpa (codditt) VALUES ('PROVA');
 INSERT INTO tabnuma (codditt, tb_numtipo, tb_numserie, tb_numcodl, tb_numtregiva, tb_numnregiva) VALUES ('PROVA', 'P1', ' ', 2026, 'V', 1);
 INSERT INTO testmag (codditt, tm_tipork, tm_anno, tm_serie, tm_numdoc, tm_tipobf, tm_conto, tm_datdoc, tm_codpaga,
   tm_totdoc, tm_compens, tm_codiva_1, tm_imponib_1, tm_imposta_1, tm_dtcomiva, tm_flcont) VALUES
-  ('PROVA', '1', 2026, ' ', 1, 1, 1002, '2026-02-10', 3, 610, 500, 22, 500, 110, '2026-02-10', 'N'),
-  ('PROVA', '3', 2026, ' ', 1, 1, 1002, '2026-02-10', 3, 300, 300, 0, 0, 0, '2026-02-10', 'N');
+  ('PROVA', '1', 2026, ' ', 11, 1, 1002, '2026-02-10', 3, 610, 500, 22, 500, 110, '2026-02-10', 'N'),
+  ('PROVA', '3', 2026, ' ', 12, 1, 1002, '2026-02-10', 3, 300, 300, 0, 0, 0, '2026-02-10', 'N');
 INSERT INTO movmag (codditt, mm_tipork, mm_anno, mm_serie, mm_numdoc, mm_riga, mm_controp, mm_valore) VALUES
-  ('PROVA', '1', 2026, ' ', 1, 1, 1, 500);
+  ('PROVA', '1', 2026, ' ', 11, 1, 1, 500);
