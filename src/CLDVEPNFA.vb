@@ -162,6 +162,10 @@ Partial Public Class CLDVEPNFA
         Return True
     End Function
 
+    ' The documents (d) that the rows of document @p1/@p2/@p3/@p4 come from (their origin); closed by the caller.
+    Private Const SQL_ORIGINI As String = "(d.tm_tipork, d.tm_anno, d.tm_serie, d.tm_numdoc) IN (SELECT mm_ortipo, mm_oranno, mm_orserie, mm_ornum " &
+                                          "FROM movmag WHERE codditt = @p0 AND mm_tipork = @p1 AND mm_anno = @p2 AND mm_serie = @p3 AND mm_numdoc = @p4"
+
     ''' <summary>
     ''' The advances collected on the DDTs that a deferred invoice bills (its rows' origin): the due
     ''' dates of the DDTs' collection registrations still open, or settled by the invoice's earlier
@@ -173,8 +177,7 @@ Partial Public Class CLDVEPNFA
                                "AND s.sc_conto = CASE WHEN (@p8 <> '0' OR @p9) AND d.tm_contfatt <> 0 THEN d.tm_contfatt ELSE d.tm_conto END " &
                                "WHERE d.codditt = @p0 AND d.tm_numrgin <> 0 AND s.sc_integr = @p5 AND s.sc_codvalu = @p6 " &
                                "AND (s.sc_flsaldato <> 'S' OR (s.sc_dtsaldato = @p7 AND s.sc_rgsaldato = @p10)) " &
-                               "AND (d.tm_tipork, d.tm_anno, d.tm_serie, d.tm_numdoc) IN (SELECT mm_ortipo, mm_oranno, mm_orserie, mm_ornum FROM movmag " &
-                               "WHERE codditt = @p0 AND mm_tipork = @p1 AND mm_anno = @p2 AND mm_serie = @p3 AND mm_numdoc = @p4 AND mm_ortipo = 'B') " &
+                               "AND " & SQL_ORIGINI & " AND mm_ortipo = 'B') " &
                                "ORDER BY s.sc_conto, s.sc_annpar, s.sc_alfpar, s.sc_numpar, s.sc_numrata",
                                strDitta, strTipork, nAnno, strSerie, lNumdoc, strInteg, nValuta, NTSCDate(strDatreg), strUsaContoFattDoc, bUsaContoFatt, lNumreg)
         Return True
@@ -183,8 +186,7 @@ Partial Public Class CLDVEPNFA
     ''' <summary>The DDTs that an invoice bills (its rows' origin) and that were posted with an accrual.</summary>
     Public Overridable Function GetDdtPerStornoAcconti(ByVal strDitta As String, ByVal strTipork As String, ByVal nAnno As Integer, ByVal strSerie As String, ByVal lNumdoc As Integer, ByRef dttOut As DataTable) As Boolean
         dttOut = OpenRecordset("SELECT d.* FROM testmag d WHERE d.codditt = @p0 AND d.tm_flcont = 'S' AND d.tm_numregef <> 0 " &
-                               "AND (d.tm_tipork, d.tm_anno, d.tm_serie, d.tm_numdoc) IN (SELECT mm_ortipo, mm_oranno, mm_orserie, mm_ornum FROM movmag " &
-                               "WHERE codditt = @p0 AND mm_tipork = @p1 AND mm_anno = @p2 AND mm_serie = @p3 AND mm_numdoc = @p4) " &
+                               "AND " & SQL_ORIGINI & ") " &
                                "ORDER BY d.tm_anno, d.tm_serie, d.tm_numdoc", strDitta, strTipork, nAnno, strSerie, lNumdoc)
         Return True
     End Function
