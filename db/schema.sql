@@ -1,6 +1,7 @@
 -- PostgreSQL 15 schema of the tables that CLEVEPNFA (src/*.vb) and its data layer read or write.
 -- Generated from /work/tmp/gen_schema.py; see /work/tmp/schema-notes.md for which code uses which column.
--- Every table carries codditt, the company. Blank flags and codes are a single space.
+-- Every table carries codditt, the company. Blank codes are a single space; a flag defaults to the value
+-- that the code reads as off: 'N' where the code takes "N" for off, else a single space.
 
 -- Tables fixed by the framework stand-ins (stubs/CLD__BASE.vb).
 CREATE TABLE tabnuma (
@@ -71,7 +72,7 @@ CREATE TABLE testmag (
     tm_codese integer NOT NULL DEFAULT 0,
     tm_scorpo varchar(1) NOT NULL DEFAULT ' ',
     tm_retail varchar(1) NOT NULL DEFAULT ' ',
-    tm_scostp varchar(1) NOT NULL DEFAULT ' ',
+    tm_scostp varchar(1) NOT NULL DEFAULT 'N',
     tm_flscdb varchar(1) NOT NULL DEFAULT ' ',
     tm_flagiva_1 varchar(1) NOT NULL DEFAULT ' ',
     tm_totdoc numeric(18,6) NOT NULL DEFAULT 0,
@@ -495,7 +496,7 @@ CREATE TABLE scaden (
     sc_tiposeqrid varchar(1) NOT NULL DEFAULT ' ',
     sc_fldis varchar(1) NOT NULL DEFAULT ' ',
     sc_dtdist timestamp NULL,
-    sc_flsaldato varchar(1) NOT NULL DEFAULT ' ',
+    sc_flsaldato varchar(1) NOT NULL DEFAULT 'N',
     sc_dtsaldato timestamp NULL,
     sc_rgsaldato integer NOT NULL DEFAULT 0,
     sc_datreg timestamp NOT NULL DEFAULT '1900-01-01',
@@ -693,7 +694,7 @@ CREATE TABLE anagra (
     an_flci varchar(1) NOT NULL DEFAULT ' ',
     an_tpsogiva varchar(1) NOT NULL DEFAULT ' ',
     an_sosppr varchar(1) NOT NULL DEFAULT ' ',
-    an_accperi varchar(1) NOT NULL DEFAULT ' ',
+    an_accperi varchar(1) NOT NULL DEFAULT 'N',
     an_tipacq varchar(1) NOT NULL DEFAULT ' ',
     an_noivaind varchar(1) NOT NULL DEFAULT ' ',
     an_codbanc integer NOT NULL DEFAULT 0,
@@ -729,14 +730,14 @@ CREATE TABLE anagca (
     codditt varchar(12) NOT NULL,
     ac_conto integer NOT NULL DEFAULT 0,
     ac_flci varchar(1) NOT NULL DEFAULT ' ',
-    ac_accperi varchar(1) NOT NULL DEFAULT ' ',
-    ac_richcena varchar(1) NOT NULL DEFAULT ' ',
-    ac_richcfam varchar(1) NOT NULL DEFAULT ' ',
-    ac_richcomm varchar(1) NOT NULL DEFAULT ' ',
-    ac_richdivi varchar(1) NOT NULL DEFAULT ' ',
-    ac_richstab varchar(1) NOT NULL DEFAULT ' ',
-    ac_richarti varchar(1) NOT NULL DEFAULT ' ',
-    ac_richcli varchar(1) NOT NULL DEFAULT ' ',
+    ac_accperi varchar(1) NOT NULL DEFAULT 'N',
+    ac_richcena varchar(1) NOT NULL DEFAULT 'N',
+    ac_richcfam varchar(1) NOT NULL DEFAULT 'N',
+    ac_richcomm varchar(1) NOT NULL DEFAULT 'N',
+    ac_richdivi varchar(1) NOT NULL DEFAULT 'N',
+    ac_richstab varchar(1) NOT NULL DEFAULT 'N',
+    ac_richarti varchar(1) NOT NULL DEFAULT 'N',
+    ac_richcli varchar(1) NOT NULL DEFAULT 'N',
     ac_unmis varchar(3) NOT NULL DEFAULT ' ',
     ac_codmaca integer NOT NULL DEFAULT 0,
     PRIMARY KEY (codditt, ac_conto)
@@ -1006,7 +1007,7 @@ CREATE TABLE tabciva (
     tb_inded numeric(18,6) NOT NULL DEFAULT 0,
     tb_tipacq varchar(1) NOT NULL DEFAULT ' ',
     tb_rilanacq varchar(1) NOT NULL DEFAULT ' ',
-    tb_revcharge varchar(1) NOT NULL DEFAULT ' ',
+    tb_revcharge varchar(1) NOT NULL DEFAULT 'N',
     PRIMARY KEY (codditt, tb_codciva)
 );
 
@@ -1034,12 +1035,12 @@ CREATE TABLE tabtpbf (
     codditt varchar(12) NOT NULL,
     tb_codtpbf integer NOT NULL DEFAULT 0,
     tb_codcauc integer NOT NULL DEFAULT 0,
-    tb_prestserv varchar(1) NOT NULL DEFAULT ' ',
+    tb_prestserv varchar(1) NOT NULL DEFAULT 'N',
     tb_autotr varchar(1) NOT NULL DEFAULT ' ',
     tb_flresocl varchar(1) NOT NULL DEFAULT ' ',
-    tb_fattsosp varchar(1) NOT NULL DEFAULT ' ',
-    tb_fattextrc varchar(1) NOT NULL DEFAULT ' ',
-    tb_fattrevch varchar(1) NOT NULL DEFAULT ' ',
+    tb_fattsosp varchar(1) NOT NULL DEFAULT 'N',
+    tb_fattextrc varchar(1) NOT NULL DEFAULT 'N',
+    tb_fattrevch varchar(1) NOT NULL DEFAULT 'N',
     tb_flacconto varchar(1) NOT NULL DEFAULT ' ',
     PRIMARY KEY (codditt, tb_codtpbf)
 );
@@ -1094,7 +1095,7 @@ CREATE TABLE tabduri (
     tb_anno integer NOT NULL DEFAULT 0,
     tb_codatti integer NOT NULL DEFAULT 0,
     tb_ftfig varchar(1) NOT NULL DEFAULT ' ',
-    tb_regautotr varchar(1) NOT NULL DEFAULT ' ',
+    tb_regautotr varchar(1) NOT NULL DEFAULT 'N',
     tb_atmentri varchar(1) NOT NULL DEFAULT ' ',
     tb_tipoprot varchar(1) NOT NULL DEFAULT ' ',
     tb_serfatt varchar(20) NOT NULL DEFAULT ' ',

@@ -30,11 +30,21 @@ Partial Public Class CLDVEPNFA
         Return dttOut
     End Function
 
-    ''' <summary>An empty table with the columns of a table of the database, named as the table.</summary>
+    ''' <summary>An empty table with the columns of a table of the database, named as the table, each column
+    ''' carrying its database default.</summary>
     Public Overridable Function GetStrutturaTabella(ByVal strTabella As String) As DataTable
         If Not Text.RegularExpressions.Regex.IsMatch(strTabella, "^[A-Za-z][A-Za-z0-9_]*$") Then Throw New ArgumentException(strTabella)
         Dim dttOut As DataTable = OpenRecordset("SELECT * FROM " & strTabella.ToLower & " WHERE false")
         dttOut.TableName = strTabella
+        Dim dttDef As DataTable = OpenRecordset("SELECT column_name, column_default FROM information_schema.columns WHERE table_schema = current_schema() " &
+                                                "AND table_name = @p0 AND column_default IS NOT NULL", strTabella.ToLower)
+        If dttDef.Rows.Count = 0 Then Return dttOut
+        ' The defaults are expressions of the catalogue, worked out by the database in one row.
+        Dim dtrVal As DataRow = OpenRecordset("SELECT " & String.Join(", ", dttDef.Rows.Cast(Of DataRow).Select(
+                                              Function(r) CStr(r("column_default")) & " AS """ & CStr(r("column_name")) & """"))).Rows(0)
+        For Each dtrDef As DataRow In dttDef.Rows
+            dttOut.Columns(CStr(dtrDef("column_name"))).DefaultValue = dtrVal(CStr(dtrDef("column_name")))
+        Next
         Return dttOut
     End Function
 
@@ -50,7 +60,7 @@ Partial Public Class CLDVEPNFA
                                "COALESCE(p1.tb_concassp, 0) AS tb_concassp, COALESCE(p2.tb_concassp, 0) AS tb_concassp2, " &
                                "COALESCE(p1.tb_codcovg, 0) AS tb_codcovg, COALESCE(cm.tb_codcacadd, 0) AS tb_codcacadd, " &
                                "COALESCE(st.tb_codstab, 0) AS tb_codstab, COALESCE(st.tb_contocorrinc, 0) AS tb_contocorrinc, " &
-                               "COALESCE(cc.mc_datapertura, '1900-01-01') AS mc_datapertura, CAST(' ' AS varchar) AS xx_raggr, 0 AS xx_dtttm " &
+                               "COALESCE(cc.mc_datapertura, '1900-01-01') AS mc_datapertura, CAST('N' AS varchar) AS xx_raggr, 0 AS xx_dtttm " &
                                "FROM testmag t " &
                                "LEFT JOIN tabtpbf tp ON tp.codditt = t.codditt AND tp.tb_codtpbf = t.tm_tipobf " &
                                "LEFT JOIN tabcauc ca ON ca.codditt = t.codditt AND ca.tb_codcauc = tp.tb_codcauc " &

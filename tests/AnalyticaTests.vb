@@ -11,7 +11,7 @@ Public Class AnalyticaTests
     End Sub
 
     Private Function Documento(ByVal lNumdoc As Integer) As DataRow
-        Return oCle.oCldPnfa.OpenRecordset("SELECT *, ' ' AS xx_raggr, 0 AS xx_dtttm FROM testmag WHERE codditt = @p0 AND tm_tipork = 'A' " &
+        Return oCle.oCldPnfa.OpenRecordset("SELECT *, 'N' AS xx_raggr, 0 AS xx_dtttm FROM testmag WHERE codditt = @p0 AND tm_tipork = 'A' " &
                                            "AND tm_anno = 2026 AND tm_serie = 'Z' AND tm_numdoc = @p1", TestDb.DITTA, lNumdoc).Rows(0)
     End Function
 

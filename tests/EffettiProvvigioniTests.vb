@@ -40,6 +40,46 @@ Public Class EffettiProvvigioniTests
         Assert.Equal(New Object() {" ", 0, 0}, dttEmessi.Rows(1).ItemArray)
     End Sub
 
+    ''' <summary>The journal of an invoice of 1220 of 10/02/2026 on customer 1601, as Wripn builds it.</summary>
+    Private Function Giornale() As DataTable
+        Dim dttPN As DataTable = oCle.oCldPnfa.GetStrutturaTabella("PRINOT")
+        For Each aRiga As Object() In {New Object() {1, 1601, "D", 1220D}, New Object() {2, 4001, "A", 1000D}, New Object() {3, 6001, "A", 220D}}
+            Dim dtrPn As DataRow = dttPN.NewRow
+            dtrPn("pn_datreg") = New Date(2026, 2, 10) : dtrPn("pn_riga") = aRiga(0) : dtrPn("pn_conto") = aRiga(1)
+            dtrPn("pn_darave") = aRiga(2) : dtrPn("pn_importo") = aRiga(3)
+            dttPN.Rows.Add(dtrPn)
+        Next
+        Return dttPN
+    End Function
+
+    ''' <summary>Saves a document's journal and due dates as ElaboraTipo hands them to CreaRegistrazione;
+    ''' re-posting passes the earlier registration and the earlier due dates that it marked.</summary>
+    Private Sub Registra(ByVal drT As DataRow, ByVal dttPN As DataTable, ByVal dttSC As DataTable, Optional ByVal lNumregEf As Integer = 0,
+                         Optional ByVal dttScadSald As DataTable = Nothing)
+        Dim strErr As String = ""
+        Assert.True(oCle.oCldPnfa.CreaRegistrazione("PROVA", dttPN, oCle.oCldPnfa.GetStrutturaTabella("MOVIVA"), dttSC, oCle.oCldPnfa.GetStrutturaTabella("PRIANA"),
+                                                    "10/02/2026", drT, "N", "10/02/2026", lNumregEf, "", 0, "", 0, False, 0, 0, "", 0, False, 0, 0, "", strErr,
+                                                    2026, "E", CInt(drT("tm_numdoc")), False, "", 0, False, "", 0, "A", Nothing, False, New DataTable, False, "N",
+                                                    If(dttScadSald, New DataTable), oCle.bGiroEffettiNoChisCli, oCle.lConEff, False, False, oCle.dsCove, 0, False), strErr)
+    End Sub
+
+    <Fact>
+    Public Sub GeneraEffetti_OnTheDueDatesThatAggScadenBuilds()
+        ' E 5 as posting reads it: not grouped, so a collection would be written from its own row.
+        Dim drT As DataRow = Documento(5)
+        Assert.Equal("N", CStr(drT("xx_raggr")))
+        ' Its due dates as AggScaden puts them into the working table, saved, then handed to GeneraEffetti.
+        oCle.dttSC = oCle.oCldPnfa.GetStrutturaTabella("SCADEN")
+        Assert.True(oCle.LeggiTabpevePeacPecgConto(1601, "10/02/2026"))
+        Assert.True(oCle.AggScaden(drT, "10/02/2026", 1, 10, "10/02/2026", 5, "E", 2026, "E", 5, "D"))
+        Dim dttPN As DataTable = Giornale()
+        Registra(drT, dttPN, oCle.dttSC)
+
+        Assert.True(oCle.GeneraEffetti(drT, dttPN, oCle.dttSC, "E 5"))
+        Assert.Empty(aEvents)
+        Assert.Equal({406.67D, 406.67D, 406.66D}, TestDb.Query("SELECT ef_importo FROM effetti WHERE ef_numpar = 5 ORDER BY ef_numrata").Rows.Cast(Of DataRow).Select(Function(r) CDec(r(0))))
+    End Sub
+
     <Fact>
     Public Sub GeneraProvvigioni_KeptWhenMatching_RewrittenWhenNot_RefusedWhenPaid()
         TestDb.Exec("UPDATE anaditac SET ac_provvig2 = 'S' WHERE codditt = 'PROVA'")

@@ -6,13 +6,14 @@ INSERT INTO anagra (codditt, an_conto, an_descr1, an_tipo, an_partite, an_scaden
 INSERT INTO tabcage (codditt, tb_codcage, tb_tippro) VALUES ('PROVA', 61, 'F'), ('PROVA', 62, 'F');
 
 -- E 1: bank receipts, its item with an open instalment and a settled one. E 2-4: bank transfer, agent 61
--- (E 3 also agent 62), base 1000, commissions 50 and 20.
+-- (E 3 also agent 62), base 1000, commissions 50 and 20. E 5: bank receipts, not posted yet.
 INSERT INTO testmag (codditt, tm_tipork, tm_anno, tm_serie, tm_numdoc, tm_conto, tm_datdoc, tm_codpaga, tm_totdoc,
   tm_annpar, tm_alfpar, tm_numpar, tm_codagen, tm_codagen2, tm_impprov, tm_totprov, tm_totprov2, tm_flcont) VALUES
   ('PROVA', 'A', 2026, 'E', 1, 1601, '2026-02-10', 2, 1220, 2026, 'E', 1, 0, 0, 0, 0, 0, 'S'),
   ('PROVA', 'A', 2026, 'E', 2, 1601, '2026-02-10', 3, 1220, 2026, 'E', 2, 61, 0, 1000, 50, 0, 'N'),
   ('PROVA', 'A', 2026, 'E', 3, 1601, '2026-02-10', 3, 1220, 2026, 'E', 3, 61, 62, 1000, 50, 20, 'N'),
-  ('PROVA', 'A', 2026, 'E', 4, 1601, '2026-02-10', 3, 1220, 2026, 'E', 4, 61, 0, 1000, 50, 0, 'N');
+  ('PROVA', 'A', 2026, 'E', 4, 1601, '2026-02-10', 3, 1220, 2026, 'E', 4, 61, 0, 1000, 50, 0, 'N'),
+  ('PROVA', 'A', 2026, 'E', 5, 1601, '2026-02-10', 2, 1220, 2026, 'E', 5, 0, 0, 0, 0, 0, 'N');
 INSERT INTO scaden (codditt, sc_conto, sc_annpar, sc_alfpar, sc_numpar, sc_integr, sc_numrata, sc_datsca, sc_importo,
   sc_tippaga, sc_darave, sc_flsaldato) VALUES
   ('PROVA', 1601, 2026, 'E', 1, 'N', 1, '2026-03-31', 700, 2, 'D', 'N'),
