@@ -375,7 +375,9 @@ Partial Public Class CLDVEPNFA
 
     ''' <summary>Saves in one transaction what a document produced: journal, VAT, due-date and analytic rows,
     ''' the reversal of the accruals of the DDTs it bills, the document's posting marks and the
-    ''' numbering it took. On an error nothing is saved and the error is in strErr.</summary>
+    ''' numbering it took; re-posting first removes the earlier registrations, the earlier due dates of
+    ''' dttScadSald and the effects registrations of those marked DEL;CG. On an error nothing is saved
+    ''' and the error is in strErr.</summary>
     Public Overridable Function CreaRegistrazione(ByVal strDitta As String, ByRef dttPN As DataTable, ByRef dttMO As DataTable, ByRef dttSC As DataTable,
                                                   ByRef dttCA As DataTable, ByVal strDatreg As String, ByRef dtrTm As DataRow, ByVal strInteg As String,
                                                   ByVal strDatregEf As String, ByVal lNumregEf As Integer, ByVal strDatregIn As String, ByVal lNumregIn As Integer,
@@ -411,6 +413,17 @@ Partial Public Class CLDVEPNFA
                         Execute(oConn, oTrans, "DELETE FROM scaden WHERE codditt = @p0 AND sc_conto = @p1 AND sc_annpar = @p2 AND sc_alfpar = @p3 " &
                                 "AND sc_numpar = @p4 AND sc_integr = @p5 AND sc_numrata = @p6", strDitta, dtrOld("sc_conto"), dtrOld("sc_annpar"),
                                 dtrOld("sc_alfpar"), dtrOld("sc_numpar"), dtrOld("sc_integr"), dtrOld("sc_numrata"))
+                        ' DEL;CG;date;numreg: the effects registration of the due date goes too, with the due dates
+                        ' it opened on the effects account and the effects recorded for them.
+                        Dim aOperaz() As String = If(dttScadSald.Columns.Contains("xx_operaz"), NTSCStr(dtrOld("xx_operaz")), "").Split(";"c)
+                        If aOperaz.Length = 4 AndAlso aOperaz(0) = "DEL" AndAlso aOperaz(1) = "CG" Then
+                            Dim aReg() As Object = {strDitta, NTSCDate(aOperaz(2)), NTSCInt(aOperaz(3)), lConEff}
+                            Execute(oConn, oTrans, "DELETE FROM effetti e USING scaden s WHERE s.codditt = @p0 AND s.sc_datreg = @p1 AND s.sc_numreg = @p2 " &
+                                    "AND s.sc_conto = @p3 AND e.codditt = s.codditt AND e.ef_anno = s.sc_anneff AND e.ef_tippaga = s.sc_tippaga " &
+                                    "AND e.ef_numeff = s.sc_numeff", aReg)
+                            Execute(oConn, oTrans, "DELETE FROM scaden WHERE codditt = @p0 AND sc_datreg = @p1 AND sc_numreg = @p2 AND sc_conto = @p3", aReg)
+                            Execute(oConn, oTrans, "DELETE FROM prinot WHERE codditt = @p0 AND pn_datreg = @p1 AND pn_numreg = @p2", aReg.Take(3).ToArray)
+                        End If
                     Next
                 End If
 

@@ -1,5 +1,6 @@
 ' Stand-in for the ERP's effects generation entity (CLECGGNEF), which GeneraEffetti hands the
-' unsettled bank-receipt due dates of a posted document to.
+' unsettled bank-receipt due dates of a posted document to: it records each effect and posts its
+' issue, the registration that moves the amount onto the effects account with a due date there.
 Imports Npgsql
 
 Public Class CLECGGNEF
@@ -12,11 +13,13 @@ Public Class CLECGGNEF
     Public nEscompCorr As Integer
     Public dsPrinModel As DataSet
     Public nCountLog As Integer
+    Private lConclrb As Integer
 
     ''' <summary>
     ''' The company's data (TABANAZ into dttAnaz), whether it issues effects without closing the
     ''' customer's item (bParc: ANADITAC.ac_effchiucli not S), and from its accounting settings
-    ''' (TABPECG row 1) the cause of the effects and their account (counterpart or account); 0 when not set.
+    ''' (TABPECG row 1) the cause of the effects and their account, and the "Clienti C/RB" account (each
+    ''' counterpart or account); 0 when not set.
     ''' </summary>
     Public Function LeggiDatiDitta(ByVal strDitta As String, ByRef nCausale As Integer, ByRef lConto As Integer) As Boolean
         Dim dttAc As New DataTable
@@ -29,6 +32,7 @@ Public Class CLECGGNEF
             If ocldBase.ValCodiceDb("1", strDitta, "TABPECG", "N", "", dttPecg) Then
                 nCausale = NTSCInt(dttPecg.Rows(0)("tb_caueff"))
                 lConto = ocldBase.TrovaContoDaContrEConto(strDitta, NTSCInt(dttPecg.Rows(0)("tb_contreff")), NTSCInt(dttPecg.Rows(0)("tb_coneff")))
+                lConclrb = ocldBase.TrovaContoDaContrEConto(strDitta, NTSCInt(dttPecg.Rows(0)("tb_conclabpd")), NTSCInt(dttPecg.Rows(0)("tb_conclrb")))
             End If
             Return True
         Catch ex As Exception
@@ -100,14 +104,20 @@ Public Class CLECGGNEF
     ''' scaden, separated by '§'), is not issued yet and has its bank in nBancaDa-nBancaA: numbered in
     ''' the year nEscompCorr by the numbering EA of its payment type, recorded in EFFETTI with issue
     ''' date strDatreg, cause nCausale and account lConto, and the due date marked issued (sc_fldis,
-    ''' sc_anneff, sc_numeff). A due date under dImpMin gets a log message instead. One transaction;
-    ''' False on an error.
+    ''' sc_anneff, sc_numeff). The issue is posted: a registration of cause nCausale on strDatreg,
+    ''' numbered by LegAggRegcDitt, moves the amount from the customer's account (credit, first row) onto
+    ''' lConto (debit, second row), and settles the customer's due date; without the closing of the
+    ''' customer's item (bParc) the credit goes on the "Clienti C/RB" account and the customer's due date
+    ''' stays open. The due date is copied onto lConto, open and carrying that registration. A due date
+    ''' already on lConto has nothing to move. A due date under dImpMin gets a log message instead. One
+    ''' transaction; False on an error.
     ''' </summary>
     Public Function Elabora(ByVal nCausale As Integer, ByVal lConto As Integer, ByVal strDatreg As String, ByVal bFiller1 As Boolean,
                             ByVal dImpMin As Decimal, ByVal strDescr As String, ByVal nBancaDa As Integer, ByVal nBancaA As Integer,
                             ByVal strWhere As String, ByVal nFiller As Integer, ByVal strTipo As String, ByVal bFiller2 As Boolean) As Boolean
         Dim strCond As String = String.Join(" AND ", strWhere.Split("§"c).Select(Function(s) "(" & s & ")"))
         Dim lNumeff As Integer
+        Dim lNumreg As Integer
         Try
             Using oConn As NpgsqlConnection = ocldBase.OpenConnection
                 Using oTrans As NpgsqlTransaction = oConn.BeginTransaction
@@ -133,10 +143,34 @@ Public Class CLECGGNEF
                                          strDittaCorrente, nEscompCorr, dtrSc("sc_tippaga"), lNumeff, NTSCDate(strDatreg), nCausale, lConto,
                                          dtrSc("sc_importo"), dtrSc("sc_datsca"), dtrSc("sc_conto"), dtrSc("sc_annpar"), dtrSc("sc_alfpar"),
                                          dtrSc("sc_numpar"), dtrSc("sc_integr"), dtrSc("sc_numrata"))
+                        lNumreg = 0
+                        If NTSCInt(dtrSc("sc_conto")) <> lConto Then
+                            lNumreg = ocldBase.LegAggRegcDitt(strDittaCorrente, strDatreg)
+                            For Each aRiga As Object() In {New Object() {1, If(bParc, lConclrb, NTSCInt(dtrSc("sc_conto"))), "A", 0D, dtrSc("sc_importo")},
+                                                           New Object() {2, lConto, "D", dtrSc("sc_importo"), 0D}}
+                                ocldBase.Execute(oConn, oTrans, "INSERT INTO prinot (codditt, pn_datreg, pn_numreg, pn_riga, pn_conto, pn_darave, pn_importo, pn_dare, " &
+                                                 "pn_avere, pn_causale, pn_descauc, pn_annpar, pn_alfpar, pn_numpar, pn_integr, pn_escomp) " &
+                                                 "VALUES (@p0, @p1, @p2, @p3, @p4, @p5, @p6, @p7, @p8, @p9, @p10, @p11, @p12, @p13, @p14, @p15)",
+                                                 strDittaCorrente, NTSCDate(strDatreg), lNumreg, aRiga(0), aRiga(1), aRiga(2), dtrSc("sc_importo"), aRiga(3),
+                                                 aRiga(4), nCausale, strDescr, dtrSc("sc_annpar"), dtrSc("sc_alfpar"), dtrSc("sc_numpar"), dtrSc("sc_integr"), nEscompCorr)
+                            Next
+                            Dim dicScEff As Dictionary(Of String, Object) = dttSc.Columns.Cast(Of DataColumn).ToDictionary(Function(c) c.ColumnName, Function(c) dtrSc(c))
+                            dicScEff("sc_conto") = lConto : dicScEff("sc_controp") = dtrSc("sc_conto") : dicScEff("sc_datreg") = NTSCDate(strDatreg)
+                            dicScEff("sc_numreg") = lNumreg : dicScEff("sc_causale") = nCausale : dicScEff("sc_fldis") = "S"
+                            dicScEff("sc_anneff") = nEscompCorr : dicScEff("sc_numeff") = lNumeff
+                            ocldBase.Execute(oConn, oTrans, "INSERT INTO scaden (" & String.Join(", ", dicScEff.Keys) & ") VALUES (" &
+                                             String.Join(", ", dicScEff.Keys.Select(Function(k, i) "@p" & i.ToString)) & ")", dicScEff.Values.ToArray)
+                        End If
                         ocldBase.Execute(oConn, oTrans, "UPDATE scaden SET sc_fldis = 'S', sc_anneff = @p6, sc_numeff = @p7 WHERE codditt = @p0 " &
                                          "AND sc_conto = @p1 AND sc_annpar = @p2 AND sc_alfpar = @p3 AND sc_numpar = @p4 AND sc_integr = @p5 AND sc_numrata = @p8",
                                          strDittaCorrente, dtrSc("sc_conto"), dtrSc("sc_annpar"), dtrSc("sc_alfpar"), dtrSc("sc_numpar"),
                                          dtrSc("sc_integr"), nEscompCorr, lNumeff, dtrSc("sc_numrata"))
+                        If lNumreg <> 0 And Not bParc Then
+                            ocldBase.Execute(oConn, oTrans, "UPDATE scaden SET sc_flsaldato = 'S', sc_dtsaldato = @p6, sc_rgsaldato = @p7 WHERE codditt = @p0 " &
+                                             "AND sc_conto = @p1 AND sc_annpar = @p2 AND sc_alfpar = @p3 AND sc_numpar = @p4 AND sc_integr = @p5 AND sc_numrata = @p8",
+                                             strDittaCorrente, dtrSc("sc_conto"), dtrSc("sc_annpar"), dtrSc("sc_alfpar"), dtrSc("sc_numpar"),
+                                             dtrSc("sc_integr"), NTSCDate(strDatreg), lNumreg, dtrSc("sc_numrata"))
+                        End If
                     Next
                     oTrans.Commit()
                 End Using

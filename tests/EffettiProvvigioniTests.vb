@@ -3,7 +3,7 @@
 Public Class EffettiProvvigioniTests
 
     Private ReadOnly aEvents As New List(Of String)
-    Private ReadOnly oCle As CLEVEPNFA
+    Private oCle As CLEVEPNFA
 
     Public Sub New()
         TestDb.Reset()
@@ -19,25 +19,53 @@ Public Class EffettiProvvigioniTests
     End Function
 
     <Fact>
-    Public Sub GeneraEffetti_OpenBankReceiptIssued_SettledOneNot()
-        Dim dttPN As DataTable = oCle.oCldPnfa.GetStrutturaTabella("PRINOT")
-        For Each aRiga As Object() In {New Object() {1, 1601, "D", 1220D}, New Object() {2, 4001, "A", 1000D}, New Object() {3, 6001, "A", 220D}}
-            Dim dtrPn As DataRow = dttPN.NewRow
-            dtrPn("pn_datreg") = New Date(2026, 2, 10) : dtrPn("pn_riga") = aRiga(0) : dtrPn("pn_conto") = aRiga(1)
-            dtrPn("pn_darave") = aRiga(2) : dtrPn("pn_importo") = aRiga(3)
-            dttPN.Rows.Add(dtrPn)
-        Next
-        Dim dttSC As New DataTable
-        oCle.oCldPnfa.GetScadenFattura("PROVA", 1601, 2026, "E", 1, False, "N", -1, dttSC)
+    Public Sub GeneraEffetti_IssueRegisteredOnTheEffectsAccount_UndoneByRepostingIt()
+        For Each bChiusura As Boolean In {True, False}
+            ' With the closing of the customer's item, and without it (bGiroEffettiNoChisCli).
+            TestDb.Reset()
+            TestDb.Exec("UPDATE anaditac SET ac_effchiucli = @p0", If(bChiusura, "S", "N"))
+            oCle = TestDb.NewEntity(aEvents)
+            oCle.nEscomp = 2026
+            Assert.Equal(Not bChiusura, oCle.bGiroEffettiNoChisCli)
+            Assert.True(oCle.LeggiTabpevePeacPecgConto(1601, "10/02/2026"))
+            Dim oCld As CLDVEPNFA = oCle.oCldPnfa
+            Dim dttSC As New DataTable
+            oCld.GetScadenFattura("PROVA", 1601, 2026, "E", 1, False, "N", -1, dttSC)
 
-        Assert.True(oCle.GeneraEffetti(Documento(1), dttPN, dttSC, "E 1"))
-        Assert.Empty(aEvents)
-        Dim dttEff As DataTable = TestDb.Query("SELECT ef_anno, ef_numeff, ef_datemis, ef_causale, ef_conto, ef_importo, ef_numrata FROM effetti")
-        Assert.Equal(1, dttEff.Rows.Count)
-        Assert.Equal(New Object() {2026, 1, New Date(2026, 2, 10), 60, 5101, 700D, 1}, dttEff.Rows(0).ItemArray)
-        Dim dttEmessi As DataTable = TestDb.Query("SELECT sc_fldis, sc_anneff, sc_numeff FROM scaden WHERE sc_conto = 1601 ORDER BY sc_numrata")
-        Assert.Equal(New Object() {"S", 2026, 1}, dttEmessi.Rows(0).ItemArray)
-        Assert.Equal(New Object() {" ", 0, 0}, dttEmessi.Rows(1).ItemArray)
+            ' E 1: the open instalment gets its effect, the settled one none.
+            Assert.True(oCle.GeneraEffetti(Documento(1), Giornale(), dttSC, "E 1"))
+            Assert.Empty(aEvents)
+            Assert.Equal(New Object() {2026, 1, New Date(2026, 2, 10), 60, 5101, 700D, 1},
+                         TestDb.Query("SELECT ef_anno, ef_numeff, ef_datemis, ef_causale, ef_conto, ef_importo, ef_numrata FROM effetti").Rows.Cast(Of DataRow).Single.ItemArray)
+            ' Its registration: the customer's account, or Clienti C/RB without the closing, then the effects account.
+            Assert.Equal({If(bChiusura, "1601A700", "5201A700"), "5101D700"},
+                         TestDb.Query("SELECT pn_conto, pn_darave, pn_importo FROM prinot WHERE pn_causale = 60 ORDER BY pn_riga").Rows.Cast(Of DataRow).Select(
+                             Function(r) r(0).ToString & r(1).ToString & CDec(r(2)).ToString("0")))
+            Dim dttEff As New DataTable
+            oCld.GetScadenFattura("PROVA", oCle.lConEff, 2026, "E", 1, False, "N", -1, dttEff, , 0, 1)
+            Dim lNumreg As Integer = CInt(dttEff.Rows(0)("sc_numreg"))
+            Assert.Equal(New Object() {"N", New Date(2026, 2, 10), 700D, 1601}, {dttEff.Rows(0)("sc_flsaldato"), dttEff.Rows(0)("sc_datreg"), dttEff.Rows(0)("sc_importo"), dttEff.Rows(0)("sc_controp")})
+            ' The customer's instalment: settled by it, or open and issued.
+            Dim dttCli As DataTable = TestDb.Query("SELECT sc_flsaldato, sc_rgsaldato, sc_fldis, sc_numeff FROM scaden WHERE sc_conto = 1601 AND sc_numpar = 1 ORDER BY sc_numrata")
+            Assert.Equal(If(bChiusura, New Object() {"S", lNumreg, "S", 1}, New Object() {"N", 0, "S", 1}), dttCli.Rows(0).ItemArray)
+            Assert.Equal(New Object() {"S", 0, " ", 0}, dttCli.Rows(1).ItemArray)
+
+            ' Re-posting E 1: the instalment marked as CheckForzaContabConScadenUpd marks it from the due date on the
+            ' effects account, the settled one kept. The effects registration goes with its due date and effect.
+            Dim dttScadSald As New DataTable
+            oCld.GetScadenFattura("PROVA", 1601, 2026, "E", 1, False, "N", -1, dttScadSald)
+            For Each strCol As String In {"xx_tipo", "xx_operaz", "xx_mantieni"}
+                dttScadSald.Columns.Add(strCol, GetType(String))
+            Next
+            dttScadSald.Rows(0).ItemArray = dttScadSald.Rows(0).ItemArray.Take(dttScadSald.Columns.Count - 3).Concat(
+                {"EFF", "DEL;CG;" & CDate(dttEff.Rows(0)("sc_datreg")).ToShortDateString & ";" & lNumreg.ToString, "N"}).ToArray
+            dttScadSald.Rows(1).ItemArray = dttScadSald.Rows(1).ItemArray.Take(dttScadSald.Columns.Count - 3).Concat({"", "SALD", "S"}).ToArray
+            Registra(Documento(1), oCld.GetStrutturaTabella("PRINOT"), oCld.GetStrutturaTabella("SCADEN"), 99, dttScadSald)
+            Assert.Equal(0L, CLng(TestDb.Query("SELECT count(*) FROM prinot WHERE pn_numreg = @p0", lNumreg).Rows(0)(0)))
+            Assert.Equal(0L, CLng(TestDb.Query("SELECT count(*) FROM scaden WHERE sc_conto = 5101").Rows(0)(0)))
+            Assert.Equal(0L, CLng(TestDb.Query("SELECT count(*) FROM effetti").Rows(0)(0)))
+            Assert.Equal({2}, TestDb.Query("SELECT sc_numrata FROM scaden WHERE sc_conto = 1601 AND sc_numpar = 1").Rows.Cast(Of DataRow).Select(Function(r) CInt(r(0))))
+        Next
     End Sub
 
     ''' <summary>The journal of an invoice of 1220 of 10/02/2026 on customer 1601, as Wripn builds it.</summary>
