@@ -18,11 +18,13 @@ Public Class CLELBMENU
 
     ''' <summary>
     ''' The instalments of payment code nCodpaga (TABPAGA of company strDitta) counted from strDatrif, from
-    ''' index 1: due dates in strDatsca() (tb_ggprima days, then tb_ggrate days apart, moved to the end of the
-    ''' month when tb_fimese is "S"), the payment type tb_tippaga in nTippaga(), and the split of dTotfat
-    ''' (dImpsca) and of dTotfatval (dImpscaval, rounded to the decimals of nValuta). The expenses, and the VAT
-    ''' when tb_ivaprima is "S", go on the first instalment, the rest is split evenly and the rounding
-    ''' remainder goes on the last. Returns the number of instalments, or 0 with strErr for an unknown code.
+    ''' index 1: due dates in strDatsca() (tb_ggprima days, then tb_ggrate days apart; when tb_fimese is "S"
+    ''' every 30 days count as one month, the days beyond whole months as days, and the date moves to the end
+    ''' of its month), the payment type tb_tippaga in nTippaga(), and the split of dTotfat (dImpsca) and of
+    ''' dTotfatval (dImpscaval, rounded to the decimals of nValuta). The expenses, and the VAT when tb_ivaprima
+    ''' is "S", go on the first instalment, up to the whole of dTotfat (dTotfatval); the rest is split evenly
+    ''' and the rounding remainder goes on the last. When nothing is left after the first instalment, it is
+    ''' the only one. Returns the number of instalments, or 0 with strErr for an unknown code.
     ''' </summary>
     Public Overridable Function CalcolaScad(ByVal strDitta As String, ByVal nCodpaga As Integer, ByVal strDatrif As String,
                                             ByVal dTotfat As Decimal, ByVal dTotfatval As Decimal, ByVal dIva As Decimal,
@@ -58,10 +60,16 @@ Public Class CLELBMENU
             dPrima += dIva
             dPrimaval += dIvaval
         End If
+        'Sulla prima rata al massimo l'importo da ripartire: se non resta altro è l'unica rata
+        If Math.Abs(dPrima) > Math.Abs(dTotfat) Then dPrima = dTotfat
+        If Math.Abs(dPrimaval) > Math.Abs(dTotfatval) Then dPrimaval = dTotfatval
+        If dPrima = dTotfat Then nRate = 1
 
         For nI = 1 To nRate
-            dtDatsca = NTSCDate(strDatrif).AddDays(NTSCInt(dttPaga.Rows(0).Item("tb_ggprima")) + (nI - 1) * NTSCInt(dttPaga.Rows(0).Item("tb_ggrate")))
+            Dim nGiorni As Integer = NTSCInt(dttPaga.Rows(0).Item("tb_ggprima")) + (nI - 1) * NTSCInt(dttPaga.Rows(0).Item("tb_ggrate"))
+            dtDatsca = NTSCDate(strDatrif).AddDays(nGiorni)
             If NTSCStr(dttPaga.Rows(0).Item("tb_fimese")) = "S" Then
+                dtDatsca = NTSCDate(strDatrif).AddMonths(nGiorni \ 30).AddDays(nGiorni Mod 30)
                 dtDatsca = New Date(dtDatsca.Year, dtDatsca.Month, Date.DaysInMonth(dtDatsca.Year, dtDatsca.Month))
             End If
             strDatsca(nI) = dtDatsca.ToShortDateString
