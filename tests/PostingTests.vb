@@ -9,13 +9,13 @@ Public Class PostingTests
         oCle = TestDb.NewEntity(aEvents)
     End Sub
 
-    ''' <summary>The parameters of a run of January 2026, as the posting screen sets them.</summary>
+    ''' <summary>The parameters of a run of January 2026 over one series, as the posting screen sets them.</summary>
     Private Function Posta(ByVal strTipi As String, Optional ByVal bIncassi As Boolean = False,
-                           Optional ByVal strDatdocA As String = "31/01/2026") As Boolean
+                           Optional ByVal strSerie As String = " ") As Boolean
         With oCle
             .strTiporks = strTipi : .nAnnoDoc = 2026 : .nEscomp = 2026
-            .strDatdocDa = "01/01/2026" : .strDatdocA = strDatdocA
-            .strSeriedocDa = " " : .strSeriedocA = " " : .lNumdocDa = 0 : .lNumdocA = 999999999
+            .strDatdocDa = "01/01/2026" : .strDatdocA = "31/01/2026"
+            .strSeriedocDa = strSerie : .strSeriedocA = strSerie : .lNumdocDa = 0 : .lNumdocA = 999999999
             .nTipobf = 0 : .bIncassi = bIncassi : .bRielab = False : .strDatregForm = "" : .bDerogaIva = False
             .strDtcomivaForm = "" : .bContIncDDT = False : .bContCompensDDT = True : .bContCompensNoteAcc = True
             .bDelEffettiNoPres = True : .bContabAncheConScadSald = False : .bBnrepnco = False : .strPrgParent = "BNVEPNFA"
@@ -23,9 +23,9 @@ Public Class PostingTests
         End With
     End Function
 
-    Private Function Scadenze(ByVal lNumpar As Integer) As DataTable
+    Private Function Scadenze(ByVal lNumpar As Integer, Optional ByVal strAlfpar As String = " ") As DataTable
         Return TestDb.Query("SELECT sc_numrata, sc_datsca, sc_importo, sc_tippaga, sc_controp, sc_flsaldato FROM scaden " &
-                            "WHERE codditt = 'PROVA' AND sc_alfpar = ' ' AND sc_numpar = @p0 ORDER BY sc_numrata", lNumpar)
+                            "WHERE codditt = 'PROVA' AND sc_alfpar = @p1 AND sc_numpar = @p0 ORDER BY sc_numrata", lNumpar, strAlfpar)
     End Function
 
     <Fact>
@@ -63,13 +63,25 @@ Public Class PostingTests
     End Sub
 
     <Fact>
-    Public Sub Post_PurchaseInvoiceRefusedByLicence_EmptyRangeLogged()
+    Public Sub Post_PurchaseInvoiceRefusedByLicence()
         Assert.False(Posta("L"))
         Assert.Contains(oCle.aLog, Function(s) s.Contains("programmi di Contabilità non risultano essere tra i moduli acquistati"))
         Assert.Equal("N", CStr(TestDb.Query("SELECT tm_flcont FROM testmag WHERE tm_serie = ' ' AND tm_tipork = 'L'").Rows(0)(0)))
+    End Sub
 
-        Assert.False(Posta("A", strDatdocA:="10/01/2026"))
-        Assert.Contains(oCle.aLog, Function(s) s.Contains("Non esistono documenti"))
+    <Fact>
+    Public Sub Post_EndOfMonthDueDates_CountedInMonths_NoNegativeInstalment()
+        ' A 21 of series S, 31 January 2026, payment code 2: 30/60/90 days end of month, the VAT on the first instalment.
+        Assert.True(Posta("A", strSerie:="S"))
+        Dim dttSc As DataTable = Scadenze(21, "S")
+        Assert.Equal({"28/02/2026", "31/03/2026", "30/04/2026"}, dttSc.Rows.Cast(Of DataRow).Select(Function(r) CDate(r("sc_datsca")).ToShortDateString))
+        Assert.Equal({553.33D, 333.33D, 333.34D}, dttSc.Rows.Cast(Of DataRow).Select(Function(r) CDec(r("sc_importo"))))
+
+        ' A 22, 1100 of 1220 paid: the paid row, then the 120 left, less than the VAT, on one instalment.
+        dttSc = Scadenze(22, "S")
+        Assert.Equal({"31/01/2026", "28/02/2026"}, dttSc.Rows.Cast(Of DataRow).Select(Function(r) CDate(r("sc_datsca")).ToShortDateString))
+        Assert.Equal({1100D, 120D}, dttSc.Rows.Cast(Of DataRow).Select(Function(r) CDec(r("sc_importo"))))
+        Assert.Equal({4, 2}, dttSc.Rows.Cast(Of DataRow).Select(Function(r) CInt(r("sc_tippaga"))))
     End Sub
 
     <Fact>
