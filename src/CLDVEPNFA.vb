@@ -422,7 +422,7 @@ Partial Public Class CLDVEPNFA
                                     "AND s.sc_conto = @p3 AND e.codditt = s.codditt AND e.ef_anno = s.sc_anneff AND e.ef_tippaga = s.sc_tippaga " &
                                     "AND e.ef_numeff = s.sc_numeff", aReg)
                             Execute(oConn, oTrans, "DELETE FROM scaden WHERE codditt = @p0 AND sc_datreg = @p1 AND sc_numreg = @p2 AND sc_conto = @p3", aReg)
-                            Execute(oConn, oTrans, "DELETE FROM prinot WHERE codditt = @p0 AND pn_datreg = @p1 AND pn_numreg = @p2", aReg.Take(3).ToArray)
+                            Execute(oConn, oTrans, "DELETE FROM prinot WHERE codditt = @p0 AND pn_datreg = @p1 AND pn_numreg = @p2", aReg)
                         End If
                     Next
                 End If

@@ -161,16 +161,12 @@ Public Class CLECGGNEF
                             ocldBase.Execute(oConn, oTrans, "INSERT INTO scaden (" & String.Join(", ", dicScEff.Keys) & ") VALUES (" &
                                              String.Join(", ", dicScEff.Keys.Select(Function(k, i) "@p" & i.ToString)) & ")", dicScEff.Values.ToArray)
                         End If
-                        ocldBase.Execute(oConn, oTrans, "UPDATE scaden SET sc_fldis = 'S', sc_anneff = @p6, sc_numeff = @p7 WHERE codditt = @p0 " &
+                        ' Issued; with the closing of the customer's item, settled by the registration too.
+                        ocldBase.Execute(oConn, oTrans, "UPDATE scaden SET sc_fldis = 'S', sc_anneff = @p6, sc_numeff = @p7" &
+                                         If(lNumreg <> 0 And Not bParc, ", sc_flsaldato = 'S', sc_dtsaldato = @p9, sc_rgsaldato = @p10", "") & " WHERE codditt = @p0 " &
                                          "AND sc_conto = @p1 AND sc_annpar = @p2 AND sc_alfpar = @p3 AND sc_numpar = @p4 AND sc_integr = @p5 AND sc_numrata = @p8",
                                          strDittaCorrente, dtrSc("sc_conto"), dtrSc("sc_annpar"), dtrSc("sc_alfpar"), dtrSc("sc_numpar"),
-                                         dtrSc("sc_integr"), nEscompCorr, lNumeff, dtrSc("sc_numrata"))
-                        If lNumreg <> 0 And Not bParc Then
-                            ocldBase.Execute(oConn, oTrans, "UPDATE scaden SET sc_flsaldato = 'S', sc_dtsaldato = @p6, sc_rgsaldato = @p7 WHERE codditt = @p0 " &
-                                             "AND sc_conto = @p1 AND sc_annpar = @p2 AND sc_alfpar = @p3 AND sc_numpar = @p4 AND sc_integr = @p5 AND sc_numrata = @p8",
-                                             strDittaCorrente, dtrSc("sc_conto"), dtrSc("sc_annpar"), dtrSc("sc_alfpar"), dtrSc("sc_numpar"),
-                                             dtrSc("sc_integr"), NTSCDate(strDatreg), lNumreg, dtrSc("sc_numrata"))
-                        End If
+                                         dtrSc("sc_integr"), nEscompCorr, lNumeff, dtrSc("sc_numrata"), NTSCDate(strDatreg), lNumreg)
                     Next
                     oTrans.Commit()
                 End Using

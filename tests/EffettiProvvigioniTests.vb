@@ -54,12 +54,11 @@ Public Class EffettiProvvigioniTests
             ' effects account, the settled one kept. The effects registration goes with its due date and effect.
             Dim dttScadSald As New DataTable
             oCld.GetScadenFattura("PROVA", 1601, 2026, "E", 1, False, "N", -1, dttScadSald)
-            For Each strCol As String In {"xx_tipo", "xx_operaz", "xx_mantieni"}
-                dttScadSald.Columns.Add(strCol, GetType(String))
+            Dim strDelCG As String = "DEL;CG;" & CDate(dttEff.Rows(0)("sc_datreg")).ToShortDateString & ";" & lNumreg.ToString
+            For Each aCol As String() In {New String() {"xx_tipo", "EFF", ""}, New String() {"xx_operaz", strDelCG, "SALD"}, New String() {"xx_mantieni", "N", "S"}}
+                dttScadSald.Columns.Add(aCol(0), GetType(String))
+                dttScadSald.Rows(0)(aCol(0)) = aCol(1) : dttScadSald.Rows(1)(aCol(0)) = aCol(2)
             Next
-            dttScadSald.Rows(0).ItemArray = dttScadSald.Rows(0).ItemArray.Take(dttScadSald.Columns.Count - 3).Concat(
-                {"EFF", "DEL;CG;" & CDate(dttEff.Rows(0)("sc_datreg")).ToShortDateString & ";" & lNumreg.ToString, "N"}).ToArray
-            dttScadSald.Rows(1).ItemArray = dttScadSald.Rows(1).ItemArray.Take(dttScadSald.Columns.Count - 3).Concat({"", "SALD", "S"}).ToArray
             Registra(Documento(1), oCld.GetStrutturaTabella("PRINOT"), oCld.GetStrutturaTabella("SCADEN"), 99, dttScadSald)
             Assert.Equal(0L, CLng(TestDb.Query("SELECT count(*) FROM prinot WHERE pn_numreg = @p0", lNumreg).Rows(0)(0)))
             Assert.Equal(0L, CLng(TestDb.Query("SELECT count(*) FROM scaden WHERE sc_conto = 5101").Rows(0)(0)))
