@@ -1,5 +1,4 @@
 -- PostgreSQL 15 schema of the tables that CLEVEPNFA (src/*.vb) and its data layer read or write.
--- Generated from /work/tmp/gen_schema.py; see /work/tmp/schema-notes.md for which code uses which column.
 -- Every table carries codditt, the company. Blank codes are a single space; a flag defaults to the value
 -- that the code reads as off: 'N' where the code takes "N" for off, else a single space.
 
