@@ -11,7 +11,8 @@ Module Program
         Console.WriteLine("  account ACCOUNT PAYCODE C|F|P FIXEDACCOUNT PCNAME")
         Console.WriteLine("  discount-account ACCOUNT I|P")
         Console.WriteLine("  post TYPES YEAR FROM-DATE TO-DATE [--serie FROM TO] [--numero FROM TO] [--tipobf N]")
-        Console.WriteLine("       [--incassi] [--datreg DATE] [--deroga-iva DATE] [--escomp YEAR] [--rielab] [--parent BNREPNCO|BNPAPNPA]")
+        Console.WriteLine("       [--incassi] [--datreg DATE] [--deroga-iva DATE] [--escomp YEAR] [--rielab] [--anche-saldate] [--no-del-effetti]")
+        Console.WriteLine("       [--parent BNREPNCO|BNPAPNPA]")
         Console.WriteLine("  post-one TYPE YEAR SERIES NUMBER DATE ACCOUNTING-YEAR")
         Console.WriteLine("  delete-cash FROM-DATE TO-DATE")
     End Sub
@@ -35,6 +36,8 @@ Module Program
         Dim aEscomp() As String = TakeOption(lArgs, "--escomp", 1)
         Dim bIncassi As Boolean = TakeOption(lArgs, "--incassi", 0) IsNot Nothing
         Dim bRielab As Boolean = TakeOption(lArgs, "--rielab", 0) IsNot Nothing
+        Dim bAncheSaldate As Boolean = TakeOption(lArgs, "--anche-saldate", 0) IsNot Nothing
+        Dim bNoDelEffetti As Boolean = TakeOption(lArgs, "--no-del-effetti", 0) IsNot Nothing
         Dim aParent() As String = TakeOption(lArgs, "--parent", 1)
         With oCle
             .strTiporks = lArgs(1)
@@ -55,8 +58,8 @@ Module Program
             .bContIncDDT = False
             .bContCompensDDT = True
             .bContCompensNoteAcc = True
-            .bDelEffettiNoPres = True
-            .bContabAncheConScadSald = False
+            .bDelEffettiNoPres = Not bNoDelEffetti
+            .bContabAncheConScadSald = bAncheSaldate
             .bAutorizzato = False
             .bCheckProtocolli = False
             .strPrgParent = If(aParent Is Nothing, "BNVEPNFA", aParent(0))

@@ -122,6 +122,7 @@ Partial Public Class CLEVEPNFA
             ' and lNumprot takes the new protocol number. The fields stay changed after the call
             ' returns.
             dImponibileTemp = 0
+            dImponibileVTemp = 0
             strNumfattIva = " "
             nCodIva = 0
             nNregiva = 0

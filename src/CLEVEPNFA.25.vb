@@ -97,7 +97,7 @@ Partial Public Class CLEVEPNFA
             '----------------------------------------
             'Groupby Pinota
             '----------------------------------------
-            oGroupBy.NTSGroupBy(dttPN, dttGroupBy, "pn_numreg, sum(pn_importo) as xx_importo", "", "pn_numreg")
+            oGroupBy.NTSGroupBy(dttPN, dttGroupBy, "pn_numreg, sum(pn_importo) as xx_importo", strFilt, "pn_numreg")
 
             ' A registration balances when its signed amounts sum to zero. Any group with a
             ' nonzero total is unbalanced, and xx_importo is the difference shown in the log.

@@ -143,8 +143,8 @@ Partial Public Class CLEVEPNFA
                   End If
                   ' This reads the first instalment under the lConEff account, so dttScadOld must
                   ' be empty before each lookup; the Clear after each use keeps one instalment's
-                  ' rows out of the next.
-                  If Not oCldPnfa.GetRegPrinot(strDittaCorrente, NTSCDate(dttScadOld.Rows(0)("sc_datreg")).ToShortDateString, NTSCInt(dttScadOld.Rows(0)("sc_numreg")), NTSCStr(dttScadOld.Rows(0)("sc_integr")), dttRiepImp) Then
+                  ' rows out of the next. Without such an instalment the row stays SALD.
+                  If dttScadOld.Rows.Count > 0 AndAlso Not oCldPnfa.GetRegPrinot(strDittaCorrente, NTSCDate(dttScadOld.Rows(0)("sc_datreg")).ToShortDateString, NTSCInt(dttScadOld.Rows(0)("sc_numreg")), NTSCStr(dttScadOld.Rows(0)("sc_integr")), dttRiepImp) Then
                     Return False
                   End If
                   If dttScadOld.Rows.Count > 0 AndAlso _

@@ -82,9 +82,9 @@ Partial Public Class CLEVEPNFA
 
             'Aggiorno i dati di testata delle scadenze da rielaborare:
             For Each cur_cont1 In dttScadRielab.Rows
-                If (NTSCInt(cur_cont1("sc_rgsaldato")) = lNumreginOld And NTSCDate(cur_cont1("sc_rgsaldato")) = NTSCDate(strDatreginOld) Or _
-                NTSCInt(cur_cont1("sc_rgsaldato")) = lNumregomOld And NTSCDate(cur_cont1("sc_rgsaldato")) = NTSCDate(strDatregomOld)) And Not NTSCInt(cur_cont1("sc_rgsaldato")) = 0 Then
-                    lNumRata = NTSCInt(cur_cont1("s_numrata"))
+                If (NTSCInt(cur_cont1("sc_rgsaldato")) = lNumreginOld And NTSCDate(cur_cont1("sc_dtsaldato")) = NTSCDate(strDatreginOld) Or _
+                NTSCInt(cur_cont1("sc_rgsaldato")) = lNumregomOld And NTSCDate(cur_cont1("sc_dtsaldato")) = NTSCDate(strDatregomOld)) And Not NTSCInt(cur_cont1("sc_rgsaldato")) = 0 Then
+                    lNumRata = NTSCInt(cur_cont1("sc_numrata"))
                 End If
 
                 cur_cont1("sc_datreg") = dttSc.Rows(0)("sc_datreg")
@@ -315,24 +315,24 @@ Partial Public Class CLEVEPNFA
                     rwScadMaxNumScaden("sc_impval") = ArrDbl(decTotPartitaVal, oCldPnfa.TrovaNdec(NTSCInt(dtrTm("tm_valuta"))))
                     rwScadMaxNumScaden("sc_impvalda") = decTotPartitaVal * NTSCDec(IIf(NTSCStr(dttSc.Rows(0)("sc_darave")) = "D", 1, -1))
                 End If
-                ' New numbers continue after the highest settled number, given from the last row
-                ' backwards.
-                lNumRata = lNumRata + 1
-                rwScadMaxNumScaden("sc_numrata") = lNumRata
+                ' New numbers continue after the highest settled number, in due-date order, so the
+                ' row's number follows from its place in the sorted rows.
+                rwScadMaxNumScaden("sc_numrata") = lNumRata + lNumRataMax - lNumRataMinTemp + 1
             Next
+            If decImportoRimasto <> 0 And drScadMaxNumScaden.Length > lNumRataMinTemp Then lNumRata += drScadMaxNumScaden.Length - lNumRataMinTemp
 
 
             'Rinumero le rate che corrispondono a scadenze saldate o da mantenere
-            For Each rwScadTemp In dttSc.Rows
+            For Each rwScadTemp In dttSc.Select("", "", DataViewRowState.CurrentRows)
                 ' Instalments matching settled or kept ones are numbered after the recalculated
                 ' ones.
-                If dttScadRielab.Select("sc_numrata = " & NTSCInt(rwScadTemp("sc_numrata")).ToString & " AND xx_operaz = 'SALD' OR xx_mantieni = 'S'").Length > 0 Then
+                If dttScadRielab.Select("sc_numrata = " & NTSCInt(rwScadTemp("sc_numrata")).ToString & " AND (xx_operaz = 'SALD' OR xx_mantieni = 'S')").Length > 0 Then
                     lNumRata = lNumRata + 1
                     rwScadTemp("sc_numrata") = lNumRata
                 End If
             Next
 
-            For Each rwScadTemp In dttSc.Rows
+            For Each rwScadTemp In dttSc.Select("", "", DataViewRowState.CurrentRows)
                 decTotPagatoScad -= NTSCDec(rwScadTemp("sc_importo"))
             Next
 

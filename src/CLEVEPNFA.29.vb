@@ -93,11 +93,13 @@ Partial Public Class CLEVEPNFA
 
                 If Not oCleGnef.edCausale_Validated(nCausaleEff, strDescaucEff, strText) Then
                     LogWrite(oApp.Tr(Me, 130397995111635636, "Generazione effetti: ") & strText, True)
+                    oCleGnef = Nothing
                     Return False
                 End If
 
                 If Not oCleGnef.edConto_Validated(lContoEff, "", strText) Then
                     LogWrite(oApp.Tr(Me, 130398749364642008, "Generazione effetti: ") & strText, True)
+                    oCleGnef = Nothing
                     Return False
                 End If
 

@@ -292,6 +292,9 @@ Partial Public Class CLEVEPNFA
 
             Return True
         Catch ex As Exception
+            ' The engine is dropped, its log stopped first, so the next call sets it up again.
+            If Not oCleGnpv Is Nothing Then oCleGnpv.LogStop()
+            oCleGnpv = Nothing
             If GestErrorCallThrow() Then
                 Throw New SOLNONEXException(GestError(ex, Me, "",
                                                  oApp.InfoError))

@@ -176,7 +176,7 @@ Partial Public Class CLEVEPNFA
                                 If oCldPnfa.ValCodiceDb(NTSCStr(dttGroup.Rows(i)("tm_conto")), strDittaCorrente, "ANAGRA", "N", "", dttTab2, "", "", "") Then
                                     With dttTab2.Rows(0)
                                         If NTSCStr(.Item("an_tipo")) <> "S" And NTSCStr(.Item("an_blocco")) = "B" Then
-                                            strTmp = strTmp & "    . Cliente: " & NTSCStr(.Item("an_conto")) & IIf(NTSCStr(.Item("an_descr1")).Trim <> "", " - ", "").ToString & NTSCStr(.Item("an_descr1")).Trim & " scartato in quanto con 'Blocco Fisso'" & vbCrLf
+                                            strTmp = "    . Cliente: " & NTSCStr(.Item("an_conto")) & IIf(NTSCStr(.Item("an_descr1")).Trim <> "", " - ", "").ToString & NTSCStr(.Item("an_descr1")).Trim & " scartato in quanto con 'Blocco Fisso'" & vbCrLf
                                             LogWrite(strTmp, True)
                                             For Each drDel As DataRow In dttDoc.Select("tm_conto = " & NTSCInt(.Item("an_conto")))
                                                 drDel.Delete()

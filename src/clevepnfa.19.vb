@@ -300,9 +300,9 @@ Partial Public Class CLEVEPNFA
                 dTotdaree = ArrDbl(NTSCDec(dtrTm.Item("tm_resto")), Me.oCldPnfa.TrovaNdec(0))
                 dTotdaver = 0
 
-                ' The change account comes from the department's cash account or from lConcasPeve.
-                ' lContoCassa is never used here; it only decides whether the change is netted
-                ' into the second payment line.
+                ' The change account comes from the department's cash account or from lConcasPeve,
+                ' and its line takes that account's flags. lContoCassa is never used here; it only
+                ' decides whether the change is netted into the second payment line.
                 lConto = 0
                 If Not NTSCStr(dtrTm.Item("tm_codrepc")).Trim = "" Then
                     'Cerco il conto cassa del reparto
@@ -316,6 +316,7 @@ Partial Public Class CLEVEPNFA
                 If lConto = 0 Then
                     lConto = lConcasPeve
                 End If
+                Me.oCldPnfa.GetContoPerWripn(strDittaCorrente, lConto, tb)
 
                 ' The change line takes the side opposite the cash lines: "D" becomes "A", and
                 ' anything else becomes "D".

@@ -102,6 +102,14 @@ Public Class EffettiProvvigioniTests
         Dim dttPN As DataTable = Giornale()
         Registra(drT, dttPN, oCle.dttSC)
 
+        ' An effects cause that does not exist stops the generation, the next call too.
+        TestDb.Exec("UPDATE tabpecg SET tb_caueff = 69")
+        Assert.False(oCle.GeneraEffetti(drT, dttPN, oCle.dttSC, "E 5"))
+        Assert.False(oCle.GeneraEffetti(drT, dttPN, oCle.dttSC, "E 5"))
+        Assert.Contains(oCle.aLog, Function(s) s.Contains("Causale contabile |69| inesistente"))
+        Assert.Equal(0L, CLng(TestDb.Query("SELECT count(*) FROM effetti").Rows(0)(0)))
+        TestDb.Exec("UPDATE tabpecg SET tb_caueff = 60")
+
         Assert.True(oCle.GeneraEffetti(drT, dttPN, oCle.dttSC, "E 5"))
         Assert.Empty(aEvents)
         Assert.Equal({406.67D, 406.67D, 406.66D}, TestDb.Query("SELECT ef_importo FROM effetti WHERE ef_numpar = 5 ORDER BY ef_numrata").Rows.Cast(Of DataRow).Select(Function(r) CDec(r(0))))
@@ -113,6 +121,13 @@ Public Class EffettiProvvigioniTests
         Dim strProvv As String = "SELECT pv_codage, pv_impopv, pv_provv, pv_impvpag, pv_impvmat FROM provvig WHERE pv_serie = 'E' AND pv_numdoc = @p0 ORDER BY pv_codage"
         Dim dttSC As DataTable = oCle.oCldPnfa.GetStrutturaTabella("SCADEN")
         Dim dttPN As DataTable = oCle.oCldPnfa.GetStrutturaTabella("PRINOT")
+
+        ' Without the company's accounting data the engine is not set up, and the next call sets it up.
+        TestDb.Exec("UPDATE anaditac SET codditt = 'ALTRA'")
+        Assert.False(oCle.GeneraProvvigioni(Documento(2), dttPN, dttSC, "E 2"))
+        Assert.Single(aEvents)
+        aEvents.Clear()
+        TestDb.Exec("UPDATE anaditac SET codditt = 'PROVA'")
 
         ' Stored as the document says: kept, matured amount included.
         Assert.True(oCle.GeneraProvvigioni(Documento(2), dttPN, dttSC, "E 2"))

@@ -10,13 +10,13 @@ Public Class RipostaTests
     End Sub
 
     Private Function Posta(ByVal strTipi As String, ByVal strDa As String, ByVal strA As String, Optional ByVal bRielab As Boolean = False,
-                           Optional ByVal strParent As String = "BNVEPNFA") As Boolean
+                           Optional ByVal strParent As String = "BNVEPNFA", Optional ByVal bAncheConScadSald As Boolean = False) As Boolean
         With oCle
             .strTiporks = strTipi : .nAnnoDoc = 2026 : .nEscomp = 2026 : .strDatdocDa = strDa : .strDatdocA = strA
             .strSeriedocDa = " " : .strSeriedocA = " " : .lNumdocDa = 0 : .lNumdocA = 999999999 : .nTipobf = 0
             .bIncassi = True : .bRielab = bRielab : .strDatregForm = "" : .bDerogaIva = False : .strDtcomivaForm = ""
-            .bContIncDDT = False : .bContCompensDDT = True : .bContCompensNoteAcc = True : .bDelEffettiNoPres = True
-            .bContabAncheConScadSald = False : .strPrgParent = strParent : .bBnrepnco = strParent = "BNREPNCO"
+            .bContIncDDT = False : .bContCompensDDT = True : .bContCompensNoteAcc = True : .bDelEffettiNoPres = Not bAncheConScadSald
+            .bContabAncheConScadSald = bAncheConScadSald : .strPrgParent = strParent : .bBnrepnco = strParent = "BNREPNCO"
             Return .Elabora()
         End With
     End Function
@@ -37,13 +37,19 @@ Public Class RipostaTests
     End Sub
 
     <Fact>
-    Public Sub Rielab_RefusedWhenADueDateIsSettled()
+    Public Sub Rielab_RefusedWhenADueDateIsSettled_UnlessForced()
         Assert.True(Posta("A", "15/01/2026", "15/01/2026"))
         TestDb.Exec("UPDATE scaden SET sc_flsaldato = 'S', sc_dtsaldato = '2026-02-28', sc_rgsaldato = 99 WHERE sc_alfpar = ' ' AND sc_numpar = 1 AND sc_numrata = 1")
 
         Assert.True(Posta("A", "15/01/2026", "15/01/2026", bRielab:=True))
         Assert.Contains(oCle.aLog, Function(s) s.Contains("Sono già presenti scadenze SALDATE in CG"))
         Assert.Equal({553.33D, 333.33D, 333.34D}, Importi("sc_alfpar = ' ' AND sc_numpar = 1"))
+
+        ' Forced over the settled instalment: it is kept, and the open ones follow it in due-date order.
+        Assert.True(Posta("A", "15/01/2026", "15/01/2026", bRielab:=True, bAncheConScadSald:=True))
+        Assert.Equal({"1 28/02/2026 553,33 S", "2 31/03/2026 484,52 N", "3 30/04/2026 182,15 N"},
+                     TestDb.Query("SELECT sc_numrata, sc_datsca, sc_importo, sc_flsaldato FROM scaden WHERE sc_alfpar = ' ' AND sc_numpar = 1 ORDER BY sc_numrata").Rows.Cast(Of DataRow).Select(
+                         Function(r) r(0).ToString & " " & CDate(r(1)).ToShortDateString & " " & CDec(r(2)).ToString("0.00") & " " & r(3).ToString))
     End Sub
 
     <Fact>
