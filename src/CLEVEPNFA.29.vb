@@ -154,6 +154,8 @@ Partial Public Class CLEVEPNFA
             Return True
 
         Catch Err As Exception
+            ' The entity is dropped, so the next call sets it up and validates again.
+            oCleGnef = Nothing
             If GestErrorCallThrow() Then
                 Throw New NTSException(GestError(Err, Me, "", oApp.InfoError, "", False))
             Else
