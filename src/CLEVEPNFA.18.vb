@@ -184,7 +184,7 @@ Partial Public Class CLEVEPNFA
           Else
             ' tb_concassp2 takes precedence. Otherwise types K, J, L, M and ( use lAconcas and the
             ' rest use lConcas2.
-            If CLN__STD.NTSCInt(dtrTm("tb_concassp2")) > 0 Then
+            If dtrTm.Table.Columns.Contains("tb_concassp2") AndAlso CLN__STD.NTSCInt(dtrTm("tb_concassp2")) > 0 Then
               lContoCassa = oCldPnfa.TrovaContoDaCodcontr(strDittaCorrente, CLN__STD.NTSCInt(dtrTm("tb_concassp2")))
             Else
               If dtrTm("tm_tipork").ToString = "K" Or dtrTm("tm_tipork").ToString = "J" _

@@ -185,7 +185,7 @@ Partial Public Class CLEVEPNFA
                     lContoControp = oCldPnfa.TrovaContoDaCodcontr(strDittaCorrente, NTSCInt(dtrControp("lControp")))
                 Else
                     oCldPnfa.ValCodiceDb(NTSCInt(dtrControp("lControp")).ToString, strDittaCorrente, "TABCOVE", "N", "", rs, "", "", "")
-                    lContoControp = NTSCInt(rs.Rows(0)("tb_concove"))
+                    lContoControp = If(rs.Rows.Count = 0, 0, NTSCInt(rs.Rows(0)("tb_concove")))
                     rs.Clear()
                 End If
             End If
@@ -215,6 +215,11 @@ Partial Public Class CLEVEPNFA
             nCodIva = 0
             lRigaiva = 0
             oCldPnfa.GetContoPerWripn(strDittaCorrente, lContoControp, rs)
+            If rs.Rows.Count = 0 Then
+                LogWrite(oApp.Tr(Me, 129651479274687600, "(28000) Operazione interrotta elaborando il documento |" & strEstremidoc & "|. Conto di contropartita |" & lContoControp & "| inesistente"), True)
+                ScriviRiga28000 = False
+                Exit Function
+            End If
 
             If NTSCStr(rs.Rows(0)("an_sosppr")) = "S" Then
                 nWriPnTipologia = 0

@@ -139,7 +139,7 @@ Partial Public Class CLEVEPNFA
                     ' The second payment is in base currency only, so its impval is always 0.
                     dTotdaree = ArrDbl(NTSCDec(dtrTm.Item("tm_pagato2")), Me.oCldPnfa.TrovaNdec(0))
                     dTotdaver = 0
-                    If NTSCInt(dtrTm.Item("tb_concassp2")) > 0 Then
+                    If dtrTm.Table.Columns.Contains("tb_concassp2") AndAlso NTSCInt(dtrTm.Item("tb_concassp2")) > 0 Then
                         lConto = Me.oCldPnfa.TrovaContoDaCodcontr(strDittaCorrente, NTSCInt(dtrTm.Item("tb_concassp2")))
                     Else
                         If dtrTm.Item("tm_tipork").ToString = "K" Or
@@ -205,7 +205,7 @@ Partial Public Class CLEVEPNFA
                     '--------------------------------------------------------------------------------
                     dTotdaree = NTSCDec(dtrTmOrig.Item("tm_pagato2"))
                     dTotdaver = 0
-                    If NTSCInt(dtrTmOrig.Item("tb_concassp2")) > 0 Then
+                    If dtrTmOrig.Table.Columns.Contains("tb_concassp2") AndAlso NTSCInt(dtrTmOrig.Item("tb_concassp2")) > 0 Then
                         lConto = Me.oCldPnfa.TrovaContoDaCodcontr(strDittaCorrente, NTSCInt(dtrTmOrig.Item("tb_concassp2")))
                     Else
                         If dtrTm.Item("tm_tipork").ToString = "K" Or
