@@ -186,8 +186,7 @@ Partial Public Class CLEVEPNFA
                 ' stay under the same guard. The analytic row is written only when an_flci is set
                 ' and the accounting environment is separate (bCa2).
                 If CLN__STD.NTSCStr(dttConto.Rows(0).Item("an_flci")).Trim <> "" And bCa2 Then
-                    Dim Dg As DataRow = Nothing
-                    bEsito = WriPriana2(1000, dtrTm, lNumreg, lRiga, "1", 0, Dg, 0)
+                    bEsito = WriPriana2(1000, dtrTm, lNumreg, lRiga, "1", 0, Nothing, 0)
                     If Not bEsito Then
                         LogWrite(oApp.Tr(Me, 129278280295673828, "(1000) Operazione interrotta elaborando la Contabilità analitica del documento |" & strEstremidoc & "|."), True)
                         Return False
@@ -409,8 +408,7 @@ Partial Public Class CLEVEPNFA
             ' Written only when the credit account has an_flci set and the accounting environment
             ' is separate.
             If CLN__STD.NTSCStr(dttConto.Rows(0).Item("an_flci")).Trim <> "" And bCa2 Then
-                Dim Dg As DataRow = Nothing
-                bEsito = WriPriana2(2000, dtrTm, lNumreg, lRiga, "1", 0, Dg, 0)
+                bEsito = WriPriana2(2000, dtrTm, lNumreg, lRiga, "1", 0, Nothing, 0)
                 If Not bEsito Then
                     LogWrite(oApp.Tr(Me, 129278281187187500, "(2000) Operazione interrotta elaborando la Contabilità analitica del documento |" & strEstremidoc & "|."), True)
                     Return False

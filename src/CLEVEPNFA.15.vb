@@ -64,10 +64,10 @@ Partial Public Class CLEVEPNFA
 
             ' Company-currency amounts are rounded with TrovaNdec(0), and document-currency
             ' amounts with the decimals of tm_valuta.
-            dImpivaTemp = ArrDbl(NTSCDec(dtrTm("tm_imposta_" & i.ToString)), CType(oCldPnfa, CLD__BASE).TrovaNdec(0))
-            dImpivavTemp = ArrDbl(NTSCDec(dtrTm("tm_impostav_" & i.ToString)), CType(oCldPnfa, CLD__BASE).TrovaNdec(NTSCInt(dtrTm("tm_valuta"))))
-            dImponibileTemp = ArrDbl(NTSCDec(dtrTm("tm_imponib_" & i.ToString)), CType(oCldPnfa, CLD__BASE).TrovaNdec(0))
-            dImponibileVTemp = ArrDbl(NTSCDec(dtrTm("tm_imponibv_" & i.ToString)), CType(oCldPnfa, CLD__BASE).TrovaNdec(NTSCInt(dtrTm("tm_valuta"))))
+            dImpivaTemp = ArrDbl(NTSCDec(dtrTm("tm_imposta_" & i.ToString)), oCldPnfa.TrovaNdec(0))
+            dImpivavTemp = ArrDbl(NTSCDec(dtrTm("tm_impostav_" & i.ToString)), oCldPnfa.TrovaNdec(NTSCInt(dtrTm("tm_valuta"))))
+            dImponibileTemp = ArrDbl(NTSCDec(dtrTm("tm_imponib_" & i.ToString)), oCldPnfa.TrovaNdec(0))
+            dImponibileVTemp = ArrDbl(NTSCDec(dtrTm("tm_imponibv_" & i.ToString)), oCldPnfa.TrovaNdec(NTSCInt(dtrTm("tm_valuta"))))
 
             If dtrTm("tm_tipork").ToString = "F" And bParzinc And strPrestserv = "S" Then
                 ' This is the collected share of a partly collected service invoice. For example,
@@ -84,10 +84,10 @@ Partial Public Class CLEVEPNFA
                            NTSCDec(dtrTm("tm_impostav_7")) + NTSCDec(dtrTm("tm_impostav_8"))
                 ' Each amount is cut to the collected share before rounding. For example, 220 of
                 ' VAT at 0.3 gives 66.
-                dImpivaTemp = ArrDbl(NTSCDec(dtrTm("tm_imposta_" & i.ToString)) * dImpincassatoPerc, CType(oCldPnfa, CLD__BASE).TrovaNdec(0))
-                dImpivavTemp = ArrDbl(NTSCDec(dtrTm("tm_impostav_" & i.ToString)) * dImpincassatoPerc, CType(oCldPnfa, CLD__BASE).TrovaNdec(NTSCInt(dtrTm("tm_valuta"))))
-                dImponibileTemp = ArrDbl(NTSCDec(dtrTm("tm_imponib_" & i.ToString)) * dImpincassatoPerc, CType(oCldPnfa, CLD__BASE).TrovaNdec(0))
-                dImponibileVTemp = ArrDbl(NTSCDec(dtrTm("tm_imponibv_" & i.ToString)) * dImpincassatoPerc, CType(oCldPnfa, CLD__BASE).TrovaNdec(NTSCInt(dtrTm("tm_valuta"))))
+                dImpivaTemp = ArrDbl(NTSCDec(dtrTm("tm_imposta_" & i.ToString)) * dImpincassatoPerc, oCldPnfa.TrovaNdec(0))
+                dImpivavTemp = ArrDbl(NTSCDec(dtrTm("tm_impostav_" & i.ToString)) * dImpincassatoPerc, oCldPnfa.TrovaNdec(NTSCInt(dtrTm("tm_valuta"))))
+                dImponibileTemp = ArrDbl(NTSCDec(dtrTm("tm_imponib_" & i.ToString)) * dImpincassatoPerc, oCldPnfa.TrovaNdec(0))
+                dImponibileVTemp = ArrDbl(NTSCDec(dtrTm("tm_imponibv_" & i.ToString)) * dImpincassatoPerc, oCldPnfa.TrovaNdec(NTSCInt(dtrTm("tm_valuta"))))
             End If
 
             '
@@ -197,14 +197,14 @@ Partial Public Class CLEVEPNFA
                      dttPianoconti.Rows(0).Item("an_scaden").ToString, _
                      strCodivaIva, _
                      9999, _
-                     ArrDblEcc((dImpivaTemp * NTSCDec(dttTabciva.Rows(0).Item("tb_inded"))) / 100, CType(oCldPnfa, CLD__BASE).TrovaNdec(0)), _
+                     ArrDblEcc((dImpivaTemp * NTSCDec(dttTabciva.Rows(0).Item("tb_inded"))) / 100, oCldPnfa.TrovaNdec(0)), _
                      strFlagdare, _
                      nNregiva, _
                      strNumfattIva, _
                      nCodIva, _
                      dImponibileTemp, _
                      lNumprot, _
-                     ArrDblEcc((dImpivavTemp * NTSCDec(dttTabciva.Rows(0).Item("tb_inded"))) / 100, CType(oCldPnfa, CLD__BASE).TrovaNdec(NTSCInt(dtrTm("tm_valuta")))), _
+                     ArrDblEcc((dImpivavTemp * NTSCDec(dttTabciva.Rows(0).Item("tb_inded"))) / 100, oCldPnfa.TrovaNdec(NTSCInt(dtrTm("tm_valuta")))), _
                      dImponibileVTemp, _
                      lContoivaReg, _
                      "", _
@@ -227,7 +227,7 @@ Partial Public Class CLEVEPNFA
                 If WriPriana2(17000, dtrTm, lNumreg, lRiga, "0", _
                                NTSCInt(dttControp.Rows(1).Item("lControp")), _
                                dttControp.Rows(1), _
-                               ArrDblEcc((dImpivaTemp * NTSCDec(dttTabciva.Rows(0).Item("tb_inded"))) / 100, CType(oCldPnfa, CLD__BASE).TrovaNdec(0))) = False Then
+                               ArrDblEcc((dImpivaTemp * NTSCDec(dttTabciva.Rows(0).Item("tb_inded"))) / 100, oCldPnfa.TrovaNdec(0))) = False Then
                     LogWrite(oApp.Tr(Me, _
                                                                   129278286191035156, _
                                                                   "(17000) Operazione interrotta elaborando la Contabilità analitica inserendo la prima riga relativa allo storno IVA indeducibile del documento |" & _
@@ -248,8 +248,8 @@ Partial Public Class CLEVEPNFA
                              NTSCDec(dttControp.Rows(1).Item("dImporto")), _
                              NTSCInt(dttControp.Rows(1).Item("lControp")), _
                              NTSCDec(dttControp.Rows(1).Item("dImpVal")), _
-                             ArrDblEcc((dImpivaTemp * NTSCDec(dttTabciva.Rows(0).Item("tb_inded"))) / 100, CType(oCldPnfa, CLD__BASE).TrovaNdec(0)), _
-                             ArrDblEcc((dImpivavTemp * NTSCDec(dttTabciva.Rows(0).Item("tb_inded"))) / 100, CType(oCldPnfa, CLD__BASE).TrovaNdec(NTSCInt(dtrTm("tm_valuta")))), _
+                             ArrDblEcc((dImpivaTemp * NTSCDec(dttTabciva.Rows(0).Item("tb_inded"))) / 100, oCldPnfa.TrovaNdec(0)), _
+                             ArrDblEcc((dImpivavTemp * NTSCDec(dttTabciva.Rows(0).Item("tb_inded"))) / 100, oCldPnfa.TrovaNdec(NTSCInt(dtrTm("tm_valuta")))), _
                              NTSCDate(dttControp.Rows(1).Item("strDtIniz")).ToShortDateString, _
                              NTSCDate(dttControp.Rows(1).Item("strDtFin")).ToShortDateString, _
                              True, _

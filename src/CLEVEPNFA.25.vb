@@ -478,14 +478,10 @@ Partial Public Class CLEVEPNFA
         Try
             Dim oRet As Object = Nothing
 
-            Dim o() As Object
-
             ' The order of this array is fixed: the custom handler's ByRef results are read
             ' back from positions 1, 6 and 8, so moving or inserting an argument would copy
             ' back the wrong values.
-            o = New Object() {nRigaChiamante, dtrTm, lNumreg, nRigaCG, strTipo, nCodcove, dtrControp, dIvaInded, dttTmOrig}
-
-            Dim oParams As New ArrayList(o)
+            Dim oParams As New ArrayList(New Object() {nRigaChiamante, dtrTm, lNumreg, nRigaCG, strTipo, nCodcove, dtrControp, dIvaInded, dttTmOrig})
 
             ' A custom implementation can take over this call. When it does, its result is
             ' returned and the ByRef rows and the table are taken from the parameter list it

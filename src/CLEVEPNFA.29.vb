@@ -45,7 +45,7 @@ Partial Public Class CLEVEPNFA
                                      objGenericReturn, strMessage, False, "", "") Then
 
                     ThrowRemoteEvent(New NTSEventArgs("", oApp.Tr(Me, 128244110439910996, _
-                                "ERRORE in fase di creazione Entity:" & Chr(13) & Chr(10) & _
+                                "ERRORE in fase di creazione Entity:" & vbCrLf & _
                                 "|" & strMessage & "|: " & _
                                 "non verrà eseguita la generazione degli effetti")))
 
@@ -148,7 +148,7 @@ Partial Public Class CLEVEPNFA
                 srLog = Nothing
 
                 LogWrite(oApp.Tr(Me, 130397997625633929, "Generazione effetti per documento num. |" & dtrTm("tm_numdoc").ToString & "|: messaggi dal log elaborativo:") & _
-                        Chr(13) & Chr(10) & strText, True)
+                        vbCrLf & strText, True)
             End If
 
             Return True

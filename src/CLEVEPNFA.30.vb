@@ -69,7 +69,7 @@ Partial Public Class CLEVEPNFA
                     oCldPnfa.ValCodiceDb(strDittaCorrente, strDittaCorrente, "ANADITAC", "S", "", dttPnfa)
                     ' The current company must have a row in ANADITAC. With no row, Rows(0)
                     ' throws, the Catch handles it and the result is False.
-                    oCleGnpv.bProvvig2 = CType(IIf(CLN__STD.NTSCStr(dttPnfa.Rows(0).Item("ac_provvig2")) = "S", True, False), Boolean)
+                    oCleGnpv.bProvvig2 = CLN__STD.NTSCStr(dttPnfa.Rows(0).Item("ac_provvig2")) = "S"
 
                     dttPnfa.Clear()
 

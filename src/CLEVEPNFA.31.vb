@@ -15,7 +15,7 @@ Partial Public Class CLEVEPNFA
         ' Prelevandolo direttamente dalla Tabella dei Termini di Pagamento
         ' Oppure utilizzando il semplice conto scritto nella testata della Prima Nota Automatica
         Dim rsConti As New DataTable
-        Dim lContoPaga As Integer, lResult As Integer
+        Dim lContoPaga As Integer
 
         Try
 
@@ -41,9 +41,7 @@ Partial Public Class CLEVEPNFA
 
                     ' The payment terms give a counterpart code, which is converted here into the
                     ' account to post.
-                    lResult = ocldBase.TrovaContoDaCodcontr(strDittaCorrente, lContoPaga)
-
-                    Return lResult
+                    Return ocldBase.TrovaContoDaCodcontr(strDittaCorrente, lContoPaga)
 
             End Select
 

@@ -395,8 +395,8 @@ Partial Public Class CLEVEPNFA
             nWriPnTipologia = 1
             bWripnIncassato = False
 
-5000:       bWripn = Wripn(5000, dtrTm, strDatreg, lNumreg, lRiga, lConto, dtControp.Rows(0)("an_partite").ToString, dtControp.Rows(0)("an_scaden").ToString, strFiller1, CInt(nCausale), dImporto + NTSCDec(dtrControp("dIvaInded")), strDarave, CInt(nNregiva), _
-                               strDAritcf, CInt(nCodIva), dImpostaProporz, CInt(lNumprot), dImpVal + NTSCDec(dtrControp("dIvaIndedVal")), dImpostaProporzVal, CInt(lProggfor), NTSCDate(dtrControp("strDtIniz")).ToShortDateString(), NTSCDate(dtrControp("strDtFin")).ToShortDateString(), strAlfpro, lRigaiva)
+5000:       bWripn = Wripn(5000, dtrTm, strDatreg, lNumreg, lRiga, lConto, dtControp.Rows(0)("an_partite").ToString, dtControp.Rows(0)("an_scaden").ToString, strFiller1, nCausale, dImporto + NTSCDec(dtrControp("dIvaInded")), strDarave, nNregiva, _
+                               strDAritcf, nCodIva, dImpostaProporz, lNumprot, dImpVal + NTSCDec(dtrControp("dIvaIndedVal")), dImpostaProporzVal, lProggfor, NTSCDate(dtrControp("strDtIniz")).ToShortDateString(), NTSCDate(dtrControp("strDtFin")).ToShortDateString(), strAlfpro, lRigaiva)
 
 
             If bWripn = False Then

@@ -41,10 +41,10 @@ Partial Public Class CLEVEPNFA
 
 		Try
 			' Prende in considerazione 2 conti diversi se è una fatture di acquisto o di vendita
-			If CStr(dtrTm.Item("tm_tipork").ToString) = "K" _
-			Or CStr(dtrTm.Item("tm_tipork").ToString) = "J" _
-			Or CStr(dtrTm.Item("tm_tipork").ToString) = "L" _
-			Or CStr(dtrTm.Item("tm_tipork").ToString) = "(" Then
+			If dtrTm.Item("tm_tipork").ToString = "K" _
+			Or dtrTm.Item("tm_tipork").ToString = "J" _
+			Or dtrTm.Item("tm_tipork").ToString = "L" _
+			Or dtrTm.Item("tm_tipork").ToString = "(" Then
 				' Document types K, J, L and "(" take the purchase-side account (lA*). Every other
 				' type takes the sales-side account. The same split picks the VAT code further
 				' down.
@@ -132,10 +132,10 @@ Partial Public Class CLEVEPNFA
 		Dim dSpeaccv As Decimal = 0.0R
 		Try
 			' Prende in considerazione 2 conti diversi se è una fatture di acquisto o di vendita
-			If CStr(dtrTm.Item("tm_tipork").ToString) = "K" _
-			Or CStr(dtrTm.Item("tm_tipork").ToString) = "J" _
-			Or CStr(dtrTm.Item("tm_tipork").ToString) = "L" _
-			Or CStr(dtrTm.Item("tm_tipork").ToString) = "(" Then
+			If dtrTm.Item("tm_tipork").ToString = "K" _
+			Or dtrTm.Item("tm_tipork").ToString = "J" _
+			Or dtrTm.Item("tm_tipork").ToString = "L" _
+			Or dtrTm.Item("tm_tipork").ToString = "(" Then
 				' Purchase types use the purchase accessory-expense account. All others use the
 				' sales account.
 				nIntDoc = lAconriac
@@ -190,10 +190,10 @@ Partial Public Class CLEVEPNFA
 		Try
 
 			' Prende in considerazione 2 conti diversi se è una fatture di acquisto o di vendita
-			If CStr(dtrTm.Item("tm_tipork").ToString) = "K" _
-			Or CStr(dtrTm.Item("tm_tipork").ToString) = "J" _
-			Or CStr(dtrTm.Item("tm_tipork").ToString) = "L" _
-			Or CStr(dtrTm.Item("tm_tipork").ToString) = "(" Then
+			If dtrTm.Item("tm_tipork").ToString = "K" _
+			Or dtrTm.Item("tm_tipork").ToString = "J" _
+			Or dtrTm.Item("tm_tipork").ToString = "L" _
+			Or dtrTm.Item("tm_tipork").ToString = "(" Then
 				nIntDoc = lAconimba
 			Else
 				nIntDoc = lConimba
