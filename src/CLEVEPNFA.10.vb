@@ -296,7 +296,7 @@ Partial Public Class CLEVEPNFA
         Dim strNote As String = " "
         Dim strSegnoavere As String = ""
         Dim dttConto As New DataTable
-        Dim nContoIVA As Int32 = 0
+        Dim lControp As Int32 = 0
 
         Try
             If ArrDbl(dTotiva, oCldPnfa.TrovaNdec(0)) = 0 Then Return True
@@ -312,7 +312,7 @@ Partial Public Class CLEVEPNFA
             Or CLN__STD.NTSCStr(dtrTm.Item("tm_tipork")) = "£" Then
                 strSegnoavere = "A"
             End If
-            nContoIVA = lContoPrimaRiga
+            lControp = lContoPrimaRiga
             dImpdare2 = 0
             dImpdare2v = 0
             lNumprot = 0
@@ -328,7 +328,7 @@ Partial Public Class CLEVEPNFA
 1110:
             bEsito = Wripn(1110, dtrTm, _
                                  strDatreg, lNumreg, lRiga, lContoApplicato, dttConto.Rows(0).Item("an_partite").ToString, dttConto.Rows(0).Item("an_scaden").ToString, oApp.Tr(Me, 130655536989447346, "IVA SPLIT PAYMENT"), nCausale, dImpdare1, strSegnoavere, _
-                                 nNregiva, strCodnumpro, nCodIva, dImpdare2, lNumprot, dImpdare1v, dImpdare2v, nContoIVA, "", "", " ", lRigaiva)
+                                 nNregiva, strCodnumpro, nCodIva, dImpdare2, lNumprot, dImpdare1v, dImpdare2v, lControp, "", "", " ", lRigaiva)
 
             If Not bEsito Then
                 LogWrite(oApp.Tr(Me, 130655529498250093, "(1110) Operazione interrotta elaborando il documento |" & strEstremidoc & "|."), True)

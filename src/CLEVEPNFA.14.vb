@@ -15,8 +15,8 @@ Partial Public Class CLEVEPNFA
         Dim dtrPn As DataRow
         Dim lConto As Integer = 0
         Dim strSezpn As String = " "
-        Dim dImpiva As Decimal = 0
-        Dim strTipork As String = ""
+        Dim dImporto As Decimal = 0
+        Dim strDarave As String = ""
         Dim strDai As String = ""
         Dim dImponib As Decimal = 0
         Dim bRet As Boolean = False
@@ -38,12 +38,12 @@ Partial Public Class CLEVEPNFA
             Else
                 lConto = NTSCInt(dtrTm.Item("tm_conto"))
             End If
-            dImpiva = ArrDbl(NTSCDec(dtrTm.Item("tm_totdoc")), oCldPnfa.TrovaNdec())
+            dImporto = ArrDbl(NTSCDec(dtrTm.Item("tm_totdoc")), oCldPnfa.TrovaNdec())
             ' The line counter advances before any check, so an aborted line still uses up its
             ' number.
             lRiga = lRiga + 1
             strSezpn = " "
-            strTipork = "A"
+            strDarave = "A"
             dImponib = 0
             lNumprot = 0
             nNregiva = 0
@@ -52,7 +52,7 @@ Partial Public Class CLEVEPNFA
             ' The ledger line needs bit 1 of ModuliDittaDitt, bit 1024 of ModuliExtDittaDitt or
             ' bForzaCG, plus a nonzero total; the instalment settling below runs either way.
             If ((ModuliDittaDitt(strDittaCorrente) And 1) <> 0 Or (ModuliExtDittaDitt(strDittaCorrente) And 1024) <> 0 Or bForzaCG) _
-                And dImpiva <> 0 Then
+                And dImporto <> 0 Then
                 oCldPnfa.GetContoPerWripn(strDittaCorrente, lConto, dttTmp1)
                 If dttTmp1.Rows.Count = 0 Then
                     Call LogWrite(oApp.Tr(Me, 129203688613390859, "(15300) Operazione interrotta elaborando il documento |" & strEstremidoc & "|. " & "Conto intestatario del documento inesistente"), True)
@@ -70,7 +70,7 @@ Partial Public Class CLEVEPNFA
                 End If
 15300:          bRet = Wripn(15300, dtrTm, strDatreg, lNumreg, lRiga, lConto, _
                      dttTmp1.Rows(0).Item("an_partite").ToString, dttTmp1.Rows(0).Item("an_scaden").ToString, strSezpn, nCausale, _
-                     dImpiva, strTipork, nNregiva, " ", _
+                     dImporto, strDarave, nNregiva, " ", _
                      nCodIva, dImponib, lNumprot, 0, 0, 0, "", "", " ", lRigaiva)
                 If Not bRet Then
                     Call LogWrite(oApp.Tr(Me, 129203695597863515, "(15300) Operazione interrotta elaborando il documento |" & strEstremidoc & "|."), True)
@@ -174,11 +174,11 @@ Partial Public Class CLEVEPNFA
         Dim dImpivav As Decimal = 0
         Dim dImpiva As Decimal = 0
         Dim strTipork As String = ""
-        Dim nContoiva As Integer = 0
+        Dim lControp As Integer = 0
         Dim strTregiva As String = ""
         Dim dImponib As Decimal = 0
         Dim dImponibv As Decimal = 0
-        Dim strDatregiva As String = " "
+        Dim strDarave As String = " "
         Dim bRet As Boolean = False
         Dim dttTmp1 As New DataTable
         Dim dProrata As Decimal = 0
@@ -214,10 +214,10 @@ Partial Public Class CLEVEPNFA
                 dImponibv = ArrDbl(NTSCDec(dtrTm.Item("tm_imponibv_" & i.ToString)) * dProrata, oCldPnfa.TrovaNdec(NTSCInt(dtrTm.Item("tm_valuta"))))
 
             End If
-            strDatregiva = strDAIva
+            strDarave = strDAIva
             ' The document's own account goes to Wripn separately from lConto, the VAT account
             ' that is posted to.
-            nContoiva = NTSCInt(dtrTm.Item("tm_conto"))
+            lControp = NTSCInt(dtrTm.Item("tm_conto"))
             lNumprot = lNewnumprot
             nNregiva = nMemnregiva
             strTregiva = strMemtregiva
@@ -241,8 +241,8 @@ Partial Public Class CLEVEPNFA
             bWripnIncassato = False
 16000:      bRet = Wripn(16000, dtrTm, strDatreg, lNumreg, lRiga, lConto, _
                  dttTmp1.Rows(0).Item("an_partite").ToString, dttTmp1.Rows(0).Item("an_scaden").ToString, strSezpn, nCausale, _
-                 dImpiva, strDatregiva, nNregiva, strTregiva, _
-                 nCodIva, dImponib, lNumprot, dImpivav, dImponibv, nContoiva, "", "", strAlfpro, lRigaivanew)
+                 dImpiva, strDarave, nNregiva, strTregiva, _
+                 nCodIva, dImponib, lNumprot, dImpivav, dImponibv, lControp, "", "", strAlfpro, lRigaivanew)
             If Not bRet Then
                 Call LogWrite(oApp.Tr(Me, 128772004072484000, "(16000) Operazione interrotta elaborando il documento |" & strEstremidoc & "|."), True)
                 ScriviRiga16000 = False

@@ -14,7 +14,7 @@ Partial Public Class CLEVEPNFA
         '
 		'Funzione che inserisce gli storni dell'IVA indeducibile per i documenti intestati a clienti/fornitori 129
         '
-        Dim bDel As Boolean
+        Dim bEsito As Boolean
         Dim dImponibileTemp As Decimal
         Dim dImponibileVTemp As Decimal
         Dim dImpivaTemp As Decimal
@@ -34,7 +34,7 @@ Partial Public Class CLEVEPNFA
         dImponibileTemp = 0
         dImponibileVTemp = 0
         Dim strNumfattIva As String = " "
-        bDel = False
+        bEsito = False
         dttPianoconti = New DataTable
         dttTabciva = New DataTable
         dImpincassatoPerc = 0
@@ -187,7 +187,7 @@ Partial Public Class CLEVEPNFA
             ' The posted amount is the VAT times tb_inded divided by 100. For example, 66 at 40
             ' gives 26.4, before rounding with ArrDblEcc. The same formula is repeated for the
             ' analytical rows below, and all copies must stay identical.
-            bDel = Wripn(17000, _
+            bEsito = Wripn(17000, _
                      dtrTm, _
                      strDatreg, _
 					  lNumreg, _
@@ -211,7 +211,7 @@ Partial Public Class CLEVEPNFA
                      "", _
                      strAlfpro, _
                      lRigaiva)
-            If bDel = False Then
+            If bEsito = False Then
                 LogWrite(oApp.Tr(Me, _
                                   128771957191054000, _
                                   "(17000) Operazione interrotta inserendo la prima riga relativa allo storno IVA indeducibile del documento |" & _
@@ -242,7 +242,7 @@ Partial Public Class CLEVEPNFA
 
                 ' This links the cost-accounting references to the last row of dttPN. If dttPN is
                 ' empty, the index is -1, which throws and lands in the Catch.
-                bDel = WriPriana(dtrTm, _
+                bEsito = WriPriana(dtrTm, _
                              lControp, _
                              strFlagdare, _
                              NTSCDec(dttControp.Rows(1).Item("dImporto")), _
@@ -255,7 +255,7 @@ Partial Public Class CLEVEPNFA
                              True, _
                              dttPN.Rows(dttPN.Rows.Count - 1), _
                              Nothing)
-                If bDel = False Then
+                If bEsito = False Then
                     LogWrite(oApp.Tr(Me, _
                                       128771960330086000, _
                                       "(17000) Operazione interrotta inserendo i riferimenti di C.A. relativi alla prima riga relativa allo storno IVA indeducibile del documento |" & _

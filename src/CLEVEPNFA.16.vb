@@ -19,7 +19,7 @@ Partial Public Class CLEVEPNFA
     Public nCaunumregi2 As Integer
 
     Public Overridable Function ScriviRiga18000(ByRef dtrTm As DataRow, ByVal i As Integer, ByVal bRegIva2 As Boolean) As Boolean
-        Dim nSegnoiva As Integer = 0
+        Dim lControp As Integer = 0
         Dim dImponib, dImposta, dImponibv, dImpostav As Decimal
         Dim cTb1 As DataTable
         Dim cTb2 As DataTable
@@ -101,11 +101,11 @@ Partial Public Class CLEVEPNFA
             If strPrgParent = "BNPAPNPA" Then
                 ' Always reads the second row (index 1) of dttControp, so the table must hold at
                 ' least two rows.
-                nSegnoiva = oCldPnfa.TrovaContoDaCodcontr(strDittaCorrente, NTSCInt(dttControp.Rows(1)("lControp").ToString()))
+                lControp = oCldPnfa.TrovaContoDaCodcontr(strDittaCorrente, NTSCInt(dttControp.Rows(1)("lControp").ToString()))
             Else
                 oCldPnfa.ValCodiceDb(dttControp.Rows(1)("lControp").ToString(), strDittaCorrente, "TABCOVE", "N", "", cTb1, "", "", "")
                 ' If the code is not found, Rows(0) throws and the Catch block handles the error.
-                nSegnoiva = NTSCInt(cTb1.Rows(0)("tb_concove"))
+                lControp = NTSCInt(cTb1.Rows(0)("tb_concove"))
                 cTb1.Clear()
             End If
             nNregiva = 0
@@ -141,7 +141,7 @@ Partial Public Class CLEVEPNFA
                         ArrDblEcc((dImposta * NTSCDec(cTb2.Rows(0)("tb_inded"))) / 100, oCldPnfa.TrovaNdec(0)), strDAIva, nNregiva, strDesfat, nCodIva, _
                                 dImponib, lNumprot, _
                         ArrDblEcc((dImpostav * NTSCDec(cTb2.Rows(0)("tb_inded"))) / 100, oCldPnfa.TrovaNdec(NTSCInt(dtrTm("tm_valuta")))), _
-                                dImponibv, nSegnoiva, _
+                                dImponibv, lControp, _
                                 "", "", strAlfpro, lRigaiva)
 
             If Not bOk Then
@@ -179,7 +179,7 @@ Partial Public Class CLEVEPNFA
         Dim strDAIva As String
         Dim strDesfat As String
 
-        Dim nSegnoiva As Integer = 0
+        Dim lControp As Integer = 0
         Dim dImponib, dImposta, dImponibv, dImpostav As Decimal
         Dim cTb1 As DataTable
         Dim strAutoRev As String = " "
@@ -237,7 +237,7 @@ Partial Public Class CLEVEPNFA
 
             ' Here the VAT sign account is the document's own account, not one taken from the
             ' contropartita.
-            nSegnoiva = NTSCInt(dtrTm("tm_conto"))
+            lControp = NTSCInt(dtrTm("tm_conto"))
             strDesfat = strCautregiva2
             nNregiva = nCaunumregi2
             lNumprot = lNewnumprot2
@@ -259,7 +259,7 @@ Partial Public Class CLEVEPNFA
 19000:
             ' Posts the full tax, not the tb_inded share, with the register-2 causale, register
             ' and protocol.
-            bOk = Wripn(19000, dtrTm, strDatreg, lNumreg, lRiga, nContro, cTb1.Rows(0)("an_partite").ToString(), cTb1.Rows(0)("an_scaden").ToString(), strAutoRev, nCausale, dImposta, strDAIva, nNregiva, strDesfat, nCodIva, dImponib, lNumprot, dImpostav, dImponibv, nSegnoiva, "", "", strAlfpro2, lRigaivanew)
+            bOk = Wripn(19000, dtrTm, strDatreg, lNumreg, lRiga, nContro, cTb1.Rows(0)("an_partite").ToString(), cTb1.Rows(0)("an_scaden").ToString(), strAutoRev, nCausale, dImposta, strDAIva, nNregiva, strDesfat, nCodIva, dImponib, lNumprot, dImpostav, dImponibv, lControp, "", "", strAlfpro2, lRigaivanew)
 
             If Not bOk Then
                 LogWrite(oApp.Tr(Me, 128772004106960000, "(19000) Operazione interrotta elaborando il documento |" & strEstremidoc & "|."), True)

@@ -11,14 +11,14 @@ Partial Public Class CLEVEPNFA
     '------------------------------------
     Public Overridable Function ScriviRiga26000(ByRef dtrTm As DataRow) As Boolean
         Dim bOk As Boolean
-        Dim nCausPrimanotaControp As Integer = 0
+        Dim lContoAbbuono As Integer = 0
         Dim strDa As String
         Dim DacontoSpese As String
         Dim strSottoConto As String = " "
         Dim lContoSpese As Integer
         Dim dImponib As Decimal
         Dim dImponibv As Decimal
-        Dim strTregiva_Renamed As String
+        Dim strTregiva As String
         Dim dImpVal As Decimal
         Dim dImponv As Decimal
         Dim rs As DataTable
@@ -30,7 +30,7 @@ Partial Public Class CLEVEPNFA
         lContoSpese = 0
         dImpVal = 0
         dImponv = 0
-        strTregiva_Renamed = " "
+        strTregiva = " "
         bOk = False
         rs = New DataTable
         Try
@@ -48,11 +48,11 @@ Partial Public Class CLEVEPNFA
             'giro spese (tab-ab) (ck-j-l)
             If dtrTm("tm_tipork").ToString = "K" Or dtrTm("tm_tipork").ToString = "J" Or dtrTm("tm_tipork").ToString = "L" Or dtrTm("tm_tipork").ToString = "(" Then
                 If NTSCDec(dtrTm("tm_abbuono")) > 0 Then 'importo in EUR >0
-                    nCausPrimanotaControp = lAconabat
+                    lContoAbbuono = lAconabat
                     dImponib = ArrDbl(NTSCDec(dtrTm("tm_abbuono")), oCldPnfa.TrovaNdec(0))
                     DacontoSpese = strDACassainc
                 Else
-                    nCausPrimanotaControp = lAconabpa
+                    lContoAbbuono = lAconabpa
                     ' A negative discount is posted as a positive amount on the other side: -1.25
                     ' becomes 1.25 on lAconabpa with side strDAContoinc.
                     dImponib = ArrDbl(NTSCDec(dtrTm("tm_abbuono")) * -1, oCldPnfa.TrovaNdec(0))
@@ -60,12 +60,12 @@ Partial Public Class CLEVEPNFA
                 End If
             Else
                 If NTSCDec(dtrTm("tm_abbuono")) > 0 Then 'importo in EUR >0
-                    nCausPrimanotaControp = lConabpa
+                    lContoAbbuono = lConabpa
                     dImponib = ArrDbl(NTSCDec(dtrTm("tm_abbuono")), oCldPnfa.TrovaNdec(0))
                     dImponibv = ArrDbl(NTSCDec(dtrTm("tm_abbuonov")), oCldPnfa.TrovaNdec(NTSCInt(dtrTm("tm_valuta"))))
                     DacontoSpese = strDACassainc
                 Else
-                    nCausPrimanotaControp = lConabat
+                    lContoAbbuono = lConabat
                     dImponib = ArrDbl(NTSCDec(dtrTm("tm_abbuono")) * -1, oCldPnfa.TrovaNdec(0))
                     dImponibv = ArrDbl(NTSCDec(dtrTm("tm_abbuonov")) * -1, oCldPnfa.TrovaNdec(NTSCInt(dtrTm("tm_valuta"))))
                     DacontoSpese = strDAContoinc
@@ -77,10 +77,9 @@ Partial Public Class CLEVEPNFA
             dImponv = 0
             lNumprot = 0
             nNregiva = 0
-            strTregiva_Renamed = " "
+            strTregiva = " "
             nCodIva = 0
-            ' nCausPrimanotaControp holds the account code passed here, not a causal code.
-            oCldPnfa.GetContoPerWripn(strDittaCorrente, nCausPrimanotaControp, rs)
+            oCldPnfa.GetContoPerWripn(strDittaCorrente, lContoAbbuono, rs)
             If rs.Rows.Count = 0 Then
 
                 LogWrite(oApp.Tr(Me, 128772060044770000, "(26000) Operazione interrotta elaborando il documento |" & strEstremidoc & "|. Conto 'Abbuoni attivi' e/o 'Abbuoni passivi' indicato in 'Personalizzazione vendite' e/o 'Personalizzazione acquisti' inesistente"), True)
@@ -90,9 +89,9 @@ Partial Public Class CLEVEPNFA
 
             ' The due-date check is skipped when the discount account is the document's own
             ' account.
-            If nCausPrimanotaControp <> NTSCInt(dtrTm("tm_conto")) Then
+            If lContoAbbuono <> NTSCInt(dtrTm("tm_conto")) Then
                 If rs.Rows(0)("an_scaden").ToString = "S" Then
-                    LogWrite(oApp.Tr(Me, 128772060059590000, "(26000) Operazione interrotta elaborando il documento |" & strEstremidoc & "|. Conto di contropartita |" & nCausPrimanotaControp & "| gestito a partite/scadenze"), True)
+                    LogWrite(oApp.Tr(Me, 128772060059590000, "(26000) Operazione interrotta elaborando il documento |" & strEstremidoc & "|. Conto di contropartita |" & lContoAbbuono & "| gestito a partite/scadenze"), True)
                     ScriviRiga26000 = False
                     Exit Function
                 End If
@@ -101,7 +100,7 @@ Partial Public Class CLEVEPNFA
             nWriPnTipologia = 0
             bWripnIncassato = True
 
-26000:      bOk = Wripn(26000, dtrTm, strDatreg, lNumreg, lRiga, nCausPrimanotaControp, rs.Rows(0)("an_partite").ToString, rs.Rows(0)("an_scaden").ToString, strSottoConto, nCausale, dImponib, DacontoSpese, nNregiva, strTregiva_Renamed, nCodIva, dImpVal, lNumprot, dImponibv, dImponv, lContoSpese, "", "", " ", lRigaiva)
+26000:      bOk = Wripn(26000, dtrTm, strDatreg, lNumreg, lRiga, lContoAbbuono, rs.Rows(0)("an_partite").ToString, rs.Rows(0)("an_scaden").ToString, strSottoConto, nCausale, dImponib, DacontoSpese, nNregiva, strTregiva, nCodIva, dImpVal, lNumprot, dImponibv, dImponv, lContoSpese, "", "", " ", lRigaiva)
 
             If bOk = False Then
                 LogWrite(oApp.Tr(Me, 128772060107014000, "(26000) Operazione interrotta elaborando il documento |" & strEstremidoc & "|."), True)
@@ -121,7 +120,7 @@ Partial Public Class CLEVEPNFA
             If bCa = True Then
                 ' This takes the last row of dttPN as the line just written by Wripn, so no other
                 ' row may be added to dttPN between the two calls.
-                bOk = WriPrianaAcc(nCausPrimanotaControp, DacontoSpese, dImponib, dImponibv, dttPN.Rows(dttPN.Rows.Count - 1), dtrTm)
+                bOk = WriPrianaAcc(lContoAbbuono, DacontoSpese, dImponib, dImponibv, dttPN.Rows(dttPN.Rows.Count - 1), dtrTm)
                 If bOk = False Then
                     LogWrite(oApp.Tr(Me, 128772060127606000, "(26000) Operazione interrotta elaborando la contabilità analitica per il documento |" & strEstremidoc & "|."), True)
                     ScriviRiga26000 = False
@@ -154,7 +153,7 @@ Partial Public Class CLEVEPNFA
         Dim lContoSpese As Integer
         Dim dImponib As Decimal
         Dim dImponibv As Decimal
-        Dim strTregiva_Renamed As String
+        Dim strTregiva As String
         Dim dImpVal As Decimal
         Dim dImponv As Decimal
         Dim rs As DataTable
@@ -166,7 +165,7 @@ Partial Public Class CLEVEPNFA
         lContoSpese = 0
         dImpVal = 0
         dImponv = 0
-        strTregiva_Renamed = " "
+        strTregiva = " "
         bOk = False
         rs = New DataTable
         Try
@@ -211,7 +210,7 @@ Partial Public Class CLEVEPNFA
             dImponv = 0
             lNumprot = lNewnumprot
             nNregiva = 0
-            strTregiva_Renamed = " "
+            strTregiva = " "
             nCodIva = 0
             lRigaiva = 0
             oCldPnfa.GetContoPerWripn(strDittaCorrente, lContoControp, rs)
@@ -225,7 +224,7 @@ Partial Public Class CLEVEPNFA
                 nWriPnTipologia = 0
                 bWripnIncassato = True
 
-28000:          bOk = Wripn(28000, dtrTm, strDatreg, lNumreg, lRiga, lConRicSosp, rs.Rows(0)("an_partite").ToString, rs.Rows(0)("an_scaden").ToString, strSottoConto, 9998, dImponib, IIf(strDaContoControp = "A", "D", "A").ToString, nNregiva, strTregiva_Renamed, nCodIva, dImpVal, lNumprot, dImponibv, dImponv, lContoSpese, NTSCDate(dtrControp("strDtIniz")).ToShortDateString, NTSCDate(dtrControp("strDtFin")).ToShortDateString, strAlfpro, lRigaiva)
+28000:          bOk = Wripn(28000, dtrTm, strDatreg, lNumreg, lRiga, lConRicSosp, rs.Rows(0)("an_partite").ToString, rs.Rows(0)("an_scaden").ToString, strSottoConto, 9998, dImponib, IIf(strDaContoControp = "A", "D", "A").ToString, nNregiva, strTregiva, nCodIva, dImpVal, lNumprot, dImponibv, dImponv, lContoSpese, NTSCDate(dtrControp("strDtIniz")).ToShortDateString, NTSCDate(dtrControp("strDtFin")).ToShortDateString, strAlfpro, lRigaiva)
                 If bOk = False Then
                     LogWrite(oApp.Tr(Me, 129651479274687500, "(28000) Operazione interrotta elaborando il documento |" & strEstremidoc & "|."), True)
                     ScriviRiga28000 = False
@@ -236,7 +235,7 @@ Partial Public Class CLEVEPNFA
                 nWriPnTipologia = 0
                 bWripnIncassato = True
 
-28500:          bOk = Wripn(28500, dtrTm, strDatreg, lNumreg, lRiga, lContoControp, rs.Rows(0)("an_partite").ToString, rs.Rows(0)("an_scaden").ToString, strSottoConto, 9998, dImponib, strDaContoControp, nNregiva, strTregiva_Renamed, nCodIva, dImpVal, lNumprot, dImponibv, dImponv, lContoSpese, NTSCDate(dtrControp("strDtIniz")).ToShortDateString, NTSCDate(dtrControp("strDtFin")).ToShortDateString, strAlfpro, lRigaiva)
+28500:          bOk = Wripn(28500, dtrTm, strDatreg, lNumreg, lRiga, lContoControp, rs.Rows(0)("an_partite").ToString, rs.Rows(0)("an_scaden").ToString, strSottoConto, 9998, dImponib, strDaContoControp, nNregiva, strTregiva, nCodIva, dImpVal, lNumprot, dImponibv, dImponv, lContoSpese, NTSCDate(dtrControp("strDtIniz")).ToShortDateString, NTSCDate(dtrControp("strDtFin")).ToShortDateString, strAlfpro, lRigaiva)
                 If bOk = False Then
                     LogWrite(oApp.Tr(Me, 129651481374101563, "(28500) Operazione interrotta elaborando il documento |" & strEstremidoc & "|."), True)
                     ScriviRiga28000 = False

@@ -46,14 +46,14 @@ Partial Public Class CLEVEPNFA
         Dim myrwParamCalcScad As CLELBMENU.ParamCalcScad = New CLELBMENU.ParamCalcScad
         ' Index 0 is never used because the instalment loop starts at 1. Index 1 to 8 hold
         ' hand-entered instalments and the calculation can use up to index 60.
-        Dim nDecorr() As Integer = New Integer(60) {}
+        Dim nTippaga() As Integer = New Integer(60) {}
         Dim nQtaScad As Integer = 0
         Dim strErrore As String = ""
         Dim nI As Integer = 0
         Dim lNeff As Integer = 0
         Dim strDescr As String = ""
         Dim nCodstpg As Integer = 0
-        Dim nTipoInvio As Boolean
+        Dim bTipoInvio As Boolean
         Dim dtrSc As DataRow
 
         Try
@@ -181,8 +181,8 @@ Partial Public Class CLEVEPNFA
             strDtMandato = NTSCStr(dttAnagra.Rows(0).Item("an_dtmandrid"))
             strIdMandato = NTSCStr(dttAnagra.Rows(0).Item("an_idmandrid"))
 
-            nTipoInvio = CBool(oCldPnfa.GetSettingBus("OPZIONI", ".", ".", "RIDSepaTipoInvio", "0", " ", "0"))
-            If nTipoInvio Then
+            bTipoInvio = CBool(oCldPnfa.GetSettingBus("OPZIONI", ".", ".", "RIDSepaTipoInvio", "0", " ", "0"))
+            If bTipoInvio Then
                 ' The mandate-based sequence type replaces the value from the Tipo_scadenza_RID
                 ' setting. It uses lConto, the document ABI code and the mandate id read from the
                 ' customer master.
@@ -244,7 +244,7 @@ Partial Public Class CLEVEPNFA
                 ' This resets the sequence type after the row is written. The next row added by
                 ' this call, in any block, is therefore recurring. Moving this reset above the
                 ' assignment would lose the computed type on the first row as well.
-                If nTipoInvio Then strTiposeqrid = "R"
+                If bTipoInvio Then strTiposeqrid = "R"
                 ' For tipork L or K without bAutorizzato, the document's authorisation flag is
                 ' copied. In every other case the flag is "N", and it is always "N" under
                 ' BNPAPNPA.
@@ -376,7 +376,7 @@ Partial Public Class CLEVEPNFA
                     If strDtMandato <> "" Then dtrSCNew.Item("sc_dtmandrid") = NTSCDate(strDtMandato)
                     dtrSCNew.Item("sc_idmandrid") = strIdMandato
                     dtrSCNew.Item("sc_tiposeqrid") = strTiposeqrid
-                    If nTipoInvio Then strTiposeqrid = "R"
+                    If bTipoInvio Then strTiposeqrid = "R"
                     ' The down-payment row is always settled, whatever bIncassi is set to.
                     dtrSCNew.Item("sc_flsaldato") = "S"
                     If strPrgParent <> "BNPAPNPA" Then dtrSCNew.Item("sc_fldis") = IIf(Not bAutorizzato And (dtrTm.Item("tm_tipork").ToString = "L" _
@@ -617,7 +617,7 @@ Partial Public Class CLEVEPNFA
                         myrwParamCalcScad.strDatsca(1) = NTSCStr(dtrTm.Item("tm_datsca_1"))
                         myrwParamCalcScad.dImpsca(1) = NTSCDec(dtrTm.Item("tm_impsca_1"))
                         myrwParamCalcScad.dImpscaval(1) = NTSCDec(dtrTm.Item("tm_impscav_1"))
-                        nDecorr(1) = NTSCInt(dtrTm.Item("tm_tippaga_1"))
+                        nTippaga(1) = NTSCInt(dtrTm.Item("tm_tippaga_1"))
                     Else
                         GoTo EseguiCalcScad1
                     End If
@@ -626,7 +626,7 @@ Partial Public Class CLEVEPNFA
                         myrwParamCalcScad.strDatsca(2) = NTSCStr(dtrTm.Item("tm_datsca_2"))
                         myrwParamCalcScad.dImpsca(2) = NTSCDec(dtrTm.Item("tm_impsca_2"))
                         myrwParamCalcScad.dImpscaval(2) = NTSCDec(dtrTm.Item("tm_impscav_2"))
-                        nDecorr(2) = NTSCInt(dtrTm.Item("tm_tippaga_2"))
+                        nTippaga(2) = NTSCInt(dtrTm.Item("tm_tippaga_2"))
                     Else
                         GoTo EseguiCalcScad1
                     End If
@@ -635,7 +635,7 @@ Partial Public Class CLEVEPNFA
                         myrwParamCalcScad.strDatsca(3) = NTSCStr(dtrTm.Item("tm_datsca_3"))
                         myrwParamCalcScad.dImpsca(3) = NTSCDec(dtrTm.Item("tm_impsca_3"))
                         myrwParamCalcScad.dImpscaval(3) = NTSCDec(dtrTm.Item("tm_impscav_3"))
-                        nDecorr(3) = NTSCInt(dtrTm.Item("tm_tippaga_3"))
+                        nTippaga(3) = NTSCInt(dtrTm.Item("tm_tippaga_3"))
                     Else
                         GoTo EseguiCalcScad1
                     End If
@@ -644,7 +644,7 @@ Partial Public Class CLEVEPNFA
                         myrwParamCalcScad.strDatsca(4) = NTSCStr(dtrTm.Item("tm_datsca_4"))
                         myrwParamCalcScad.dImpsca(4) = NTSCDec(dtrTm.Item("tm_impsca_4"))
                         myrwParamCalcScad.dImpscaval(4) = NTSCDec(dtrTm.Item("tm_impscav_4"))
-                        nDecorr(4) = NTSCInt(dtrTm.Item("tm_tippaga_4"))
+                        nTippaga(4) = NTSCInt(dtrTm.Item("tm_tippaga_4"))
                     Else
                         GoTo EseguiCalcScad1
                     End If
@@ -653,7 +653,7 @@ Partial Public Class CLEVEPNFA
                         myrwParamCalcScad.strDatsca(5) = NTSCStr(dtrTm.Item("tm_datsca_5"))
                         myrwParamCalcScad.dImpsca(5) = NTSCDec(dtrTm.Item("tm_impsca_5"))
                         myrwParamCalcScad.dImpscaval(5) = NTSCDec(dtrTm.Item("tm_impscav_5"))
-                        nDecorr(5) = NTSCInt(dtrTm.Item("tm_tippaga_5"))
+                        nTippaga(5) = NTSCInt(dtrTm.Item("tm_tippaga_5"))
                     Else
                         GoTo EseguiCalcScad1
                     End If
@@ -662,7 +662,7 @@ Partial Public Class CLEVEPNFA
                         myrwParamCalcScad.strDatsca(6) = NTSCStr(dtrTm.Item("tm_datsca_6"))
                         myrwParamCalcScad.dImpsca(6) = NTSCDec(dtrTm.Item("tm_impsca_6"))
                         myrwParamCalcScad.dImpscaval(6) = NTSCDec(dtrTm.Item("tm_impscav_6"))
-                        nDecorr(6) = NTSCInt(dtrTm.Item("tm_tippaga_6"))
+                        nTippaga(6) = NTSCInt(dtrTm.Item("tm_tippaga_6"))
                     Else
                         GoTo EseguiCalcScad1
                     End If
@@ -671,7 +671,7 @@ Partial Public Class CLEVEPNFA
                         myrwParamCalcScad.strDatsca(7) = NTSCStr(dtrTm.Item("tm_datsca_7"))
                         myrwParamCalcScad.dImpsca(7) = NTSCDec(dtrTm.Item("tm_impsca_7"))
                         myrwParamCalcScad.dImpscaval(7) = NTSCDec(dtrTm.Item("tm_impscav_7"))
-                        nDecorr(7) = NTSCInt(dtrTm.Item("tm_tippaga_7"))
+                        nTippaga(7) = NTSCInt(dtrTm.Item("tm_tippaga_7"))
                     Else
                         GoTo EseguiCalcScad1
                     End If
@@ -680,21 +680,21 @@ Partial Public Class CLEVEPNFA
                         myrwParamCalcScad.strDatsca(8) = NTSCStr(dtrTm.Item("tm_datsca_8"))
                         myrwParamCalcScad.dImpsca(8) = NTSCDec(dtrTm.Item("tm_impsca_8"))
                         myrwParamCalcScad.dImpscaval(8) = NTSCDec(dtrTm.Item("tm_impscav_8"))
-                        nDecorr(8) = NTSCInt(dtrTm.Item("tm_tippaga_8"))
+                        nTippaga(8) = NTSCInt(dtrTm.Item("tm_tippaga_8"))
                     Else
                         GoTo EseguiCalcScad1
                     End If
                 Else
                     strErrore = ""
                     ' CalcolaScad fills the date, amount and currency-amount arrays from index 1
-                    ' and puts each instalment type in nDecorr. It returns how many instalments it
+                    ' and puts each instalment type in nTippaga. It returns how many instalments it
                     ' produced. An error text is only logged: rows are still created for whatever
                     ' count comes back.
                     nQtaScad = CType(oCleComm, CLELBMENU).CalcolaScad(strDittaCorrente, myrwParamCalcScad.nCodpaga, myrwParamCalcScad.strDatrif, _
                                 myrwParamCalcScad.dTotfat, myrwParamCalcScad.dTotfatval, _
                                 myrwParamCalcScad.dIva, myrwParamCalcScad.dIvaval, myrwParamCalcScad.dSpese, _
                                 myrwParamCalcScad.dSpeseval, myrwParamCalcScad.strDatsca, myrwParamCalcScad.dImpsca, _
-                                myrwParamCalcScad.dImpscaval, nDecorr, strErrore, NTSCInt(dtrTm.Item("tm_valuta")), _
+                                myrwParamCalcScad.dImpscaval, nTippaga, strErrore, NTSCInt(dtrTm.Item("tm_valuta")), _
                                 NTSCInt(dtrTm.Item("tm_conto")))
                     If strErrore <> "" Then
                         LogWrite(strErrore, True)
@@ -760,7 +760,7 @@ EseguiCalcScad1:
                     ' three row blocks, and each block resets it to "R" right after use. So with a
                     ' collected row, a down payment and two instalments, only the collected row
                     ' carries the computed type and the other three carry "R".
-                    If nTipoInvio Then strTiposeqrid = "R"
+                    If bTipoInvio Then strTiposeqrid = "R"
                     dtrSc.Item("sc_flsaldato") = "N"
                     If strPrgParent <> "BNPAPNPA" Then dtrSc.Item("sc_fldis") = IIf(Not bAutorizzato And (dtrTm.Item("tm_tipork").ToString = "L" _
                                 Or dtrTm.Item("tm_tipork").ToString = "K"), dtrTm.Item("tm_autpag"), "N").ToString Else dtrSc.Item("sc_fldis") = "N"
@@ -779,9 +779,9 @@ EseguiCalcScad1:
                     Else
                         dtrSc.Item("sc_impfat") = dtrTm.Item("tm_totdoc")
                     End If
-                    ' Each instalment keeps its own payment type from nDecorr. The
+                    ' Each instalment keeps its own payment type from nTippaga. The
                     ' collected-amount and down-payment rows always use "4".
-                    dtrSc.Item("sc_tippaga") = nDecorr(nI)
+                    dtrSc.Item("sc_tippaga") = nTippaga(nI)
                     dtrSc.Item("sc_darave") = strDarave
                     dtrSc.Item("sc_coddest") = 0
                     dtrSc.Item("sc_insolu") = "N"

@@ -65,8 +65,8 @@ Partial Public Class CLEVEPNFA
         Dim strFamiMm As String = " "       'Nuova aggiunta
         Dim nCommMm As Integer = 0            'Nuova aggiunta
         Dim strSubcMm As String = " "       'Nuova aggiunta
-        Dim lImportoApp As Decimal = 0
-        Dim lImpValApp As Decimal = 0
+        Dim dImportoApp As Decimal = 0
+        Dim dImpValApp As Decimal = 0
         Dim dIvaIndedApp As Decimal = 0
         Dim dIvaIndedValApp As Decimal = 0
         Dim nProgrPA As Integer = 0
@@ -202,11 +202,11 @@ Partial Public Class CLEVEPNFA
                 ' With bIvaInded set, the entry carries only the VAT share. Otherwise it carries
                 ' the row value plus that share.
                 If bIvaInded Then
-                    lImportoApp = ArrDbl(dIvaIndedApp, oCldPnfa.TrovaNdec(0))
-                    lImpValApp = ArrDbl(dIvaIndedValApp, oCldPnfa.TrovaNdec(NTSCInt(dtrTm.Item("tm_valuta"))))
+                    dImportoApp = ArrDbl(dIvaIndedApp, oCldPnfa.TrovaNdec(0))
+                    dImpValApp = ArrDbl(dIvaIndedValApp, oCldPnfa.TrovaNdec(NTSCInt(dtrTm.Item("tm_valuta"))))
                 Else
-                    lImportoApp = ArrDbl(NTSCDec(dtrTmTmp.Item("valore")) + dIvaIndedApp, oCldPnfa.TrovaNdec(0))
-                    lImpValApp = ArrDbl(NTSCDec(dtrTmTmp.Item("valorev")) + dIvaIndedValApp, oCldPnfa.TrovaNdec(NTSCInt(dtrTm.Item("tm_valuta"))))
+                    dImportoApp = ArrDbl(NTSCDec(dtrTmTmp.Item("valore")) + dIvaIndedApp, oCldPnfa.TrovaNdec(0))
+                    dImpValApp = ArrDbl(NTSCDec(dtrTmTmp.Item("valorev")) + dIvaIndedValApp, oCldPnfa.TrovaNdec(NTSCInt(dtrTm.Item("tm_valuta"))))
                 End If
 
                 ' The running totals always add value plus VAT share, whatever bIvaInded says.
@@ -216,10 +216,10 @@ Partial Public Class CLEVEPNFA
                 dTotCav = ArrDbl(dTotCav + NTSCDec(dtrTmTmp.Item("valorev")) + dIvaIndedValApp, oCldPnfa.TrovaNdec(NTSCInt(dtrTm.Item("tm_valuta"))))
 
                 If dtrCA.Item("pa_darave").ToString = "D" Then
-                    dtrCA.Item("pa_importo") = lImportoApp
-                    dtrCA.Item("pa_importoda") = lImportoApp
-                    dtrCA.Item("pa_impval") = lImpValApp
-                    dtrCA.Item("pa_impvalda") = lImpValApp
+                    dtrCA.Item("pa_importo") = dImportoApp
+                    dtrCA.Item("pa_importoda") = dImportoApp
+                    dtrCA.Item("pa_impval") = dImpValApp
+                    dtrCA.Item("pa_impvalda") = dImpValApp
                     dtrCA.Item("pa_impolist") = 0
                     dtrCA.Item("pa_impolistda") = 0
                     dtrCA.Item("pa_quant") = dtrTmTmp.Item("quant")
@@ -228,10 +228,10 @@ Partial Public Class CLEVEPNFA
                     ' A credit entry stores negative signed amounts and quantity, while the "da"
                     ' columns keep the positive figures. For example, 150.00 on the A side gives
                     ' pa_importo -150.00 and pa_importoda 150.00.
-                    dtrCA.Item("pa_importo") = ArrDbl(lImportoApp * -1, oCldPnfa.TrovaNdec(0))
-                    dtrCA.Item("pa_importoda") = lImportoApp
-                    dtrCA.Item("pa_impval") = ArrDbl(lImpValApp * -1, oCldPnfa.TrovaNdec(NTSCInt(dtrTm.Item("tm_valuta"))))
-                    dtrCA.Item("pa_impvalda") = lImpValApp
+                    dtrCA.Item("pa_importo") = ArrDbl(dImportoApp * -1, oCldPnfa.TrovaNdec(0))
+                    dtrCA.Item("pa_importoda") = dImportoApp
+                    dtrCA.Item("pa_impval") = ArrDbl(dImpValApp * -1, oCldPnfa.TrovaNdec(NTSCInt(dtrTm.Item("tm_valuta"))))
+                    dtrCA.Item("pa_impvalda") = dImpValApp
                     dtrCA.Item("pa_impolist") = 0
                     dtrCA.Item("pa_impolistda") = 0
                     dtrCA.Item("pa_quant") = NTSCDec(dtrTmTmp.Item("quant")) * -1

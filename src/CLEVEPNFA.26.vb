@@ -40,7 +40,7 @@ Partial Public Class CLEVEPNFA
         Dim dttCoveApp As New DataTable
         ' Assigning Nothing to a Decimal sets it to 0, so these running totals start from zero.
         Dim dareresp As Decimal = Nothing
-        Dim avereresp As Decimal = Nothing
+        Dim darevalresp As Decimal = Nothing
         Dim dIvaIndedp As Decimal = Nothing
         Dim dIvaIndedvalp As Decimal = Nothing
         Dim dprnexptot As Decimal = Nothing
@@ -156,8 +156,7 @@ Partial Public Class CLEVEPNFA
                             ' 88, so the rows become 732 and 488. If pn_dare equals dIvaInded, the
                             ' division by zero throws.
                             dareresp = NTSCDec(dtrPN("pn_dare"))
-                            ' avereresp tracks the currency amount pn_dareval here, not pn_avere.
-                            avereresp = NTSCDec(dtrPN("pn_dareval"))
+                            darevalresp = NTSCDec(dtrPN("pn_dareval"))
                             For Each dtrTemp As DataRow In dttMagCoge.Rows
                                 dIvaIndedp = ArrDbl(dIvaInded / (NTSCDec(dtrPN("pn_dare")) - dIvaInded) * NTSCDec(dtrTemp("mm_valore")) _
                                                   , oCldPnfa.TrovaNdec(0))
@@ -177,21 +176,21 @@ Partial Public Class CLEVEPNFA
                                 dtrTemp("mm_valorev") = NTSCDec(dtrTemp("mm_valorev")) + dIvaIndedvalp
 
                                 dareresp = dareresp - NTSCDec(dtrTemp("mm_valore"))
-                                avereresp = avereresp - NTSCDec(dtrTemp("mm_valorev"))
+                                darevalresp = darevalresp - NTSCDec(dtrTemp("mm_valorev"))
                             Next
 
                             ' Whatever remains after rounding, or any gap between the stock total
                             ' and the net amount, goes onto the first row. This makes the rows add
                             ' up exactly to pn_dare and pn_dareval.
                             dttMagCoge.Rows(0)("mm_valore") = NTSCDec(dttMagCoge.Rows(0)("mm_valore")) + dareresp
-                            dttMagCoge.Rows(0)("mm_valorev") = NTSCDec(dttMagCoge.Rows(0)("mm_valorev")) + avereresp
+                            dttMagCoge.Rows(0)("mm_valorev") = NTSCDec(dttMagCoge.Rows(0)("mm_valorev")) + darevalresp
                         Else
                             ' In this mode each row's value is replaced by its share of the VAT
                             ' alone. Example: VAT 100 over rows 600 and 400 gives 60 and 40. A
                             ' zero stock total makes the division throw.
                             For Each dtrTemp As DataRow In dttMagCoge.Rows
                                 dareresp = dareresp + NTSCDec(dtrTemp("mm_valore"))
-                                avereresp = avereresp + NTSCDec(dtrTemp("mm_valorev"))
+                                darevalresp = darevalresp + NTSCDec(dtrTemp("mm_valorev"))
                             Next
                             For Each dtrTemp As DataRow In dttMagCoge.Rows
                                 dtrTemp("mm_valore") = ArrDbl(dIvaInded / dareresp * NTSCDec(dtrTemp("mm_valore")) _
@@ -199,8 +198,8 @@ Partial Public Class CLEVEPNFA
                                 ' This guard skips the division when the currency total or the
                                 ' row's currency value is zero, and sets the currency share to 0
                                 ' instead.
-                                If avereresp * NTSCDec(dtrTemp("mm_valorev")) <> 0 Then
-                                    dtrTemp("mm_valorev") = ArrDbl(dIvaIndedval / avereresp * NTSCDec(dtrTemp("mm_valorev")) _
+                                If darevalresp * NTSCDec(dtrTemp("mm_valorev")) <> 0 Then
+                                    dtrTemp("mm_valorev") = ArrDbl(dIvaIndedval / darevalresp * NTSCDec(dtrTemp("mm_valorev")) _
                                                            , oCldPnfa.TrovaNdec(0))
                                 Else
                                     dtrTemp("mm_valorev") = 0

@@ -54,7 +54,7 @@ Partial Public Class CLEVEPNFA
     Dim dtrScad As DataRow
     Dim dttRiepImp As New DataTable
     Dim dttScadOld As New DataTable
-    Dim bExit As Boolean = False
+    Dim bSaldata As Boolean = False
     Dim decTotImpPN As Decimal = Nothing 'importo pn
     Dim decTotImpPNV As Decimal = Nothing 'importo pn vuta
     Dim decTotImpSC As Decimal = Nothing 'importo scadenze
@@ -202,10 +202,10 @@ Partial Public Class CLEVEPNFA
             dtrScad("xx_tipo") = "OMA"
           Else
             If NTSCStr(dtrScad("sc_flsaldato")) = "N" Then
-              bExit = False
+              bSaldata = False
               ' A non-zero sc_codincdiff makes an unsettled instalment count as settled.
               If NTSCInt(dtrScad("sc_codincdiff")) <> 0 Then
-                bExit = True
+                bSaldata = True
               Else
                 If bGiroEffettiNoChisCli Then
                   If NTSCStr(dtrScad("sc_fldis")) = "S" And _
@@ -213,7 +213,7 @@ Partial Public Class CLEVEPNFA
                      NTSCStr(dtrScad("sc_darave")) = "D" And _
                     (NTSCInt(dtrScad("sc_tippaga")) = 1 Or NTSCInt(dtrScad("sc_tippaga")) = 2) Then
                     If Not NTSCStr(dtrScad("xx_operaz")).StartsWith("DEL;CG") Then
-                      bExit = True
+                      bSaldata = True
                     End If
                   End If
                 End If
@@ -222,13 +222,13 @@ Partial Public Class CLEVEPNFA
             Else
               ' A settled instalment counts as settled unless its bill entry is already marked for
               ' deletion.
-              bExit = True
+              bSaldata = True
               If NTSCStr(dtrScad("xx_operaz")).StartsWith("DEL;CG") Then
-                bExit = False
+                bSaldata = False
               End If
             End If
 
-            If bExit Then
+            If bSaldata Then
               decTotImpSC += NTSCDec(dtrScad("sc_importo"))
               decTotImpSCV += NTSCDec(dtrScad("sc_impval"))
               dtrScad("xx_operaz") = "SALD"

@@ -33,7 +33,7 @@ Partial Public Class CLEVEPNFA
 		Dim decImportoDaRecuperareVal As Decimal = 0
 		Dim decImportoSaldato As Decimal = 0
 		Dim decImportoSaldatoVal As Decimal = 0
-		Dim srtArrScad() As String = Nothing
+		Dim strArrScad() As String = Nothing
 		Dim decImportoRimasto As Decimal = 0
 		Dim decImportoRimastoVal As Decimal = 0
 		Dim decTotPartita As Decimal = 0
@@ -126,12 +126,12 @@ Partial Public Class CLEVEPNFA
             For l_cont = 0 To drScL.Length - 1
                 l_cont1 = drScL(l_cont)
 
-                srtArrScad = NTSCStr(l_cont1("xx_operaz")).Split(";"c)
+                strArrScad = NTSCStr(l_cont1("xx_operaz")).Split(";"c)
 
-                If srtArrScad(0) = "DEL" And srtArrScad(1) = "CG" And NTSCStr(l_cont1("xx_tipo")) = "EFF" Then
+                If strArrScad(0) = "DEL" And strArrScad(1) = "CG" And NTSCStr(l_cont1("xx_tipo")) = "EFF" Then
                 End If
 
-                If srtArrScad(0) = "DEL" And srtArrScad(1) = "SC" Then
+                If strArrScad(0) = "DEL" And strArrScad(1) = "SC" Then
                 End If
             Next
 

@@ -26,7 +26,7 @@ Partial Public Class CLEVEPNFA
         Dim oDttEvasPnfa As New DataTable '* 09/09/2019
         Dim dttPnfa As New DataTable
         Dim j As Integer
-        Dim s As String = ""
+        Dim strMessage As String = ""
 
         Dim strAgentiCoinvolti As String = ""
         Dim intCodAge1 As Integer = 0
@@ -50,8 +50,8 @@ Partial Public Class CLEVEPNFA
             ' Nothing, so the next call tries again.
             If oCleGnpv Is Nothing Then
                 Dim oObj As Object = Nothing
-                If CLN__STD.SOLNONEXIstanziaDll(oApp.ServerDir, oApp.NetDir, "BNPRGNPV", "BEPRGNPV", oObj, s, False) = False Then
-                    ThrowRemoteEvent(New SOLNONEXEventArgs("", oApp.Tr(Me, 130398749578661699, "ERRORE in fase di creazione Entity:" & vbCrLf & "|" & s & "|: non verrà eseguito l'aggiornamento dell'archivio provvigioni")))
+                If CLN__STD.SOLNONEXIstanziaDll(oApp.ServerDir, oApp.NetDir, "BNPRGNPV", "BEPRGNPV", oObj, strMessage, False) = False Then
+                    ThrowRemoteEvent(New SOLNONEXEventArgs("", oApp.Tr(Me, 130398749578661699, "ERRORE in fase di creazione Entity:" & vbCrLf & "|" & strMessage & "|: non verrà eseguito l'aggiornamento dell'archivio provvigioni")))
                     oCleGnpv = Nothing
                     Return False
                 Else
@@ -284,10 +284,10 @@ Partial Public Class CLEVEPNFA
             ' The function still returns True.
             If oCleGnpv.LogError = True Then
                 objReader = New System.IO.StreamReader(oCleGnpv.LogFileName)
-                s = objReader.ReadToEnd
+                strMessage = objReader.ReadToEnd
                 objReader.Close()
                 objReader = Nothing
-                LogWrite(oApp.Tr(Me, 130398670475969989, "Generazione provvigioni per documento num. |" & dtrTm.Item("tm_numdoc").ToString & "|: messaggi dal log elaborativo:") & vbCrLf & s, True)
+                LogWrite(oApp.Tr(Me, 130398670475969989, "Generazione provvigioni per documento num. |" & dtrTm.Item("tm_numdoc").ToString & "|: messaggi dal log elaborativo:") & vbCrLf & strMessage, True)
             End If
 
             Return True

@@ -66,7 +66,7 @@ Partial Public Class CLEVEPNFA
     Public Overridable Function TrovaContoAbbuono(ByVal lConto As Integer, ByVal strTipo As String) As Integer
 
         Dim rsConti As New DataTable
-        Dim strCampooAbb As String, strTabOaz As String
+        Dim strCampoAbb As String, strTabOaz As String
 
         Try
 
@@ -78,23 +78,23 @@ Partial Public Class CLEVEPNFA
                 strTabOaz = "tabpeve"
                 ' Only "I" selects the first field; any other value selects the second.
                 If strTipo = "I" Then
-                    strCampooAbb = "tb_conabpa"
+                    strCampoAbb = "tb_conabpa"
                 Else
-                    strCampooAbb = "tb_conabat"
+                    strCampoAbb = "tb_conabat"
                 End If
             Else
                 strTabOaz = "tabpeac"
                 If strTipo = "I" Then
-                    strCampooAbb = "tb_aconabpa"
+                    strCampoAbb = "tb_aconabpa"
                 Else
-                    strCampooAbb = "tb_aconabat"
+                    strCampoAbb = "tb_aconabat"
                 End If
             End If
 
             ' Reads the record with code "1" into the same rsConti table.
             Call oCldPnfa.ValCodiceDb("1", strDittaCorrente, strTabOaz, "N", "", rsConti, "", "", "")
 
-            TrovaContoAbbuono = CLN__STD.NTSCInt(rsConti.Rows(0)(strCampooAbb))
+            TrovaContoAbbuono = CLN__STD.NTSCInt(rsConti.Rows(0)(strCampoAbb))
 
         Catch ex As Exception
             If CLN__STD.GestErrorCallThrow() = True Then

@@ -40,7 +40,7 @@ Partial Public Class CLEVEPNFA
             dttTm.Clear()				'La svuoto
 
             'BNREPNCo (BS/COI_REPORT.XMR) ELIMINATO IL RAGGRUPPAMENTO COME PER EPNFA
-            Dim dttRighe As DataRow()
+            Dim drRighe As DataRow()
             Dim drwNc As DataRow
             Dim rowFind As DataRow
             Dim rowRaggr As DataRow
@@ -60,14 +60,14 @@ Partial Public Class CLEVEPNFA
                         ' Summary rows are found by xx_raggr = 'S' and tm_numdoc = 0. With
                         ' bBnrepnco the key is shop and opening date, otherwise series and
                         ' document date. Cause and tm_codntra are part of both keys.
-                        dttRighe = dttTm.Select("xx_raggr = 'S' AND tm_numdoc = 0  AND tm_codntra = " & dtr("tm_codntra").ToString & " AND tb_codcauc = " & dtr("tb_codcauc").ToString & " AND tm_codrepc = '" & dtr("tm_codrepc").ToString & "'  AND mc_datapertura = " & CDataSQL(NTSCDate(dtr("mc_datapertura"))))
+                        drRighe = dttTm.Select("xx_raggr = 'S' AND tm_numdoc = 0  AND tm_codntra = " & dtr("tm_codntra").ToString & " AND tb_codcauc = " & dtr("tb_codcauc").ToString & " AND tm_codrepc = '" & dtr("tm_codrepc").ToString & "'  AND mc_datapertura = " & CDataSQL(NTSCDate(dtr("mc_datapertura"))))
                     Else
-                        dttRighe = dttTm.Select("xx_raggr = 'S' AND tm_numdoc = 0  AND tm_codntra = " & dtr("tm_codntra").ToString & " AND tb_codcauc = " & dtr("tb_codcauc").ToString & " AND tm_serie = '" & dtr("tm_serie").ToString & "'  AND tm_datdoc = " & CDataSQL(NTSCDate(dtr("tm_datdoc"))))
+                        drRighe = dttTm.Select("xx_raggr = 'S' AND tm_numdoc = 0  AND tm_codntra = " & dtr("tm_codntra").ToString & " AND tb_codcauc = " & dtr("tb_codcauc").ToString & " AND tm_serie = '" & dtr("tm_serie").ToString & "'  AND tm_datdoc = " & CDataSQL(NTSCDate(dtr("tm_datdoc"))))
                     End If
 
                     ' The first row of a group becomes the summary row itself, so its totals, VAT
                     ' slots and counter-entry slots are the starting values.
-                    If dttRighe.Length = 0 Then
+                    If drRighe.Length = 0 Then
                         'Clono la riga aggiungendola alla datatable
                         dttTm.ImportRow(dtr)
                         drwNc = dttTm.Rows(dttTm.Rows.Count - 1)
@@ -98,7 +98,7 @@ Partial Public Class CLEVEPNFA
 
                         drwNc = Nothing
                     Else
-                        rowRaggr = dttRighe(0)
+                        rowRaggr = drRighe(0)
                         ' Linking the original to its summary row lets the caller trace every
                         ' merged document to the row it was summed into.
                         dtr("xx_dtttm") = rowRaggr("xx_dtttm")
@@ -124,20 +124,20 @@ Partial Public Class CLEVEPNFA
                                 ' The empty slot is checked before the match, so a new code goes
                                 ' into the first free slot. A match can only appear before that
                                 ' slot.
-                                If NTSCInt(dttRighe(0)("tm_codiva_" & indRigheIva.ToString)) = 0 Then
+                                If NTSCInt(drRighe(0)("tm_codiva_" & indRigheIva.ToString)) = 0 Then
                                     If Not blnOk Then
                                         'Se non l'ho trovato metto quello in esame nel primo casella libera
-                                        dttRighe(0)("tm_codiva_" & indRigheIva.ToString) = NTSCInt(dtr("tm_codiva_" & indRighe.ToString))
-                                        dttRighe(0)("tm_imponib_" & indRigheIva.ToString) = NTSCDec(dtr("tm_imponib_" & indRighe.ToString))
-                                        dttRighe(0)("tm_imposta_" & indRigheIva.ToString) = NTSCDec(dtr("tm_imposta_" & indRighe.ToString))
+                                        drRighe(0)("tm_codiva_" & indRigheIva.ToString) = NTSCInt(dtr("tm_codiva_" & indRighe.ToString))
+                                        drRighe(0)("tm_imponib_" & indRigheIva.ToString) = NTSCDec(dtr("tm_imponib_" & indRighe.ToString))
+                                        drRighe(0)("tm_imposta_" & indRigheIva.ToString) = NTSCDec(dtr("tm_imposta_" & indRighe.ToString))
                                         blnOk = True
                                         Exit For
                                     End If
                                 End If
-                                If NTSCInt(dtr("tm_codiva_" & indRighe.ToString)) = NTSCInt(dttRighe(0)("tm_codiva_" & indRigheIva.ToString)) Then
+                                If NTSCInt(dtr("tm_codiva_" & indRighe.ToString)) = NTSCInt(drRighe(0)("tm_codiva_" & indRigheIva.ToString)) Then
                                     blnOk = True
-                                    dttRighe(0)("tm_imponib_" & indRigheIva.ToString) = NTSCDec(dttRighe(0)("tm_imponib_" & indRigheIva.ToString)) + NTSCDec(dtr("tm_imponib_" & indRighe.ToString))
-                                    dttRighe(0)("tm_imposta_" & indRigheIva.ToString) = NTSCDec(dttRighe(0)("tm_imposta_" & indRigheIva.ToString)) + NTSCDec(dtr("tm_imposta_" & indRighe.ToString))
+                                    drRighe(0)("tm_imponib_" & indRigheIva.ToString) = NTSCDec(drRighe(0)("tm_imponib_" & indRigheIva.ToString)) + NTSCDec(dtr("tm_imponib_" & indRighe.ToString))
+                                    drRighe(0)("tm_imposta_" & indRigheIva.ToString) = NTSCDec(drRighe(0)("tm_imposta_" & indRigheIva.ToString)) + NTSCDec(dtr("tm_imposta_" & indRighe.ToString))
                                     Exit For
                                 End If
                             Next indRigheIva
@@ -156,18 +156,18 @@ Partial Public Class CLEVEPNFA
                             If NTSCInt(dtr("tm_ccontr_" & indRighe.ToString)) = 0 Then Exit For
                             'Cerco un codice Contropartita  uguale a quello in esame
                             For indRigheIva = 1 To 20
-                                If NTSCInt(dttRighe(0)("tm_ccontr_" & indRigheIva.ToString)) = 0 Then
+                                If NTSCInt(drRighe(0)("tm_ccontr_" & indRigheIva.ToString)) = 0 Then
                                     If Not blnOk Then
                                         'Se non l'ho trovato metto quello in esame nel primo casella libera
-                                        dttRighe(0)("tm_ccontr_" & indRigheIva.ToString) = NTSCInt(dtr("tm_ccontr_" & indRighe.ToString))
-                                        dttRighe(0)("tm_impcont_" & indRigheIva.ToString) = NTSCDec(dtr("tm_impcont_" & indRighe.ToString))
+                                        drRighe(0)("tm_ccontr_" & indRigheIva.ToString) = NTSCInt(dtr("tm_ccontr_" & indRighe.ToString))
+                                        drRighe(0)("tm_impcont_" & indRigheIva.ToString) = NTSCDec(dtr("tm_impcont_" & indRighe.ToString))
                                         blnOk = True
                                         Exit For
                                     End If
                                 End If
-                                If NTSCInt(dtr("tm_ccontr_" & indRighe.ToString)) = NTSCInt(dttRighe(0)("tm_ccontr_" & indRigheIva.ToString)) Then
+                                If NTSCInt(dtr("tm_ccontr_" & indRighe.ToString)) = NTSCInt(drRighe(0)("tm_ccontr_" & indRigheIva.ToString)) Then
                                     blnOk = True
-                                    dttRighe(0)("tm_impcont_" & indRigheIva.ToString) = NTSCDec(dttRighe(0)("tm_impcont_" & indRigheIva.ToString)) + NTSCDec(dtr("tm_impcont_" & indRighe.ToString))
+                                    drRighe(0)("tm_impcont_" & indRigheIva.ToString) = NTSCDec(drRighe(0)("tm_impcont_" & indRigheIva.ToString)) + NTSCDec(dtr("tm_impcont_" & indRighe.ToString))
                                     Exit For
                                 End If
                             Next indRigheIva

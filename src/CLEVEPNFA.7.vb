@@ -185,7 +185,7 @@ Partial Public Class CLEVEPNFA
     ''' </summary>
     Overridable Function RitornaContoPrimaRiga(ByVal lTmconto As Integer, ByRef dtrTm As DataRow, ByRef strAnscaden As String) As Integer
         'strPrestserv proviene dalla maschera.
-        Dim dtsTmp As New DataTable
+        Dim dttConto As New DataTable
         Dim lConto As Integer = lTmconto
         Try
             strAnscaden = "S"
@@ -291,11 +291,11 @@ Partial Public Class CLEVEPNFA
                 End If
             End If
 
-            oCldPnfa.GetContoPerWripn(strDittaCorrente, lConto, dtsTmp)
+            oCldPnfa.GetContoPerWripn(strDittaCorrente, lConto, dttConto)
             ' If the account is not found, the "S" and "N" defaults remain.
-            If dtsTmp.Rows.Count > 0 Then
-                strAnscaden = dtsTmp.Rows(0)("an_scaden").ToString()
-                strTipsogivaContoPrimaRiga = dtsTmp.Rows(0)("an_tpsogiva").ToString()
+            If dttConto.Rows.Count > 0 Then
+                strAnscaden = dttConto.Rows(0)("an_scaden").ToString()
+                strTipsogivaContoPrimaRiga = dttConto.Rows(0)("an_tpsogiva").ToString()
             End If
             RitornaContoPrimaRiga = lConto
         Catch Err As Exception
@@ -306,7 +306,7 @@ Partial Public Class CLEVEPNFA
             End If
         Finally
             ' Runs on every exit, including Exit Try.
-            dtsTmp.Clear()
+            dttConto.Clear()
         End Try
     End Function
 End Class

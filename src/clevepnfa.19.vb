@@ -25,24 +25,24 @@ Partial Public Class CLEVEPNFA
         Dim strDactr As String
         Dim strRaggr As String
 
-        Dim dTotdaree As Decimal
-        Dim dTotdaver As Decimal
+        Dim dImporto As Decimal
+        Dim dImpVal As Decimal
 
-        Dim lAnnoprot As Integer
+        Dim lControp As Integer
 
         'Default
         strDactr = " "
-        dTotdaree = 0
-        dTotdaver = 0
+        dImporto = 0
+        dImpVal = 0
         strCasom = ""
-        lAnnoprot = 0
+        lControp = 0
         dImponib = 0
         dImposta = 0
         strRaggr = " "
 
         Dim bRet As Boolean = False
         Dim tb As New DataTable
-        Dim array_contropartite As New DataTable
+        Dim dttContropartite As New DataTable
         Dim righeEstratte() As DataRow = Nothing
 
         Dim lContoCassa As Integer
@@ -67,9 +67,9 @@ Partial Public Class CLEVEPNFA
             ' success.
             If Not bModuliAcquistati Then Return True
 
-            array_contropartite.Columns.Add("importo", GetType(Decimal))
-            array_contropartite.Columns.Add("impval", GetType(Decimal))
-            array_contropartite.Columns.Add("conto", GetType(Integer))
+            dttContropartite.Columns.Add("importo", GetType(Decimal))
+            dttContropartite.Columns.Add("impval", GetType(Decimal))
+            dttContropartite.Columns.Add("conto", GetType(Integer))
 
             '---------------------------------------------------------------------------------
             'Conto cassa per il resto: preso dal cod.pagamento se di tipo cassa
@@ -94,8 +94,8 @@ Partial Public Class CLEVEPNFA
             ' from this row. importo is rounded to currency 0 and impval to the document's
             ' currency.
             If dttTmOrig Is Nothing OrElse NTSCStr(dtrTm.Item("xx_raggr")) = "N" Then
-                dTotdaree = ArrDbl(NTSCDec(dtrTm.Item("tm_pagato")), Me.oCldPnfa.TrovaNdec(0))
-                dTotdaver = ArrDbl(NTSCDec(dtrTm.Item("tm_pagatov")), Me.oCldPnfa.TrovaNdec(NTSCInt(dtrTm.Item("tm_valuta"))))
+                dImporto = ArrDbl(NTSCDec(dtrTm.Item("tm_pagato")), Me.oCldPnfa.TrovaNdec(0))
+                dImpVal = ArrDbl(NTSCDec(dtrTm.Item("tm_pagatov")), Me.oCldPnfa.TrovaNdec(NTSCInt(dtrTm.Item("tm_valuta"))))
                 '---------------------------------------------------------------------------------
                 'Tipo riga 25000
                 '---------------------------------------------------------------------------------
@@ -131,14 +131,14 @@ Partial Public Class CLEVEPNFA
                 End If
                 ' This row is added even when both amounts are zero; the write loop skips it
                 ' later.
-                array_contropartite.Rows.Add(dTotdaree, dTotdaver, lConto)
+                dttContropartite.Rows.Add(dImporto, dImpVal, lConto)
                 '--------------------------------------------------------------------------------
                 'Se tm_pagato2 <> 0
                 '--------------------------------------------------------------------------------
                 If Not NTSCDec(dtrTm.Item("tm_pagato2")) = 0 Then
                     ' The second payment is in base currency only, so its impval is always 0.
-                    dTotdaree = ArrDbl(NTSCDec(dtrTm.Item("tm_pagato2")), Me.oCldPnfa.TrovaNdec(0))
-                    dTotdaver = 0
+                    dImporto = ArrDbl(NTSCDec(dtrTm.Item("tm_pagato2")), Me.oCldPnfa.TrovaNdec(0))
+                    dImpVal = 0
                     If dtrTm.Table.Columns.Contains("tb_concassp2") AndAlso NTSCInt(dtrTm.Item("tb_concassp2")) > 0 Then
                         lConto = Me.oCldPnfa.TrovaContoDaCodcontr(strDittaCorrente, NTSCInt(dtrTm.Item("tb_concassp2")))
                     Else
@@ -158,10 +158,10 @@ Partial Public Class CLEVEPNFA
                     '*** Il resto viene sottratto dall'importo del conto cassa
                     If (NTSCDec(dtrTm.Item("tm_resto")) <> 0) And (lConto = lContoCassa) Then
                         bConcassType2 = True
-                        dTotdaree = dTotdaree - NTSCDec(dtrTm.Item("tm_resto"))
+                        dImporto = dImporto - NTSCDec(dtrTm.Item("tm_resto"))
                     End If
                     '---------------------------------------------------------------------------------
-                    array_contropartite.Rows.Add(dTotdaree, dTotdaver, lConto)
+                    dttContropartite.Rows.Add(dImporto, dImpVal, lConto)
                 End If
                 '--------------------------------------------------------------------------------
             Else
@@ -172,8 +172,8 @@ Partial Public Class CLEVEPNFA
                     '--------------------------------------------------------------------------------
                     '*** Se tm_pagato <> 0
                     '--------------------------------------------------------------------------------
-                    dTotdaree = NTSCDec(dtrTmOrig.Item("tm_pagato"))
-                    dTotdaver = 0
+                    dImporto = NTSCDec(dtrTmOrig.Item("tm_pagato"))
+                    dImpVal = 0
                     If NTSCInt(dtrTmOrig.Item("tb_concassp")) > 0 Then
                         lConto = Me.oCldPnfa.TrovaContoDaCodcontr(strDittaCorrente, NTSCInt(dtrTmOrig.Item("tb_concassp")))
                     Else
@@ -191,11 +191,11 @@ Partial Public Class CLEVEPNFA
                     ' Merged totals are rounded to the decimals of currency 0. The non-grouped
                     ' path does not merge, so both payments can land on the same account as two
                     ' lines.
-                    righeEstratte = array_contropartite.Select("conto = " & lConto.ToString)
+                    righeEstratte = dttContropartite.Select("conto = " & lConto.ToString)
                     If righeEstratte.Length > 0 Then
-                        righeEstratte(0).Item("importo") = ArrDbl(NTSCDec(righeEstratte(0).Item("importo")) + dTotdaree, Me.oCldPnfa.TrovaNdec(0))
+                        righeEstratte(0).Item("importo") = ArrDbl(NTSCDec(righeEstratte(0).Item("importo")) + dImporto, Me.oCldPnfa.TrovaNdec(0))
                     Else
-                        array_contropartite.Rows.Add(dTotdaree, dTotdaver, lConto)
+                        dttContropartite.Rows.Add(dImporto, dImpVal, lConto)
                     End If
                     '--------------------------------------------------------------------------------
                 Next
@@ -203,8 +203,8 @@ Partial Public Class CLEVEPNFA
                     '--------------------------------------------------------------------------------
                     '*** Se tm_pagato2 <> 0
                     '--------------------------------------------------------------------------------
-                    dTotdaree = NTSCDec(dtrTmOrig.Item("tm_pagato2"))
-                    dTotdaver = 0
+                    dImporto = NTSCDec(dtrTmOrig.Item("tm_pagato2"))
+                    dImpVal = 0
                     If dtrTmOrig.Table.Columns.Contains("tb_concassp2") AndAlso NTSCInt(dtrTmOrig.Item("tb_concassp2")) > 0 Then
                         lConto = Me.oCldPnfa.TrovaContoDaCodcontr(strDittaCorrente, NTSCInt(dtrTmOrig.Item("tb_concassp2")))
                     Else
@@ -218,19 +218,19 @@ Partial Public Class CLEVEPNFA
                             lConto = lConcas2
                         End If
                     End If
-                    righeEstratte = array_contropartite.Select("conto = " & lConto.ToString)
+                    righeEstratte = dttContropartite.Select("conto = " & lConto.ToString)
                     If righeEstratte.Length > 0 Then
-                        righeEstratte(0).Item("importo") = ArrDbl(NTSCDec(righeEstratte(0).Item("importo")) + dTotdaree, Me.oCldPnfa.TrovaNdec(0))
+                        righeEstratte(0).Item("importo") = ArrDbl(NTSCDec(righeEstratte(0).Item("importo")) + dImporto, Me.oCldPnfa.TrovaNdec(0))
                     Else
-                        array_contropartite.Rows.Add(dTotdaree, dTotdaver, lConto)
+                        dttContropartite.Rows.Add(dImporto, dImpVal, lConto)
                     End If
                     '--------------------------------------------------------------------------------
                 Next
             End If
 
-            array_contropartite.AcceptChanges()
+            dttContropartite.AcceptChanges()
             '---------------------------------------------------------------------------------
-            For Each dtrArray As DataRow In array_contropartite.Rows
+            For Each dtrContropartita As DataRow In dttContropartite.Rows
                 '--------------------------------------------------------------------------------
                 'Tipo riga 25000
                 '--------------------------------------------------------------------------------
@@ -240,7 +240,7 @@ Partial Public Class CLEVEPNFA
                 lRiga = lRiga + 1
                 strDactr = " "
                 strCasom = strDACassainc
-                lAnnoprot = NTSCInt(dtrTm.Item("tm_conto"))
+                lControp = NTSCInt(dtrTm.Item("tm_conto"))
                 dImponib = 0
                 dImposta = 0
                 ' These are public fields that may hold values from earlier writes. They are
@@ -251,7 +251,7 @@ Partial Public Class CLEVEPNFA
                 nCodIva = 0
                 '--------------------------------------------------------------------------------
                 '*** Leggo il record di anagrafica conto.
-                Me.oCldPnfa.GetContoPerWripn(strDittaCorrente, NTSCInt(dtrArray.Item("conto")), tb)
+                Me.oCldPnfa.GetContoPerWripn(strDittaCorrente, NTSCInt(dtrContropartita.Item("conto")), tb)
                 '--------------------------------------------------------------------------------
                 If tb.Rows.Count = 0 Then
                     LogWrite(oApp.Tr(Me, 128772055468334000, "(25000) Operazione interrotta elaborando il documento |" & strEstremidoc & "|. Conto/contropartita cassa indicato in 'Personalizzazione vendite' e/o 'Personalizzazione acquisti' e/o sul cod.pagamento inesistente"), True)
@@ -260,17 +260,17 @@ Partial Public Class CLEVEPNFA
                 End If
                 ' An account other than the document's tm_conto must not be managed with due
                 ' dates. Such an account stops the whole document.
-                If NTSCInt(dtrArray.Item("conto")) <> NTSCInt(dtrTm.Item("tm_conto")) Then
+                If NTSCInt(dtrContropartita.Item("conto")) <> NTSCInt(dtrTm.Item("tm_conto")) Then
                     If tb.Rows(0).Item("an_scaden").ToString = "S" Then
-                        LogWrite(oApp.Tr(Me, 128772055417010000, "(25000) Operazione interrotta elaborando il documento |" & strEstremidoc & "|. Conto di contropartita |" & NTSCInt(dtrArray.Item("conto")) & "| gestito a partite/scadenze"), True)
+                        LogWrite(oApp.Tr(Me, 128772055417010000, "(25000) Operazione interrotta elaborando il documento |" & strEstremidoc & "|. Conto di contropartita |" & NTSCInt(dtrContropartita.Item("conto")) & "| gestito a partite/scadenze"), True)
                         ScriviRiga25000 = False
                         Exit Function
                     End If
                 End If
-                If Not NTSCDec(dtrArray.Item("importo")) = 0 Or Not NTSCDec(dtrArray.Item("impval")) = 0 Then
+                If Not NTSCDec(dtrContropartita.Item("importo")) = 0 Or Not NTSCDec(dtrContropartita.Item("impval")) = 0 Then
                     Me.nWriPnTipologia = 0
                     Me.bWripnIncassato = True
-25000:              bRet = Wripn(25000, dtrTm, strDatreg, lNumreg, lRiga, NTSCInt(dtrArray.Item("conto")), tb.Rows(0).Item("an_partite").ToString, tb.Rows(0).Item("an_scaden").ToString, strDactr, nCausale, NTSCDec(dtrArray.Item("importo")), strCasom, nNregiva, strRaggr, nCodIva, dImponib, lNumprot, NTSCDec(dtrArray.Item("impval")), dImposta, lAnnoprot, "", "", " ", lRigaiva)
+25000:              bRet = Wripn(25000, dtrTm, strDatreg, lNumreg, lRiga, NTSCInt(dtrContropartita.Item("conto")), tb.Rows(0).Item("an_partite").ToString, tb.Rows(0).Item("an_scaden").ToString, strDactr, nCausale, NTSCDec(dtrContropartita.Item("importo")), strCasom, nNregiva, strRaggr, nCodIva, dImponib, lNumprot, NTSCDec(dtrContropartita.Item("impval")), dImposta, lControp, "", "", " ", lRigaiva)
                     If Not bRet Then
                         LogWrite(oApp.Tr(Me, 128772055368650000, "(25000) Operazione interrotta elaborando il documento |" & strEstremidoc & "|."), True)
                         ScriviRiga25000 = False
@@ -297,8 +297,8 @@ Partial Public Class CLEVEPNFA
             '--------------------------------------------------------------------------------
             If Not NTSCDec(dtrTm.Item("tm_resto")) = 0 And Not bConcassType2 Then
                 lRiga = lRiga + 1
-                dTotdaree = ArrDbl(NTSCDec(dtrTm.Item("tm_resto")), Me.oCldPnfa.TrovaNdec(0))
-                dTotdaver = 0
+                dImporto = ArrDbl(NTSCDec(dtrTm.Item("tm_resto")), Me.oCldPnfa.TrovaNdec(0))
+                dImpVal = 0
 
                 ' The change account comes from the department's cash account or from lConcasPeve,
                 ' and its line takes that account's flags. lContoCassa is never used here; it only
@@ -323,7 +323,7 @@ Partial Public Class CLEVEPNFA
                 strCasom = IIf(strCasom = "D", "A", "D").ToString
                 Me.nWriPnTipologia = 0
                 Me.bWripnIncassato = True
-25002:          bRet = Wripn(dtrTm, strDatreg, lNumreg, lRiga, lConto, tb.Rows(0).Item("an_partite").ToString, tb.Rows(0).Item("an_scaden").ToString, strDactr, nCausale, dTotdaree, strCasom, nNregiva, strRaggr, nCodIva, dImponib, lNumprot, dTotdaver, dImposta, lAnnoprot, "", "", " ", lRigaiva)
+25002:          bRet = Wripn(dtrTm, strDatreg, lNumreg, lRiga, lConto, tb.Rows(0).Item("an_partite").ToString, tb.Rows(0).Item("an_scaden").ToString, strDactr, nCausale, dImporto, strCasom, nNregiva, strRaggr, nCodIva, dImponib, lNumprot, dImpVal, dImposta, lControp, "", "", " ", lRigaiva)
                 If Not bRet Then
                     LogWrite(oApp.Tr(Me, 129587373136113281, "(25002) Operazione interrotta elaborando il documento |" & strEstremidoc & "|."), True)
                     ScriviRiga25000 = False
