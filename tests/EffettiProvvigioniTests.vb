@@ -14,7 +14,7 @@ Public Class EffettiProvvigioniTests
     ''' <summary>The invoice E of that number, as posting reads it.</summary>
     Private Function Documento(ByVal lNumdoc As Integer) As DataRow
         Dim dttDoc As New DataTable
-        oCle.oCldPnfa.GetDocumentiDaContab("PROVA", "A", "0", 2026, "01/01/2026", "31/12/2026", "E", "E", lNumdoc, lNumdoc, True, 0, dttDoc, False)
+        oCle.oCldPnfa.GetDocumentiDaContab(DITTA, "A", "0", 2026, "01/01/2026", "31/12/2026", "E", "E", lNumdoc, lNumdoc, True, 0, dttDoc, False)
         Return dttDoc.Rows(0)
     End Function
 
@@ -30,7 +30,7 @@ Public Class EffettiProvvigioniTests
             Assert.True(oCle.LeggiTabpevePeacPecgConto(1601, "10/02/2026"))
             Dim oCld As CLDVEPNFA = oCle.oCldPnfa
             Dim dttSC As New DataTable
-            oCld.GetScadenFattura("PROVA", 1601, 2026, "E", 1, False, "N", -1, dttSC)
+            oCld.GetScadenFattura(DITTA, 1601, 2026, "E", 1, False, "N", -1, dttSC)
 
             ' E 1: the open instalment gets its effect, the settled one none.
             Assert.True(oCle.GeneraEffetti(Documento(1), Giornale(), dttSC, "E 1"))
@@ -42,7 +42,7 @@ Public Class EffettiProvvigioniTests
                          TestDb.Query("SELECT pn_conto, pn_darave, pn_importo FROM prinot WHERE pn_causale = 60 ORDER BY pn_riga").Rows.Cast(Of DataRow).Select(
                              Function(r) r(0).ToString & r(1).ToString & CDec(r(2)).ToString("0")))
             Dim dttEff As New DataTable
-            oCld.GetScadenFattura("PROVA", oCle.lConEff, 2026, "E", 1, False, "N", -1, dttEff, , 0, 1)
+            oCld.GetScadenFattura(DITTA, oCle.lConEff, 2026, "E", 1, False, "N", -1, dttEff, , 0, 1)
             Dim lNumreg As Integer = CInt(dttEff.Rows(0)("sc_numreg"))
             Assert.Equal(New Object() {"N", New Date(2026, 2, 10), 700D, 1601}, {dttEff.Rows(0)("sc_flsaldato"), dttEff.Rows(0)("sc_datreg"), dttEff.Rows(0)("sc_importo"), dttEff.Rows(0)("sc_controp")})
             ' The customer's instalment: settled by it, or open and issued.
@@ -53,7 +53,7 @@ Public Class EffettiProvvigioniTests
             ' Re-posting E 1: the instalment marked as CheckForzaContabConScadenUpd marks it from the due date on the
             ' effects account, the settled one kept. The effects registration goes with its due date and effect.
             Dim dttScadSald As New DataTable
-            oCld.GetScadenFattura("PROVA", 1601, 2026, "E", 1, False, "N", -1, dttScadSald)
+            oCld.GetScadenFattura(DITTA, 1601, 2026, "E", 1, False, "N", -1, dttScadSald)
             Dim strDelCG As String = "DEL;CG;" & CDate(dttEff.Rows(0)("sc_datreg")).ToShortDateString & ";" & lNumreg.ToString
             For Each aCol As String() In {New String() {"xx_tipo", "EFF", ""}, New String() {"xx_operaz", strDelCG, "SALD"}, New String() {"xx_mantieni", "N", "S"}}
                 dttScadSald.Columns.Add(aCol(0), GetType(String))
@@ -84,7 +84,7 @@ Public Class EffettiProvvigioniTests
     Private Sub Registra(ByVal drT As DataRow, ByVal dttPN As DataTable, ByVal dttSC As DataTable, Optional ByVal lNumregEf As Integer = 0,
                          Optional ByVal dttScadSald As DataTable = Nothing)
         Dim strErr As String = ""
-        Assert.True(oCle.oCldPnfa.CreaRegistrazione("PROVA", dttPN, oCle.oCldPnfa.GetStrutturaTabella("MOVIVA"), dttSC, oCle.oCldPnfa.GetStrutturaTabella("PRIANA"),
+        Assert.True(oCle.oCldPnfa.CreaRegistrazione(DITTA, dttPN, oCle.oCldPnfa.GetStrutturaTabella("MOVIVA"), dttSC, oCle.oCldPnfa.GetStrutturaTabella("PRIANA"),
                                                     "10/02/2026", drT, "N", "10/02/2026", lNumregEf, "", 0, "", 0, False, 0, 0, "", 0, False, 0, 0, "", strErr,
                                                     2026, "E", CInt(drT("tm_numdoc")), False, "", 0, False, "", 0, "A", Nothing, False, New DataTable, False, "N",
                                                     If(dttScadSald, New DataTable), oCle.bGiroEffettiNoChisCli, oCle.lConEff, False, False, oCle.dsCove, 0, False), strErr)

@@ -97,7 +97,7 @@ Public Class PostingTests
         Dim dttPN As DataTable = oCld.GetStrutturaTabella("PRINOT"), dttMO As DataTable = oCld.GetStrutturaTabella("MOVIVA")
         Dim dttSC As DataTable = oCld.GetStrutturaTabella("SCADEN"), dttCA As DataTable = oCld.GetStrutturaTabella("PRIANA")
         Dim dttDoc As New DataTable
-        oCld.GetDocumentiDaContab("PROVA", "A", "0", 2026, "01/01/2026", "31/01/2026", " ", "z", 1, 1, False, 0, dttDoc, False)
+        oCld.GetDocumentiDaContab(DITTA, "A", "0", 2026, "01/01/2026", "31/01/2026", " ", "z", 1, 1, False, 0, dttDoc, False)
         Dim drT As DataRow = dttDoc.Rows(0)
         drT("tm_flcont") = "S" : drT("tm_datregef") = New Date(2026, 1, 15) : drT("tm_numregef") = 7 : drT("tm_numprot") = 5
         For Each aRiga As Object() In {New Object() {1, 1002, "D", 1220D}, New Object() {2, 4001, "A", 1000D}, New Object() {3, 6001, "A", 220D}}
@@ -113,7 +113,7 @@ Public Class PostingTests
             .Item("mi_imponib") = 1000D : .Item("mi_importo") = 220D
         End With
         Dim strErr As String = ""
-        Dim bSaved As Boolean = oCld.CreaRegistrazione("PROVA", dttPN, dttMO, dttSC, dttCA, "15/01/2026", drT, "N", "", 0, "", 0, "", 0, False, 0, 0, "", 0,
+        Dim bSaved As Boolean = oCld.CreaRegistrazione(DITTA, dttPN, dttMO, dttSC, dttCA, "15/01/2026", drT, "N", "", 0, "", 0, "", 0, False, 0, 0, "", 0,
                                                        False, 0, 0, "", strErr, 2026, " ", 1, True, "V 001", 5, False, "", 0, "A", Nothing, False,
                                                        New DataTable, False, "N", New DataTable, False, 0, False, False, oCle.dsCove, 0, False)
         Assert.True(bSaved, strErr)
@@ -124,7 +124,7 @@ Public Class PostingTests
 
         ' Saved again, the journal rows clash with the ones already there: nothing of it is saved.
         dttMO.Rows(0)("mi_numreg") = 8
-        Assert.False(oCld.CreaRegistrazione("PROVA", dttPN, dttMO, dttSC, dttCA, "15/01/2026", drT, "N", "", 0, "", 0, "", 0, False, 0, 0, "", 0,
+        Assert.False(oCld.CreaRegistrazione(DITTA, dttPN, dttMO, dttSC, dttCA, "15/01/2026", drT, "N", "", 0, "", 0, "", 0, False, 0, 0, "", 0,
                                             False, 0, 0, "", strErr, 2026, " ", 1, True, "V 001", 9, False, "", 0, "A", Nothing, False,
                                             New DataTable, False, "N", New DataTable, False, 0, False, False, oCle.dsCove, 0, False))
         Assert.Contains("non salvata", strErr)
